@@ -10,10 +10,10 @@ Imports System.IO
 Imports System.Drawing
 Imports System.Math
 Imports Microsoft.VisualBasic
-Imports Cylaza.Sysatro.CAS.Domain
+Imports Cylaza.Mediware.CAS.Domain
 Imports CrystalDecisions.CrystalReports.Engine
 Imports CrystalDecisions.Shared
-Imports Cylaza.Sysatro.CAS.Domain.PatientBLL
+Imports Cylaza.Mediware.CAS.Domain.PatientBLL
 Imports System.Web.Services
 Imports System.Configuration.ConfigurationManager
 Imports System.Text

@@ -1,5 +1,5 @@
-Imports Cylaza.Sysatro.CAS.Domain
-Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Mediware.CAS.Domain
+Imports Cylaza.Mediware.CAS.Core
 
 Partial Public Class NS_NSPrintPreview
     Inherits System.Web.UI.Page

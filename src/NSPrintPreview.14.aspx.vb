@@ -1,8 +1,8 @@
 Imports System.Web.UI
 Imports System.IO
 Imports System.Data
-Imports Cylaza.Sysatro.CAS.Core
-Imports Cylaza.Sysatro.CAS.Domain
+Imports Cylaza.Mediware.CAS.Core
+Imports Cylaza.Mediware.CAS.Domain
 Imports System.Web.UI.WebControls
 Imports System.Web.HttpServerUtility
 Imports System.Text

@@ -2,8 +2,8 @@
 Imports System.Text
 Imports System.Web
 Imports System.Web.UI
-Imports Cylaza.Sysatro.CAS.Domain
-Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Mediware.CAS.Domain
+Imports Cylaza.Mediware.CAS.Core
 Imports System.Web.Services
 Imports System.Collections.Generic
 Imports System.Linq

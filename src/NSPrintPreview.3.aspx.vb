@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Text
 Imports System.Web
-Imports Cylaza.Sysatro.CAS.Domain
+Imports Cylaza.Mediware.CAS.Domain
 Imports System.Data
 Imports System.Data.Sql
 Imports System.Data.SqlClient

@@ -2,8 +2,8 @@
 Imports System.Data
 Imports System.Data.OleDb
 Imports System.Data.SqlClient
-Imports Cylaza.Sysatro.CAS.Domain
-Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Mediware.CAS.Domain
+Imports Cylaza.Mediware.CAS.Core
 Imports System.Text
 Imports System.Web.UI.WebControls
 Imports System.Web

@@ -9,7 +9,7 @@ Imports System.Globalization
 Imports System
 Imports System.Text
 
-Imports Cylaza.Sysatro.CAS.Domain
+Imports Cylaza.Mediware.CAS.Domain
 
 Partial Public Class NS_NSPrintPreview
     Inherits System.Web.UI.Page

@@ -347,12 +347,5 @@ Partial Class NS_NSPrintPreview
         End Try
     End Sub
 
-    ''' <summary>
-    ''' Converts DBNull and Nothing to an empty string and encodes markup characters, so field text
-    ''' prints as plain text.
-    ''' </summary>
-    Private Shared Function HtmlText(ByVal value As Object) As String
-        Return HttpUtility.HtmlEncode(Convert.ToString(value))
-    End Function
 
 End Class

@@ -307,10 +307,4 @@ Partial Public Class NS_NSPrintPreview
         End Try
     End Function
 
-    ''' <summary>
-    ''' CStr on DBNull throws InvalidCastException, so callers check IsDBNull before calling this.
-    ''' </summary>
-    Private Function HtmlText(ByVal value As Object) As String
-        Return HttpUtility.HtmlEncode(CStr(value))
-    End Function
 End Class

@@ -1,17 +1,17 @@
 Imports System.Web.HttpContext
 Imports System.Reflection.MethodBase
-Imports Cylaza.Sysatro.CAS.Domain
+Imports Cylaza.Mediware.CAS.Domain
 
 Partial Public Class NS_NSPrintPreview
     Inherits System.Web.UI.Page
 
     Private Sub LoadIncdentreport(ByVal slno As String)
-        Dim objUnusual As Cylaza.Sysatro.CAS.Domain.HospitalBLL = New Cylaza.Sysatro.CAS.Domain.HospitalBLL
+        Dim objUnusual As Cylaza.Mediware.CAS.Domain.HospitalBLL = New Cylaza.Mediware.CAS.Domain.HospitalBLL
         Dim _dtHospitalTable As DataTable = New DataTable
         Dim strHtmlString As String = ""
         Dim htmltext As String
-        Dim _UnusualincidentBLL As Cylaza.Sysatro.CAS.Domain.UnusualIncidentBLL
-        Dim _SettingsBLL As Cylaza.Sysatro.CAS.Domain.SettingsBLL
+        Dim _UnusualincidentBLL As Cylaza.Mediware.CAS.Domain.UnusualIncidentBLL
+        Dim _SettingsBLL As Cylaza.Mediware.CAS.Domain.SettingsBLL
         Dim strBuildString As New Text.StringBuilder()
         Dim strMemberCode As String
         Dim strMemberDesc As String
@@ -38,7 +38,7 @@ Partial Public Class NS_NSPrintPreview
 
             strHtmlString = strHtmlString.Replace("[Heading]", "UNUSUAL INCIDENT REPORT")
             strHtmlString = strHtmlString.Replace("[Subtitle]", "(As Per  Hospital Records)")
-            _UnusualincidentBLL = New Cylaza.Sysatro.CAS.Domain.UnusualIncidentBLL
+            _UnusualincidentBLL = New Cylaza.Mediware.CAS.Domain.UnusualIncidentBLL
             _Datatable = _UnusualincidentBLL.LoadReports(slno)
             If _Datatable.Rows.Count > 0 Then
                 strHtmlString = strHtmlString.Replace("[DOINC]", _GenFunction.GetDateString(_Datatable.Rows(0).Item("UID_DATEOFINCI"), "dd/MM/yyyy"))
@@ -122,27 +122,27 @@ Partial Public Class NS_NSPrintPreview
 
     ' Load Microbilogy Requests 
     Private Sub LoadMicrobilogyRequests()
-        Dim _MicroBiologyBLL As New Cylaza.Sysatro.CAS.Domain.MicroBiologyBLL
+        Dim _MicroBiologyBLL As New Cylaza.Mediware.CAS.Domain.MicroBiologyBLL
         Dim _DtSpecimens As New DataTable
         Dim strHtmlString As String = ""
-        Dim _PatientBLL As Cylaza.Sysatro.CAS.Domain.PatientBLL = New Cylaza.Sysatro.CAS.Domain.PatientBLL
+        Dim _PatientBLL As Cylaza.Mediware.CAS.Domain.PatientBLL = New Cylaza.Mediware.CAS.Domain.PatientBLL
         Dim strBuildString As New Text.StringBuilder()
         Dim _DtIPPatientInfo As DataTable
         Dim _GenFunction As GenFunction
-        Dim _HospitalBLL As Cylaza.Sysatro.CAS.Domain.HospitalBLL
-        Dim _InPatientBLL As Cylaza.Sysatro.CAS.Domain.InPatientBLL
+        Dim _HospitalBLL As Cylaza.Mediware.CAS.Domain.HospitalBLL
+        Dim _InPatientBLL As Cylaza.Mediware.CAS.Domain.InPatientBLL
         Dim _DtDoctor As DataTable
         Dim strDocCode As String = ""
         Dim _DtDocDetails As DataTable = New DataTable
         Dim strContent1 As String = ""
         Dim strhtml As String = ""
-        Dim _DoctorBLL As Cylaza.Sysatro.CAS.Domain.DoctorBLL
-        Dim _CareDeskBLL As Cylaza.Sysatro.CAS.Domain.CareDeskBLL
+        Dim _DoctorBLL As Cylaza.Mediware.CAS.Domain.DoctorBLL
+        Dim _CareDeskBLL As Cylaza.Mediware.CAS.Domain.CareDeskBLL
         Dim strCondition As String
         Try
 
 
-            Dim strMainPath As String = Server.MapPath("~") & "\Html\"
+            Dim strMainPath As String = Server.MapPath("~") & "\html\"
             Dim file As New System.IO.FileInfo(strMainPath & "LabTestRequests.html")
             Dim objStream As System.IO.StreamReader
             objStream = file.OpenText()
@@ -299,7 +299,7 @@ Partial Public Class NS_NSPrintPreview
             strHtmlString = strHtmlString.Replace("[DETAILS]", strBuildString.ToString())
             strHtmlString = strHtmlString.Replace("[PrintDate]", DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture))
             strHtmlString = strHtmlString.Replace("[UserName]", StrConv(Session("UserName"), VbStrConv.ProperCase))
-            _DoctorBLL = New Cylaza.Sysatro.CAS.Domain.DoctorBLL
+            _DoctorBLL = New Cylaza.Mediware.CAS.Domain.DoctorBLL
             _DtDocDetails = New DataTable
             _DtDocDetails = _DoctorBLL.GetDatatable(" A.DO_CODE='" & Replace(Request.QueryString("docode"), "'", "''") & "'", "", "", "")
             If _DtDocDetails.Rows.Count > 0 Then

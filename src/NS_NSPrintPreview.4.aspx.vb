@@ -1,7 +1,7 @@
 Imports System.Data.SqlClient
 Imports System.Globalization
 Imports System.IO
-Imports Cylaza.Sysatro.CAS.Domain
+Imports Cylaza.Mediware.CAS.Domain
 Imports System.Web
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
@@ -37,7 +37,7 @@ Partial Class NS_NSPrintPreview
             Dim strfilepath As String
             Dim Strformatpath As String
 
-            Strformatpath = Server.MapPath("~") & "\Html\"
+            Strformatpath = Server.MapPath("~") & "\html\"
             strfilepath = Strformatpath & "LabTestRequests.html"
             Dim fl As System.IO.FileInfo = New System.IO.FileInfo(strfilepath)
             Dim sr As System.IO.StreamReader = fl.OpenText

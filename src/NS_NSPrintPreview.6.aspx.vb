@@ -1,6 +1,6 @@
 Imports System.IO
-Imports Cylaza.Sysatro.CAS.Core
-Imports Cylaza.Sysatro.CAS.Domain
+Imports Cylaza.Mediware.CAS.Core
+Imports Cylaza.Mediware.CAS.Domain
 
 Partial Public Class NS_NSPrintPreview
     Inherits System.Web.UI.Page

@@ -1,7 +1,7 @@
 Imports System.Data
 Imports System.Text
 Imports System.Web
-Imports Cylaza.Sysatro.CAS.Domain
+Imports Cylaza.Mediware.CAS.Domain
 
 
 Partial Public Class NS_NSPrintPreview

@@ -5,7 +5,7 @@ Imports System.Data
 Imports System.Web
 Imports System.Web.UI
 Imports System.Text
-Imports Cylaza.Sysatro.CAS.Domain
+Imports Cylaza.Mediware.CAS.Domain
 
 #End Region
 Partial Class NS_NSPrintPreview
@@ -26,7 +26,7 @@ Partial Class NS_NSPrintPreview
                                         Optional ByVal FormSlno As String = "") As String
         ' Each LinesAndTubesCareBLL call below replaces these DataTable instances, so the ones
         ' created here only serve as defaults.
-        Dim objLTC As New Cylaza.Sysatro.CAS.Domain.LinesAndTubesCareBLL
+        Dim objLTC As New Cylaza.Mediware.CAS.Domain.LinesAndTubesCareBLL
         Dim DtLeft As New DataTable
         Dim DtRight As New DataTable
         Dim DtmainHead As New DataTable

@@ -1,4 +1,4 @@
-Imports Cylaza.Sysatro.CAS.Domain
+Imports Cylaza.Mediware.CAS.Domain
 Imports System.Web.UI
 
 Partial Class NS_NSPrintPreview

@@ -8,7 +8,7 @@ Imports System.Web.UI.HtmlControls
 Imports System.Security.AccessControl
 Imports System.Security
 Imports System.IO
-Imports Cylaza.Sysatro.CAS.Domain
+Imports Cylaza.Mediware.CAS.Domain
 Imports System.Text
 
 

@@ -2,8 +2,8 @@ Imports System.Net
 Imports System.IO
 Imports System.Text
 Imports System.Reflection
-Imports Cylaza.Sysatro.CAS.Domain
-Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Mediware.CAS.Domain
+Imports Cylaza.Mediware.CAS.Core
 
 Partial Public Class NS_NSPrintPreview
     Inherits System.Web.UI.Page

@@ -102,8 +102,8 @@ Partial Public Class NS_NSPrintPreview
                 str = str & "<td width='10%' bgcolor='#F5F5F5'>Age/Gender</td>"
                 If Not IsDBNull(IPDS.Rows(0)("Sex")) Then
                     ' Sage is built only from numbers and fixed words, so it goes in without
-                    ' HtmlEncode. The gender text comes from gn.GetGender.
-                    str = str & "<td width='37%'><strong>" & Sage & " /" & gn.GetGender(IPDS.Rows(0)("Sex")) & "</strong></td>"
+                    ' HtmlEncode. The gender text comes from GetGender.
+                    str = str & "<td width='37%'><strong>" & Sage & " /" & GetGender(IPDS.Rows(0)("Sex")) & "</strong></td>"
                 Else
                     str = str & "<td width='37%'><strong></strong></td>"
                 End If

@@ -1,5 +1,5 @@
-Imports Cylaza.Sysatro.CAS.Domain
-Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Mediware.CAS.Domain
+Imports Cylaza.Mediware.CAS.Core
 Imports System.Globalization
 Imports System.Data.SqlClient
 Imports System.Data
@@ -42,7 +42,7 @@ Partial Class NS_NSPrintPreview
         oPro = New DataTable
         oPal = New DataTable
         oHospitalBLL = New HospitalBLL
-        Dim oCriteria As New Cylaza.Sysatro.CAS.Core.Criteria
+        Dim oCriteria As New Cylaza.Mediware.CAS.Core.Criteria
         Dim strSQL As String = ""
         oPatientBLL = New PatientBLL
         oPatAblfec = New DataTable

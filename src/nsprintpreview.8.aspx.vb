@@ -97,7 +97,7 @@ Partial Public Class NS_NSPrintPreview
 
                     ' strAge is not encoded because it is built only from the numeric age columns
                     ' and fixed words.
-                    StrIPPatientInfo += "<td width='37%'><strong>" & strAge & " /" & objOB.GetGender(DtIPPatientInfo.Rows(0)("Sex")) & "</strong></td>"
+                    StrIPPatientInfo += "<td width='37%'><strong>" & strAge & " /" & GetGender(DtIPPatientInfo.Rows(0)("Sex")) & "</strong></td>"
                 Else
                     StrIPPatientInfo += "<td width='37%'><strong></strong></td>"
                 End If

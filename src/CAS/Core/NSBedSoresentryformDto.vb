@@ -1,0 +1,4 @@
+Namespace Cylaza.Mediware.CAS.Core
+    Public Class NSBedSoresentryformDto
+    End Class
+End Namespace

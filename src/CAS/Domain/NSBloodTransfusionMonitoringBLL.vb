@@ -1,0 +1,4 @@
+Namespace Cylaza.Mediware.CAS.Domain
+    Public Class NSBloodTransfusionMonitoringBLL
+    End Class
+End Namespace

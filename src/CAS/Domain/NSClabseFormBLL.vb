@@ -1,0 +1,4 @@
+Namespace Cylaza.Mediware.CAS.Domain
+    Public Class NSClabseFormBLL
+    End Class
+End Namespace
