@@ -47,6 +47,63 @@ CREATE TABLE IP_ADMISSION (
 );
 
 -- Intake/output and blood sugar
+CREATE TABLE INOUT_ITEM (
+    ITEM_ID integer NOT NULL,
+    CATEGORY text NOT NULL,
+    ITEM text NOT NULL,
+    ACTIVE text NOT NULL DEFAULT '1',
+    PRIMARY KEY (CATEGORY, ITEM_ID)
+);
+
+CREATE TABLE INOUT_SUMMARY (
+    SLNO serial PRIMARY KEY,
+    IPNO text NOT NULL,
+    INDATE date NOT NULL,
+    WEIGHT numeric
+);
+
+CREATE TABLE INOUT_ENTRY (
+    INSLNO serial PRIMARY KEY,
+    SLNO integer NOT NULL REFERENCES INOUT_SUMMARY,
+    INTAKETIME timestamp without time zone NOT NULL,
+    ITEM_OR integer, VALUE_ORA numeric NOT NULL DEFAULT 0,
+    ITEM_PAR integer, VALUE_PAR numeric NOT NULL DEFAULT 0,
+    ITEM_OTH integer, VALUE_OTH numeric NOT NULL DEFAULT 0,
+    BLADDERINITEM integer, IN_BLADDERVALUE numeric NOT NULL DEFAULT 0,
+    NGTOUT numeric NOT NULL DEFAULT 0, OUT_NGT numeric NOT NULL DEFAULT 0,
+    OUT_DRAIN1 numeric NOT NULL DEFAULT 0, OUT_DRAIN2 numeric NOT NULL DEFAULT 0,
+    OUT_DRAIN3 numeric NOT NULL DEFAULT 0, OUT_DRAIN4 numeric NOT NULL DEFAULT 0,
+    OUT_URINE numeric NOT NULL DEFAULT 0,
+    OUT_OTHITEM integer, OUT_OTHVALUE numeric NOT NULL DEFAULT 0,
+    BLADDEROUTITEM integer, OUT_BLADDERVALUE numeric NOT NULL DEFAULT 0,
+    IOC_REMARKS text
+);
+
+CREATE TABLE INFUSION_TRANSFUSION (
+    IT_SLNO serial PRIMARY KEY,
+    IPNO text NOT NULL,
+    GIVENTIME timestamp without time zone NOT NULL,
+    QTY numeric NOT NULL DEFAULT 0
+);
+
+CREATE TABLE NURSE_STATION_PARAM (
+    OUTLET text PRIMARY KEY,
+    SHOWBLADDERIRRGN boolean NOT NULL DEFAULT false
+);
+
+CREATE TABLE BLOOD_SUGAR_CHART (
+    BSC_SLNO serial PRIMARY KEY,
+    IPNO text NOT NULL,
+    BSC_DATE date NOT NULL,
+    TIME_TYPE text,
+    RES_TIME time,
+    BLOOD_SUGAR text,
+    URINE_KETO text,
+    INSU_TYPE text,
+    INSU_DOSE text,
+    USC_NAME text,
+    VERIFYUSER text
+);
 
 
 -- MEWS chart and lines and tubes care

@@ -1,4 +1,5 @@
 Namespace Cylaza.Mediware.CAS.Core
     Public Class NurseStationDto
+        Public Property SHOWBLADDERIRRGN As Boolean = False
     End Class
 End Namespace
