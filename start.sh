@@ -13,8 +13,11 @@ done
 if [ -n "$missing" ]; then
     apt-get update -q && DEBIAN_FRONTEND=noninteractive apt-get install -y -q $missing
 fi
-[ -f node_modules/jquery/package.json ] || npm install --no-save --no-package-lock jquery@1.9.1
+[ -f node_modules/jquery/package.json ] && [ -f node_modules/fusioncharts/package.json ] ||
+    npm install --no-save --no-package-lock jquery@1.9.1 fusioncharts@3.11.3
 mkdir -p jqueryui/js && cp node_modules/jquery/jquery.js jqueryui/js/jquery-1.9.0.js
+mkdir -p jqueryui/FusionCharts && cp node_modules/fusioncharts/fusioncharts.js jqueryui/FusionCharts/FusionCharts.js &&
+    cp node_modules/fusioncharts/fusioncharts.charts.js jqueryui/FusionCharts/
 dotnet build src/App.vbproj -nologo -v q
 
 # PostgreSQL: the database, user and password of web.config's connection string.
