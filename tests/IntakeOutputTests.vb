@@ -27,12 +27,12 @@ Public Class IntakeOutputTests
     End Function
 
     ''' <summary>
-    ''' A signed-in client. The sign-in returns to a page that has a Page value: Site.SignedIn's default
-    ''' return address has none and answers 500.
+    ''' A signed-in client. The sign-in returns to the sign-in form: Site.SignedIn's default return
+    ''' address, the page without a Page value, answers 500.
     ''' </summary>
     Private Shared Function SignedIn(Optional ByVal outlet As String = "OUT1") As HttpClient
         Dim client As New HttpClient(New HttpClientHandler With {.UseCookies = True}) With {.BaseAddress = New Uri(Site.Url)}
-        client.GetAsync("stubs/Login.aspx?UserName=nurse&OutletCode=" & outlet & "&ReturnUrl=" & Uri.EscapeDataString("/src/NSPrintPreview.aspx?Page=BLOODSUGARCHART")).Result.EnsureSuccessStatusCode()
+        client.GetAsync("stubs/Login.aspx?UserName=nurse&OutletCode=" & outlet & "&ReturnUrl=" & Uri.EscapeDataString("/stubs/Login.aspx")).Result.EnsureSuccessStatusCode()
         Return client
     End Function
 
