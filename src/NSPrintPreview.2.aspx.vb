@@ -414,15 +414,15 @@ Partial Public Class NS_NSPrintPreview
             ' the infusion figure.
             If ODTInOut.Rows.Count = 0 And sTotInDate_UKF > 0 Then
                 sWholeMessage.AppendLine("<tr>")
-                sWholeMessage.AppendLine("<td colspan='18' style='text-align: right;font-weight: bold;' class='clsIntakeBlance'>Total Intake Output Balance</td>")
+                sWholeMessage.AppendLine("<td colspan='" & If(nursestationDto.SHOWBLADDERIRRGN, 22, 18) & "' style='text-align: right;font-weight: bold;' class='clsIntakeBlance'>Total Intake Output Balance</td>")
                 sWholeMessage.AppendLine("<td style='text-align: right;font-weight: bold;'>0</td>")
                 sWholeMessage.AppendLine("</tr>")
                 sWholeMessage.AppendLine("<tr>")
-                sWholeMessage.AppendLine("<td colspan='18' style='text-align: right;font-weight: bold;' class='clsInfusionBlance'>Total Infusion/Transfusion</td>")
+                sWholeMessage.AppendLine("<td colspan='" & If(nursestationDto.SHOWBLADDERIRRGN, 22, 18) & "' style='text-align: right;font-weight: bold;' class='clsInfusionBlance'>Total Infusion/Transfusion</td>")
                 sWholeMessage.AppendLine("<td style='text-align: right;font-weight: bold;'>" & sTotInDate_UKF & "</td>")
                 sWholeMessage.AppendLine("</tr>")
                 sWholeMessage.AppendLine("<tr>")
-                sWholeMessage.AppendLine("<td colspan='18' style='text-align: right;font-weight: bold;' class='clsInfusionBlance'>Total Balance</td>")
+                sWholeMessage.AppendLine("<td colspan='" & If(nursestationDto.SHOWBLADDERIRRGN, 22, 18) & "' style='text-align: right;font-weight: bold;' class='clsInfusionBlance'>Total Balance</td>")
                 sWholeMessage.AppendLine("<td style='text-align: right;font-weight: bold;'>" & sTotInDate_UKF & "</td>")
                 sWholeMessage.AppendLine("</tr>")
             End If

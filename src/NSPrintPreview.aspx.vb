@@ -128,7 +128,7 @@ Partial Class NS_NSPrintPreview
                                 datestartdt = drInout("INDATE") & " 06:00:00 AM"
                                 Fn.ConvertToDate(drInout("INDATE"), dtTo, "dd/MM/yyyy")
                                 dateToNext = dtTo.AddDays(1)
-                                dateenddtnext = dateToNext.ToString("dd/MM/yyyy") & " 05:59:00 AM"
+                                dateenddtnext = dateToNext.ToString("dd/MM/yyyy") & " 06:00:00 AM"
                                 Fn.ConvertToDate(datestartdt, dtFrom, "dd/MM/yyyy hh:mm:ss tt")
                                 Fn.ConvertToDate(dateenddtnext, dateenddt, "dd/MM/yyyy hh:mm:ss tt")
 
