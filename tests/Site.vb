@@ -16,7 +16,7 @@ Public Module Site
     ''' <summary>A client that has signed in through the sign-in stand-in.</summary>
     Public Function SignedIn(Optional ByVal user As String = "nurse", Optional ByVal outlet As String = "OUT1") As HttpClient
         Dim client As New HttpClient(New HttpClientHandler With {.UseCookies = True}) With {.BaseAddress = New Uri(Url)}
-        client.GetAsync("stubs/Login.aspx?UserName=" & user & "&OutletCode=" & outlet).Result.EnsureSuccessStatusCode()
+        client.GetAsync("stubs/Login.aspx?UserName=" & user & "&OutletCode=" & outlet & "&ReturnUrl=Login.aspx").Result.EnsureSuccessStatusCode()
         Return client
     End Function
 
