@@ -22,7 +22,7 @@ DB=$(sed -n 's/.*Database=\([^;]*\);.*/\1/p' web.config)
 pg_lsclusters -h | grep -q online || pg_ctlcluster $(pg_lsclusters -h | head -1 | cut -d' ' -f1,2) start
 su postgres -c "psql -tAc \"SELECT 1 FROM pg_roles WHERE rolname='nsprint'\"" | grep -q 1 ||
     su postgres -c "psql -qc \"CREATE ROLE nsprint LOGIN PASSWORD 'nsprint'\""
-[ -n "$RESET_DB" ] && su postgres -c "dropdb --if-exists $DB"
+[ -n "$RESET_DB" ] && su postgres -c "dropdb --if-exists --force $DB"
 if ! su postgres -c "psql -tAc \"SELECT 1 FROM pg_database WHERE datname='$DB'\"" | grep -q 1; then
     su postgres -c "createdb -O nsprint $DB"
     PGPASSWORD=nsprint psql -q -v ON_ERROR_STOP=1 -h 127.0.0.1 -U nsprint -d $DB -f App_Data/schema.sql
