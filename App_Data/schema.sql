@@ -56,6 +56,123 @@ CREATE TABLE IP_ADMISSION (
 
 
 -- Microbiology, histopathology, IV particulate, blood transfusion and medicine refund
+CREATE TABLE MICRO_SPECIMEN (
+    MS_SLNO integer PRIMARY KEY,
+    DESCRIPTION text,
+    MS_TYPE text NOT NULL,
+    MS_SPECIAL text NOT NULL DEFAULT 'N'
+);
+
+CREATE TABLE MICRO_REQUEST (
+    PR_SLNO text NOT NULL,
+    PD_CODE text NOT NULL,
+    PT_NO text NOT NULL,
+    IP_NO text NOT NULL,
+    PMC_REQTYPE text,
+    PMC_CLINICALNOTES text,
+    PMC_ANTIBIOTIC text,
+    PMD_REQDATE timestamp without time zone,
+    PRIMARY KEY (PR_SLNO, PD_CODE)
+);
+
+CREATE TABLE MICRO_REQUEST_SPECIMEN (
+    PR_SLNO text NOT NULL,
+    PD_CODE text NOT NULL,
+    PMN_SLNO integer NOT NULL REFERENCES MICRO_SPECIMEN,
+    PMC_REMARKS text,
+    PRIMARY KEY (PR_SLNO, PD_CODE, PMN_SLNO),
+    FOREIGN KEY (PR_SLNO, PD_CODE) REFERENCES MICRO_REQUEST
+);
+
+CREATE TABLE PATHOLOGY_REQUEST (
+    PR_SLNO text NOT NULL,
+    PD_CODE text NOT NULL,
+    NPD_CODE text NOT NULL,
+    PT_NO text NOT NULL,
+    IP_NO text NOT NULL,
+    DO_CODE text NOT NULL,
+    PA_HISTORY text, PA_RADIOLOGY text, PA_ENDOSCOPY text, PA_CLINICAL text,
+    SURGERY_DATE timestamp without time zone,
+    PA_SPECMEN text,
+    PA_SPEC1 text, PA_SPEC2 text, PA_SPEC3 text, PA_SPEC4 text, PA_SPEC5 text,
+    PA_SPEC6 text, PA_SPEC7 text, PA_SPEC8 text, PA_SPEC9 text,
+    COMMENTS text,
+    PRIMARY KEY (PR_SLNO, PD_CODE, NPD_CODE)
+);
+
+CREATE TABLE IV_PARTICULATE (
+    IPN_SLNO text PRIMARY KEY,
+    PT_NO text NOT NULL,
+    IP_NO text NOT NULL,
+    IPC_SOLUTION text, IPC_BATCHNO text, IPC_COMPANY text,
+    IPC_MEDICINEADDED text,
+    IPC_MEDICINE text,
+    IPD_STARTTIME timestamp without time zone,
+    IPD_PARTICLENOTICED timestamp without time zone,
+    IPC_STARTEDPERSON text, IPC_NOTICEDPERSON text,
+    IPC_ACTIONDISCONTINUE text NOT NULL DEFAULT 'N',
+    IPC_ACTIONSEAL text NOT NULL DEFAULT 'N',
+    IPC_ACTIONSENDNS text NOT NULL DEFAULT 'N',
+    IPC_ACTIONINFORM text NOT NULL DEFAULT 'N',
+    IPD_DATE timestamp without time zone NOT NULL DEFAULT now(),
+    IPC_STATUS text NOT NULL DEFAULT 'N',
+    IPC_RECEIVEPERSON text,
+    IPD_RECEIPTDATE timestamp without time zone,
+    IPC_PHARMACYACTION text, IPC_SUPERVISORINFORM text, IPC_FINALREPORT text, IPC_NSINFORM text
+);
+
+CREATE TABLE BLOOD_TRANSFUSION (
+    BMN_SLNO text PRIMARY KEY,
+    PT_NO text NOT NULL,
+    IP_NO text NOT NULL,
+    BMD_DATE timestamp without time zone NOT NULL DEFAULT now(),
+    BMC_CONTRANTAKEN integer NOT NULL DEFAULT 0,
+    BCC_COMPONENTNAME text, BLDGROUPNAME text, BMC_FOLLOWINSTRUCT text,
+    BMC_BAGNO text,
+    BMD_BAGDATEOFCOLLECTION date, BMD_BAGDATEOFEXPIRY date,
+    BAGBLDGROUP text,
+    BMC_CHILLS integer NOT NULL DEFAULT 0,
+    BMC_DYSPNOEA integer NOT NULL DEFAULT 0,
+    BMC_FEVER integer NOT NULL DEFAULT 0,
+    BMC_HEMOGLOBINURIA integer NOT NULL DEFAULT 0,
+    BMC_HYPOTENSION integer NOT NULL DEFAULT 0,
+    BMC_OLIGURIAANURIA integer NOT NULL DEFAULT 0,
+    BMC_PAINATTRANSFUSION integer NOT NULL DEFAULT 0,
+    BMC_SHOCK integer NOT NULL DEFAULT 0,
+    BMC_URTICARIA integer NOT NULL DEFAULT 0
+);
+
+CREATE TABLE BLOOD_TRANSFUSION_READING (
+    BMN_SLNO text NOT NULL REFERENCES BLOOD_TRANSFUSION,
+    BMN_CNT integer NOT NULL,
+    BMD_TIME text,
+    BMN_PULSE integer,
+    BMN_BP text,
+    BMN_TEMP numeric(4,1),
+    BMN_RESP integer,
+    PRIMARY KEY (BMN_SLNO, BMN_CNT)
+);
+
+CREATE TABLE NS_VITALS (
+    IP_NO text NOT NULL,
+    VTD_DATE timestamp without time zone NOT NULL,
+    TEMPERATURE numeric(4,1), PULSE integer, RESPIRATION integer, SPO2 integer, SBP integer
+);
+
+CREATE TABLE MED_REFUND_REQUEST (
+    MRQ_SLNO text PRIMARY KEY,
+    IP_NO text NOT NULL,
+    MRD_DATE timestamp without time zone NOT NULL
+);
+
+CREATE TABLE MED_REFUND_ITEM (
+    MRQ_SLNO text NOT NULL REFERENCES MED_REFUND_REQUEST,
+    MRN_ITEMSLNO integer NOT NULL,
+    ITC_DESC text,
+    MRN_QTY integer,
+    MRN_LOOSE integer,
+    PRIMARY KEY (MRQ_SLNO, MRN_ITEMSLNO)
+);
 
 
 -- Bed sore, surgical site infection, UTI and CLABSI
