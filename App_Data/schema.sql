@@ -57,7 +57,7 @@ CREATE TABLE IP_ADMISSION (
 
 -- Microbiology, histopathology, IV particulate, blood transfusion and medicine refund
 CREATE TABLE MICRO_SPECIMEN (
-    MS_SLNO integer PRIMARY KEY,
+    MS_SLNO serial PRIMARY KEY,
     DESCRIPTION text,
     MS_TYPE text NOT NULL,
     MS_SPECIAL text NOT NULL DEFAULT 'N'

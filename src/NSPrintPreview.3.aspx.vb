@@ -336,6 +336,12 @@ Partial Public Class NS_NSPrintPreview
                         End If
                     End If
                 Next
+                ' Slots with no reading print blank.
+                For slot As Integer = 1 To 7
+                    For Each field As String In {"Time", "Pulse", "BP", "Temperature", "Respiration"}
+                        sHtml = sHtml.Replace("[" & field & slot & "]", "")
+                    Next
+                Next
             Else
                 sHtml = sHtml.Replace("[ConsentForTransfusion]", "")
                 sHtml = sHtml.Replace("[TypeOfBloodComppnent]", "")

@@ -85,7 +85,7 @@ Partial Public Class NS_NSPrintPreview
 
                     If Not IsDBNull(_getdt.Rows(0)("MRD_DATE")) Then
                         refundDetails = refundDetails & "<td><strong>" & GenFunct.GetDateString(CDate(_getdt.Rows(0)("MRD_DATE")) _
-                                             , "dd/MM/yyyy hh:m:ss tt") & "</strong></td>"
+                                             , "dd/MM/yyyy hh:mm:ss tt") & "</strong></td>"
                     Else
                         refundDetails = refundDetails & "<td><strong></strong></td>"
                     End If
@@ -111,7 +111,7 @@ Partial Public Class NS_NSPrintPreview
                     If Not IsDBNull(_dt.Rows(0)("AdmitDate")) Then
 
                         refundDetails = refundDetails & "<td><strong>" & GenFunct.GetDateString(CDate(_dt.Rows(0)("AdmitDate")) _
-                                        , "dd/MM/yyyy hh:m:ss tt") & "</strong></td>"
+                                        , "dd/MM/yyyy hh:mm:ss tt") & "</strong></td>"
                     Else
                         refundDetails = refundDetails & "<td><strong></strong></td>"
                     End If
@@ -133,11 +133,9 @@ Partial Public Class NS_NSPrintPreview
 
                     refundDetails = refundDetails & "</tr>"
                     refundDetails = refundDetails & "</tr> </tbody></table>"
-                    refundDetails = refundDetails & "</tr> </tbody></table>"
 
                 End If
 
-                _sStylesheet = _sStylesheet.Replace("[tableIPPatientInfo]", refundDetails)
 
 
                 divPrintContent1.AppendLine("<table class='TableData FS11 TableDataHover' style='width:100%;'>")
@@ -185,6 +183,7 @@ Partial Public Class NS_NSPrintPreview
                 Next
                 divPrintContent1.AppendLine("</table>")
             End If
+            _sStylesheet = _sStylesheet.Replace("[tableIPPatientInfo]", refundDetails)
 
             Dim _getDoctorname As New DoctorBLL
             Dim _dtDoctorname As New DataTable

@@ -154,6 +154,7 @@ Partial Public Class NS_NSPrintPreview
             Dim strPatienttext As String = ""
             strPatienttext = GenarateIpPatientInfo("")
             strHtmlString = strHtmlString.Replace("[tableIPPatientInfo]", strPatienttext)
+            strHtmlString = strHtmlString.Replace("[Clinical]", "")
             Dim _Datatable As New DataTable
             _DtSpecimens = _MicroBiologyBLL.GetSpecimens(Request.QueryString("pdcode"), Request.QueryString("ptno"), Request.QueryString("ipno"), Request.QueryString("Prslno"), "")
             _Datatable = _MicroBiologyBLL.GetMicroBiologySpecimens()

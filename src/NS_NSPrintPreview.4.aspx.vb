@@ -93,10 +93,9 @@ Partial Class NS_NSPrintPreview
                     Body = Body & "<tr><td style='height: 10px'></td></tr>"
                 End If
 
+                ' [Clinical] is filled here; an empty PA_CLINICAL leaves it blank.
+                strGetPage = strGetPage.Replace("[Clinical]", Server.HtmlEncode(drRow.Item("PA_CLINICAL").ToString))
                 If Not IsDBNull(drRow.Item("PA_CLINICAL")) Then
-                    ' [Clinical] is replaced only here. When PA_CLINICAL is DBNull the token stays
-                    ' in the page as literal text.
-                    strGetPage = strGetPage.Replace("[Clinical]", Server.HtmlEncode(drRow.Item("PA_CLINICAL").ToString))
                     Body = Body & " <tr>" & "<td style='width: 5%;height: 35px;'></td>" &
                            "<td><h4 class='Subtittle' style='width: 595px;margin-top: 15px;font-weight: bold'> Clinical Diagnosis (if no diagnosis, please provide relevent details) </h4></td> </tr>"
                     Body = Body & " <tr>" & "<td style='width: 5%'></td>"

@@ -291,7 +291,7 @@ Partial Class NS_NSPrintPreview
                 sb &= " <td><strong>" & Server.HtmlEncode(Request.QueryString("ipno").ToString()) & "</strong></td>"
                 sb &= "<td bgcolor='#F5F5F5'>Admit Date</td>"
                 If (Not IsDBNull(dtPatientInfo.Rows(0)("AdmitDate"))) Then
-                    sb &= "<td><strong>" & genFunc.GetDateString(CDate(dtPatientInfo.Rows(0)("AdmitDate")), "dd/MM/yyyy hh:m:ss tt") & "</strong></td>"
+                    sb &= "<td><strong>" & genFunc.GetDateString(CDate(dtPatientInfo.Rows(0)("AdmitDate")), "dd/MM/yyyy hh:mm:ss tt") & "</strong></td>"
                 Else
                     sb &= "<td><strong></strong></td>"
                 End If
@@ -315,8 +315,6 @@ Partial Class NS_NSPrintPreview
 
                 sb &= "</tr>"
 
-
-                sb &= "</tr> </tbody></table>"
 
                 sb &= "</tr> </tbody></table>"
 
