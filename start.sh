@@ -7,7 +7,7 @@ ROOT=$(pwd)
 PORT=${PORT:-8080}
 RUN=/tmp/nsprint-$PORT
 missing=""
-for p in mono-devel mono-fastcgi-server4 nginx-light postgresql; do
+for p in mono-devel mono-fastcgi-server4 nginx-light postgresql python3-pyftpdlib; do
     dpkg -s $p >/dev/null 2>&1 || missing="$missing $p"
 done
 if [ -n "$missing" ]; then
@@ -32,6 +32,7 @@ fi
 mkdir -p $RUN
 [ -f $RUN/mono.pid ] && kill $(cat $RUN/mono.pid) 2>/dev/null || true
 [ -f $RUN/nginx.pid ] && kill $(cat $RUN/nginx.pid) 2>/dev/null || true
+[ -f $RUN/ftp.pid ] && kill $(cat $RUN/ftp.pid) 2>/dev/null || true
 sleep 1
 rm -f $RUN/mono.sock
 PATH="$ROOT/stubs:$PATH" MONO_IOMAP=all nohup fastcgi-mono-server4 /applications=/:$ROOT /socket=unix:$RUN/mono.sock \
@@ -41,4 +42,5 @@ for i in $(seq 1 30); do [ -S $RUN/mono.sock ] && break; sleep 1; done
 chmod 777 $RUN/mono.sock
 sed -e "s|@PORT@|$PORT|g" -e "s|@ROOT@|$ROOT|g" -e "s|@RUN@|$RUN|g" nginx.conf > $RUN/nginx.conf
 nginx -c $RUN/nginx.conf
+nohup /usr/bin/python3 stubs/ftpserver.py 2121 $ROOT/Documents docs docs > $RUN/ftp.log 2>&1 & echo $! > $RUN/ftp.pid
 echo "The page: http://127.0.0.1:$PORT/src/NSPrintPreview.aspx"
