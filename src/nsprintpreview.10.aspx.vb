@@ -67,6 +67,7 @@ Partial Public Class NS_NSPrintPreview
                     ' AM/PM marker and separators the same whatever the server culture is.
                     Dim evntdate As String = dtEvent.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture)
                     sHTMLCode = sHTMLCode.Replace("[IncidentDate]", evntdate)
+                    sHTMLCode = sHTMLCode.Replace("[IncidentTime]", String.Empty)
                 Else
                     sHTMLCode = sHTMLCode.Replace("[IncidentTime]", String.Empty)
                     sHTMLCode = sHTMLCode.Replace("[IncidentDate]", String.Empty)
@@ -341,11 +342,12 @@ Partial Public Class NS_NSPrintPreview
                     If drHos("IRC_INCCLASSIFOTHER") = "Y" Then strClassifcation &= ",Others"
                 End If
                 If Not IsDBNull(drHos("IRC_INCIDENTCLASSFOTHERS")) Then
-                    If drHos("IRC_INCIDENTCLASSFOTHERS") = "Y" Then strClassifcation &= "," & Server.HtmlEncode(drHos("IRC_INCIDENTCLASSFOTHERS"))
+                    If drHos("IRC_INCCLASSIFOTHER") = "Y" Then strClassifcation &= "," & Server.HtmlEncode(drHos("IRC_INCIDENTCLASSFOTHERS"))
                 End If
 
                 ' This string is not encoded here: it holds fixed labels plus a value that was
                 ' encoded when it was appended.
+                strClassifcation = strClassifcation.TrimStart(","c)
                 If strClassifcation <> "" Then
                     sHTMLCode = sHTMLCode.Replace("[capClassification]", "Classification of Incidents")
                     sHTMLCode = sHTMLCode.Replace("[classification]", strClassifcation)
@@ -475,6 +477,10 @@ Partial Public Class NS_NSPrintPreview
                         gfunc.RunScript(Me, "$('#divcausehead').css('display','block');", True)
                         sHTMLCode = sHTMLCode.Replace("[capCauseEffectDiagram]", "Root cause analysis report")
                         sHTMLCode = sHTMLCode.Replace("[ATTACHMENTS]", sbAttachmentDtls.ToString)
+                    Else
+                        sHTMLCode = sHTMLCode.Replace("[capAttachments]", String.Empty)
+                        sHTMLCode = sHTMLCode.Replace("[ATTACHMENTS]", String.Empty)
+                        gfunc.RunScript(Me, "$('#tdcapAttachments').css('display','none');", True)
                     End If
                 Catch ex As Exception
                     sHTMLCode = sHTMLCode.Replace("[capAttachments]", String.Empty)
