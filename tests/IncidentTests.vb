@@ -26,13 +26,6 @@ Public Class IncidentTests
         Next
     End Sub
 
-    ''' <summary>A signed-in client (the sign-in stand-in sent back to itself, as the page alone answers 500 without a Page value).</summary>
-    Private Shared Function SignedIn() As HttpClient
-        Dim client As New HttpClient(New HttpClientHandler With {.UseCookies = True}) With {.BaseAddress = New Uri(Site.Url)}
-        client.GetAsync("stubs/Login.aspx?UserName=nurse&OutletCode=OUT1&ReturnUrl=" & Uri.EscapeDataString("/stubs/Login.aspx")).Result.EnsureSuccessStatusCode()
-        Return client
-    End Function
-
     ''' <summary>An incident report row with a location; the employee and HOD columns stay empty.</summary>
     Private Shared Function NewIncident(ByVal ptNo As String, ByVal personName As String) As String
         Dim slno As String = Site.NewKey("IR")
@@ -55,7 +48,7 @@ Public Class IncidentTests
         Site.Sql("INSERT INTO UNUSUAL_INCIDENT (UI_SLNO, UID_DATEOFINCI, UID_DATEOFREPORT, UIC_INCIDESC, UIC_INCIIMMREMACTTAKEN, UIC_HSDOCODE, UIC_PHYDOCODE," &
                  " UIC_SRCAUSEINCI) VALUES (@p0, @p1, @p2, 'Fell <from> bed', 'Lifted back', @p0 || 'H', @p0 || 'P', 'Wet floor')",
                  slno, New Date(2024, 3, 5, 14, 5, 9), New Date(2024, 3, 6, 9, 10, 11))
-        Dim page As String = PrintArea(Site.GetPage(SignedIn(), "Page=INCIDENTREPORT&slno=" & slno))
+        Dim page As String = PrintArea(Site.GetPage(Site.SignedIn(), "Page=INCIDENTREPORT&slno=" & slno))
         For Each text As String In {"UNUSUAL INCIDENT REPORT", "(As Per  Hospital Records)", "<td>05/03/2024</td>", "<td>14:05:09</td>", "<td>06/03/2024</td>",
                                     "<td>09:10:11</td>", "Fell &lt;from&gt; bed", "Lifted back", "Dr. House", "Dr. Phy", "Wet floor", "$('#divsecClose').hide();"}
             Assert.Contains(text, page)
@@ -68,7 +61,7 @@ Public Class IncidentTests
         Dim slno As String = NewIncident("P001", "John Smith")
         Site.Sql("INSERT INTO INCIDENT_MASTER VALUES (@p0 || 'M', 'Medication'), (@p0 || 'F', 'Fall')", slno)
         Site.Sql("INSERT INTO INCIDENT_REPORT_DETAIL (IR_SLNO, IM_CODE, IDC_DESC) VALUES (@p0, @p0 || 'M', 'Wrong dose'), (@p0, @p0 || 'M', 'Wrong time'), (@p0, @p0 || 'F', 'Slip')", slno)
-        Dim page As String = PrintArea(Site.GetPage(SignedIn(), "Page=INCIDENTREPORTPRINT&slno=" & slno))
+        Dim page As String = PrintArea(Site.GetPage(Site.SignedIn(), "Page=INCIDENTREPORTPRINT&slno=" & slno))
         For Each text As String In {"INC/" & slno, "05/03/2024 02:07:09 PM", "Ward A", "Patinet No:</td><td>P001", "Patient Name:</td><td>John Smith",
                                     "Types of incidents", "Patient slipped", "Nurse A", "Staff Nurse", "05/03/2024 03:00:00 PM", "$('#tdCapCoorection').css('display','none');"}
             Assert.Contains(text, page)
@@ -80,7 +73,7 @@ Public Class IncidentTests
     <Fact>
     Public Sub IncidentWithoutPatientOrEmployeeLeavesTheirCaptionsEmpty()
         Dim slno As String = NewIncident(Nothing, Nothing)
-        Dim page As String = PrintArea(Site.GetPage(SignedIn(), "Page=INCIDENTREPORTPRINT&slno=" & slno))
+        Dim page As String = PrintArea(Site.GetPage(Site.SignedIn(), "Page=INCIDENTREPORTPRINT&slno=" & slno))
         Assert.Contains("INC/" & slno, page)
         For Each text As String In {"Patinet No:", "Patient Name:", "Employee Name:"}
             Assert.DoesNotContain(text, page)
@@ -99,7 +92,7 @@ Public Class IncidentTests
         Dim folder As String = Path.Combine(Root, "Documents", "Quality", slno)
         Directory.CreateDirectory(folder)
         File.WriteAllBytes(Path.Combine(folder, "scan1.jpg"), {255, 216, 255, 217})
-        Dim page As String = PrintArea(Site.GetPage(SignedIn(), "Page=ROUTECAUSE&slno=" & slno))
+        Dim page As String = PrintArea(Site.GetPage(Site.SignedIn(), "Page=ROUTECAUSE&slno=" & slno))
         For Each text As String In {"INC/" & slno, "<div>Near Miss</div>", "<td>1</td>", "<td>Retrain</td>", "<td>01/04/2024 12:00:00 AM</td>", "<td>Completed</td>",
                                     "<td>2</td>", "<td>Audit</td>", "<td>Pending</td>", "<td>E10</td>", "<td>Mary</td>", "<td>QA Lead</td>",
                                     "<b>Attachments</b>", "type='image' src='/Documents/Quality/" & slno & "/scan1.jpg'", "$('#divcausehead').css('display','block');",
@@ -114,7 +107,7 @@ Public Class IncidentTests
     Public Sub RootCauseAnalysisWithoutAttachmentFolderHidesTheSection()
         EnsureFtp()
         Dim slno As String = NewIncident("P001", "John Smith")
-        Dim page As String = PrintArea(Site.GetPage(SignedIn(), "Page=ROUTECAUSE&slno=" & slno))
+        Dim page As String = PrintArea(Site.GetPage(Site.SignedIn(), "Page=ROUTECAUSE&slno=" & slno))
         Assert.Contains("INC/" & slno, page)
         For Each id As String In {"tdcapAttachments", "tdcapPreventive", "tdcapRCA", "tdclassification", "tdQAcapRemarks"}
             Assert.Contains("$('#" & id & "').css('display','none');", page)
