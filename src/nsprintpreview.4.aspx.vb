@@ -119,7 +119,7 @@ Partial Public Class NS_NSPrintPreview
                 End If
                 str = str & "<td bgcolor='#F5F5F5'>Admit Date</td>"
                 If Not IsDBNull(IPDS.Rows(0)("AdmitDate")) Then
-                    str = str & "<td><strong>" & gn.GetDateString(CDate(IPDS.Rows(0)("AdmitDate")), "dd/MM/yyyy hh:m:ss tt") & "</strong></td>"
+                    str = str & "<td><strong>" & gn.GetDateString(CDate(IPDS.Rows(0)("AdmitDate")), "dd/MM/yyyy hh:mm:ss tt") & "</strong></td>"
                 Else
                     str = str & "<td><strong></strong></td>"
                 End If
@@ -140,7 +140,6 @@ Partial Public Class NS_NSPrintPreview
                 End If
 
                 str = str & "</tr>"
-                str = str & "</tr> </tbody></table>"
                 str = str & "</tr> </tbody></table>"
             End If
             ' The placeholder is replaced even when no inpatient row was found, so the token never

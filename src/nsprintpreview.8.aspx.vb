@@ -118,7 +118,7 @@ Partial Public Class NS_NSPrintPreview
 
                 StrIPPatientInfo += "<td bgcolor='#F5F5F5'>Admit Date</td>"
                 If Not IsDBNull(DtIPPatientInfo.Rows(0)("AdmitDate")) Then
-                    StrIPPatientInfo += "<td><strong>" + objOB.GetDateString(CDate(DtIPPatientInfo.Rows(0)("AdmitDate")), "dd/MM/yyyy hh:m:ss tt") + "</strong></td>"
+                    StrIPPatientInfo += "<td><strong>" + objOB.GetDateString(CDate(DtIPPatientInfo.Rows(0)("AdmitDate")), "dd/MM/yyyy hh:mm:ss tt") + "</strong></td>"
                 Else
                     StrIPPatientInfo += "<td><strong></strong></td>"
                 End If
@@ -148,7 +148,6 @@ Partial Public Class NS_NSPrintPreview
 
 
                 'end row
-                StrIPPatientInfo += "</tr> </tbody></table>"
                 StrIPPatientInfo += "</tr> </tbody></table>"
             End If
 
