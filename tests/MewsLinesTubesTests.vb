@@ -5,13 +5,6 @@ Public Class MewsLinesTubesTests
     Private Const Dark As String = "#0A76DA"
     Private Const Light As String = "#6cb5f8"
 
-    ''' <summary>A signed-in client; the stand-in is sent back to itself, since the page without a Page value fails.</summary>
-    Private Shared Function Client() As HttpClient
-        Dim c As New HttpClient(New HttpClientHandler With {.UseCookies = True}) With {.BaseAddress = New Uri(Site.Url)}
-        c.GetAsync("stubs/Login.aspx?UserName=nurse&OutletCode=OUT1&ReturnUrl=" & Uri.EscapeDataString("/stubs/Login.aspx")).Result.EnsureSuccessStatusCode()
-        Return c
-    End Function
-
     ''' <summary>A new patient, admission and doctor; returns the keys.</summary>
     Private Shared Function NewAdmission() As (PtNo As String, IpNo As String, DoCode As String)
         Dim keys = (NewKey("P"), NewKey("IP"), NewKey("D"))
@@ -41,7 +34,7 @@ Public Class MewsLinesTubesTests
     End Sub
 
     Private Shared Function MewsPage(ByVal a As (PtNo As String, IpNo As String, DoCode As String), ByVal extra As String) As String
-        Return GetPage(Client(), "Page=MEWSCHART&PT_NO=" & a.PtNo & "&IPNo=" & a.IpNo & "&DoCode=" & a.DoCode &
+        Return GetPage(SignedIn(), "Page=MEWSCHART&PT_NO=" & a.PtNo & "&IPNo=" & a.IpNo & "&DoCode=" & a.DoCode &
                        "&fromstr=14/12/2025 12:00:01 AM&tostr=16/12/2025 11:59:59 PM" & extra)
     End Function
 
@@ -107,7 +100,7 @@ Public Class MewsLinesTubesTests
                 Sql("INSERT INTO LT_HEADLINE VALUES (@p0, @p1, @p2, @p3) ON CONFLICT DO NOTHING", form, act(2), i + 1, headlines(i))
             Next
         Next
-        Return GetPage(Client(), "Page=LINESANDTUBESCARE&PT_NO=" & a.PtNo & "&IPNo=" & a.IpNo & "&DoCode=&Form=" & Uri.EscapeDataString(form))
+        Return GetPage(SignedIn(), "Page=LINESANDTUBESCARE&PT_NO=" & a.PtNo & "&IPNo=" & a.IpNo & "&DoCode=&Form=" & Uri.EscapeDataString(form))
     End Function
 
     ''' <summary>Asserts the activity's bar in its colour, followed by the given field lines in order.</summary>
