@@ -26,16 +26,6 @@ Public Class IntakeOutputTests
         Return keys
     End Function
 
-    ''' <summary>
-    ''' A signed-in client. The sign-in returns to the sign-in form: Site.SignedIn's default return
-    ''' address, the page without a Page value, answers 500.
-    ''' </summary>
-    Private Shared Function SignedIn(Optional ByVal outlet As String = "OUT1") As HttpClient
-        Dim client As New HttpClient(New HttpClientHandler With {.UseCookies = True}) With {.BaseAddress = New Uri(Site.Url)}
-        client.GetAsync("stubs/Login.aspx?UserName=nurse&OutletCode=" & outlet & "&ReturnUrl=" & Uri.EscapeDataString("/stubs/Login.aspx")).Result.EnsureSuccessStatusCode()
-        Return client
-    End Function
-
     ''' <summary>The cells of every table row that has data cells, tags removed.</summary>
     Private Shared Function Rows(ByVal html As String) As List(Of String())
         Return Regex.Matches(html, "<tr[^>]*>((?:(?!<tr).)*?)</tr>", RegexOptions.Singleline).Cast(Of Match)().
@@ -49,7 +39,7 @@ Public Class IntakeOutputTests
     <Fact>
     Public Sub InTakeSlipShowsEachEntryWithTotalsBalanceAndFooter()
         Dim k As String() = TwoEntryDay()
-        Dim html As String = Site.GetPage(SignedIn(Site.NewKey("O")), String.Format(Slip, k(0), k(1), k(2)) & "&CallFrom=InTake&Indate=15/12/2024")
+        Dim html As String = Site.GetPage(Site.SignedIn(outlet:=Site.NewKey("O")), String.Format(Slip, k(0), k(1), k(2)) & "&CallFrom=InTake&Indate=15/12/2024")
         Dim cells As List(Of String()) = Rows(html.Substring(html.IndexOf("thIntakeHead")))
         Assert.Equal(EntryB, cells(0))
         Assert.Equal(EntryA, cells(1))
@@ -68,7 +58,7 @@ Public Class IntakeOutputTests
     <Fact>
     Public Sub SummaryRowLoadsThatDayThroughTheWebMethod()
         Dim k As String() = TwoEntryDay()
-        Dim client As HttpClient = SignedIn(Site.NewKey("O"))
+        Dim client As HttpClient = Site.SignedIn(outlet:=Site.NewKey("O"))
         Dim html As String = Site.GetPage(client, String.Format(Slip, k(0), k(1), k(2)) & "&CallFrom=PNS")
         Dim row As Match = Regex.Match(html, "<tr data-dsslno='(\d+)' data-dsdate='15/12/2024' title='Click the row for viewing details'>")
         Assert.True(row.Success)
@@ -92,7 +82,7 @@ Public Class IntakeOutputTests
                  " (@p0, CURRENT_DATE, 'Before Lunch', '12:30', '180', 'Trace', 'Actrapid', '6 units', 'Nurse A', NULL)," &
                  " (@p0, CURRENT_DATE, 'Before Breakfast', '07:30', '142', 'Negative', 'Actrapid', '4 units', 'Nurse A', 'Nurse B')," &
                  " (@p0, '2024-03-04', 'Bedtime', '21:00', '130', 'Negative', NULL, NULL, 'Nurse C', NULL)", k(0))
-        Dim client As HttpClient = SignedIn()
+        Dim client As HttpClient = Site.SignedIn()
         Dim query As String = "Page=BLOODSUGARCHART&IPNo=" & k(0) & "&PT_NO=" & k(1) & "&DoCode=" & k(2)
         Dim html As String = Site.GetPage(client, query)
         Dim today As String = Date.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
@@ -111,7 +101,7 @@ Public Class IntakeOutputTests
     <Fact>
     Public Sub DayWithoutEntriesSaysNoDetailsFound()
         Dim k As String() = Admission()
-        Dim html As String = Site.GetPage(SignedIn(), String.Format(Slip, k(0), k(1), k(2)) & "&CallFrom=InTake&Indate=15/12/2024")
+        Dim html As String = Site.GetPage(Site.SignedIn(), String.Format(Slip, k(0), k(1), k(2)) & "&CallFrom=InTake&Indate=15/12/2024")
         Assert.Contains("<td>No details found</td>", html)
         Assert.DoesNotContain("thIntakeHead", html)
     End Sub
@@ -124,7 +114,7 @@ Public Class IntakeOutputTests
         Site.Sql("INSERT INTO INOUT_SUMMARY (IPNO, INDATE) VALUES (@p0, '2024-12-15')", k(0))
         Site.Sql("INSERT INTO INOUT_ENTRY (SLNO, INTAKETIME, ITEM_OR, VALUE_ORA, BLADDERINITEM, IN_BLADDERVALUE, OUT_URINE, BLADDEROUTITEM, OUT_BLADDERVALUE)" &
                  " SELECT SLNO, '2024-12-15 09:00', 901, 100, 903, 1000, 200, 904, 1100 FROM INOUT_SUMMARY WHERE IPNO = @p0", k(0))
-        Dim html As String = Site.GetPage(SignedIn(outlet), String.Format(Slip, k(0), k(1), k(2)) & "&CallFrom=InTake&Indate=15/12/2024")
+        Dim html As String = Site.GetPage(Site.SignedIn(outlet:=outlet), String.Format(Slip, k(0), k(1), k(2)) & "&CallFrom=InTake&Indate=15/12/2024")
         Assert.Contains("<th colspan='9' style='text-align: center; width: 25%;' class='thIntakeHead'>INTAKE</th>", html)
         Assert.Contains("<th colspan='11' style='text-align: center; width: 25%;' class='thOuttakeHead'>OUTPUT</th>", html)
         Dim cells As List(Of String()) = Rows(html.Substring(html.IndexOf("thIntakeHead")))
@@ -135,7 +125,7 @@ Public Class IntakeOutputTests
     <Fact>
     Public Sub PnsHidesTheHeaderAndShowsPatientLabelsSummaryAndCharts()
         Dim k As String() = TwoEntryDay()
-        Dim html As String = Site.GetPage(SignedIn(), String.Format(Slip, k(0), k(1), k(2)) & "&CallFrom=PNS")
+        Dim html As String = Site.GetPage(Site.SignedIn(), String.Format(Slip, k(0), k(1), k(2)) & "&CallFrom=PNS")
         Assert.DoesNotContain("Data-pattblStyle", html)
         Assert.DoesNotContain("data-pattblStyle", html)
         Assert.DoesNotContain("*" & k(1) & "*", html)
