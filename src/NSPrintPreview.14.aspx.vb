@@ -110,10 +110,11 @@ Partial Class NS_NSPrintPreview
                                     ' Each item is added with a trailing comma. The last one is
                                     ' trimmed here, and the next line adds a space after each
                                     ' remaining comma. For example, "Sedated,Suction," becomes
-                                    ' "Sedated,Suction" and then "Sedated, Suction". A ", " inside
-                                    ' an item label is made "," first, so it keeps one space.
+                                    ' "Sedated,Suction" and then "Sedated, Suction". Any comma
+                                    ' inside an item label would also gain a space, so labels
+                                    ' added here should not contain commas.
                                     Readiness = Readiness.TrimEnd(",")
-                                    Readiness = Readiness.Replace(", ", ",").Replace(",", ", ")
+                                    Readiness = Readiness.Replace(",", ", ")
                                     ' The row is skipped when no readiness flag is "Y", so empty
                                     ' sections do not print a bare label.
                                     If Readiness <> "" Then

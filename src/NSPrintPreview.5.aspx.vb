@@ -155,7 +155,7 @@ Partial Class NS_NSPrintPreview
                             ' The symptom block opens its own dashboard div pair and table, which
                             ' close at the end of this If. Keep the opens and closes together when
                             ' editing.
-                            strVisit.AppendLine("<tr><td><div class='TSDashBoard SixtyPerW W98'>")
+                            strVisit.AppendLine("<div class='TSDashBoard SixtyPerW W98'>")
                             strVisit.AppendLine("<div class='W40 FLM10'>")
                             strVisit.AppendLine("<table style='width:100%;border:none;' cellspacing='0' cellpadding='0'>")
                             strVisit.AppendLine("<tr><td class='Subtitle'>Specific Criteria Used</td></tr>")
@@ -167,7 +167,7 @@ Partial Class NS_NSPrintPreview
                             strVisit.AppendLine("<tr><td style='white-space: pre;padding-top:5px;color:#000000;' >" & strDynamic.Substring(0, strDynamic.Length - 1) & "</td></tr>")
                             strVisit.AppendLine("</table>")
                             strVisit.AppendLine("</div>")
-                            strVisit.AppendLine("</div></td></tr>")
+                            strVisit.AppendLine("</div>")
                         End If
                         strDynamic = String.Empty
                         ' Laboratory flags follow the same rule as the symptoms: an exact "Y" adds
@@ -180,14 +180,14 @@ Partial Class NS_NSPrintPreview
                         strDynamic = strDynamic & IIf(dtSsiInfo.AsEnumerable().ElementAtOrDefault(i).Item("SIC_BLOODCULTURENOTDONE").ToString() = "Y", "Blood culture not done,", "")
                         strDynamic = strDynamic & IIf(dtSsiInfo.AsEnumerable().ElementAtOrDefault(i).Item("SIC_ORGANISMSNOTDETECT").ToString() = "Y", "No organisms detected in blood,", "")
                         If strDynamic <> String.Empty Then
-                            strVisit.AppendLine("<tr><td><div class='TSDashBoard SixtyPerW W98'>")
+                            strVisit.AppendLine("<div class='TSDashBoard SixtyPerW W98'>")
                             strVisit.AppendLine("<div class='W40 FLM10'>")
                             strVisit.AppendLine("<table style='width:100%;border:none;' cellspacing='0' cellpadding='0'>")
                             strVisit.AppendLine("<tr><td class='Subtitle'>Laboratory</td></tr>")
                             strVisit.AppendLine("<tr><td style='white-space: pre;padding-top:5px;color:#000000;' >" & strDynamic.Substring(0, strDynamic.Length - 1) & "</td></tr>")
                             strVisit.AppendLine("</table>")
                             strVisit.AppendLine("</div>")
-                            strVisit.AppendLine("</div></td></tr>")
+                            strVisit.AppendLine("</div>")
                         End If
                         strDynamic = String.Empty
                         Dim detectdetails As String = String.Empty
@@ -398,7 +398,6 @@ Partial Class NS_NSPrintPreview
                             strVisit.AppendLine("<tr><td  class='Subtitle'>Patient outcome</td></tr>")
                             strVisit.AppendLine(strDynamic)
                         End If
-                        strVisit.AppendLine("</table></div></div>")
                     Next
                 End If
             Else

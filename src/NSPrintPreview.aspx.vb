@@ -128,7 +128,7 @@ Partial Class NS_NSPrintPreview
                                 datestartdt = drInout("INDATE") & " 06:00:00 AM"
                                 Fn.ConvertToDate(drInout("INDATE"), dtTo, "dd/MM/yyyy")
                                 dateToNext = dtTo.AddDays(1)
-                                dateenddtnext = dateToNext.ToString("dd/MM/yyyy") & " 06:00:00 AM"
+                                dateenddtnext = dateToNext.ToString("dd/MM/yyyy") & " 05:59:00 AM"
                                 Fn.ConvertToDate(datestartdt, dtFrom, "dd/MM/yyyy hh:mm:ss tt")
                                 Fn.ConvertToDate(dateenddtnext, dateenddt, "dd/MM/yyyy hh:mm:ss tt")
 
@@ -528,7 +528,7 @@ Partial Class NS_NSPrintPreview
                                 strXML += "<category Label='" + FN1.GetDateString(dr("IntakeTime"), "dd/MM/yy hh:mm tt") + "'/>"
 
                                 itotal = dr("VALUE_ORA") + dr("VALUE_PAR") + dr("VALUE_OTH")
-                                ototal = dr("OUT_URINE") + dr("OUT_DRAIN1") + dr("OUT_DRAIN2") + dr("OUT_DRAIN3") + dr("OUT_DRAIN4") + dr("NGTOUT") + dr("OUT_NGT") + dr("OUT_OTHVALUE")
+                                ototal = dr("OUT_URINE") + dr("OUT_DRAIN1") + dr("OUT_DRAIN2") + dr("OUT_DRAIN3") + dr("OUT_DRAIN4") + dr("OUT_NGT") + dr("OUT_OTHVALUE")
 
 
                                 IntakeChart += "<set value='" & itotal & "' /> "
@@ -583,7 +583,7 @@ Partial Class NS_NSPrintPreview
                             Dim ototalall As Integer = 0
 
                             itotalall = dr("VALUE_ORA") + dr("VALUE_PAR") + dr("VALUE_OTH")
-                            ototalall = dr("OUT_URINE") + dr("OUT_DRAIN1") + dr("OUT_DRAIN2") + dr("OUT_DRAIN3") + dr("OUT_DRAIN4") + dr("NGTOUT") + dr("OUT_NGT") + dr("OUT_OTHVALUE")
+                            ototalall = dr("OUT_URINE") + dr("OUT_DRAIN1") + dr("OUT_DRAIN2") + dr("OUT_DRAIN3") + dr("OUT_DRAIN4") + dr("OUT_NGT") + dr("OUT_OTHVALUE")
 
 
                             IntakeChart += "<set value='" & itotalall & "' /> "
@@ -639,7 +639,7 @@ Partial Class NS_NSPrintPreview
                                     strXML += "<category Label='" + FN1.GetDateString(drChart("IntakeTime"), "dd/MM/yy hh:mm tt") + "'/>"
 
                                     itotal = drChart("VALUE_ORA") + drChart("VALUE_PAR") + drChart("VALUE_OTH")
-                                    ototal = drChart("OUT_URINE") + drChart("OUT_DRAIN1") + drChart("OUT_DRAIN2") + drChart("OUT_DRAIN3") + drChart("OUT_DRAIN4") + drChart("NGTOUT") + drChart("OUT_NGT") + drChart("OUT_OTHVALUE")
+                                    ototal = drChart("OUT_URINE") + drChart("OUT_DRAIN1") + drChart("OUT_DRAIN2") + drChart("OUT_DRAIN3") + drChart("OUT_DRAIN4") + drChart("OUT_NGT") + drChart("OUT_OTHVALUE")
 
 
                                     IntakeChart += "<set value='" & itotal & "' /> "

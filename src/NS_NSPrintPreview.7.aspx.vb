@@ -228,7 +228,7 @@ Partial Public Class NS_NSPrintPreview
                                     ' If the score label is the last item, TrimEnd also removes
                                     ' its trailing comma.
                                     phlcnt = phlcnt.TrimEnd(",")
-                                    phlcnt = phlcnt.Replace(", ", ",").Replace(",", ", ")
+                                    phlcnt = phlcnt.Replace(",", ", ")
                                     If phlcnt <> "" Then
                                         strbuild.AppendLine("<tr style='page-break-inside: avoid;' ><td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; ")
                                         strbuild.AppendLine("padding-left:10px; width:20%;' >" + rcvdDr1("LTC_SUBDESC").ToString + "</td>")

@@ -292,7 +292,7 @@ Partial Class NS_NSPrintPreview
                                         strSiteAssessment = strSiteAssessment & "Accidental Removal"
                                     End If
                                     strSiteAssessment = strSiteAssessment.TrimEnd(",")
-                                    strSiteAssessment = strSiteAssessment.Replace(", ", ",").Replace(",", ", ")
+                                    strSiteAssessment = strSiteAssessment.Replace(",", ", ")
                                     If strSiteAssessment <> "" Then
                                         strBuilder.AppendLine("<tr style='page-break-inside: avoid;' ><td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; ")
                                         strBuilder.AppendLine("padding-left:10px; width:20%;' >" + dr2("LTC_SUBDESC").ToString + "</td>")

@@ -199,10 +199,11 @@ Partial Class NS_NSPrintPreview
                                         strSiteass = strSiteass & "Accidental Removal"
                                     End If
 
-                                    ' The first literal already contains ", ", so that is made ","
-                                    ' before one space is put after every comma.
+                                    ' The first literal already contains ", ". The Replace below
+                                    ' therefore adds a space after every comma inside it as well
+                                    ' as between items.
                                     strSiteass = strSiteass.TrimEnd(",")
-                                    strSiteass = strSiteass.Replace(", ", ",").Replace(",", ", ")
+                                    strSiteass = strSiteass.Replace(",", ", ")
                                     If strSiteass <> "" Then
                                         sbPrint.AppendLine("<tr style='page-break-inside: avoid;' ><td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; ")
                                         sbPrint.AppendLine("padding-left:10px; width:20%;'>" & Inserdr("LTC_SUBDESC").ToString() & "</td>")

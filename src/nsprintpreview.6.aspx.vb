@@ -303,7 +303,7 @@ Partial Class NS_NSPrintPreview
                                             strCurrentRequest.AppendLine(CDate(oLab.Rows(j)("TSD_ENTDATE")).ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture))
                                         ElseIf j = 8 Then
                                             strCurrentRequest.AppendLine(CDate(oLab.Rows(j)("TSD_ENTDATE")).ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture))
-                                        ElseIf j >= 9 Then
+                                        ElseIf j = 9 Then
                                             strCurrentRequest.AppendLine(CDate(oLab.Rows(j)("TSD_ENTDATE")).ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture))
                                         End If
                                     End If
@@ -367,7 +367,7 @@ Partial Class NS_NSPrintPreview
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
-                                            ElseIf j >= 9 Then
+                                            ElseIf j = 9 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
                                                 Else
@@ -437,7 +437,7 @@ Partial Class NS_NSPrintPreview
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
-                                            ElseIf j >= 9 Then
+                                            ElseIf j = 9 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
                                                 Else
@@ -507,7 +507,7 @@ Partial Class NS_NSPrintPreview
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
-                                            ElseIf j >= 9 Then
+                                            ElseIf j = 9 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
                                                 Else
@@ -577,7 +577,7 @@ Partial Class NS_NSPrintPreview
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
-                                            ElseIf j >= 9 Then
+                                            ElseIf j = 9 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
                                                 Else

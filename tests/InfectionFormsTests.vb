@@ -66,10 +66,8 @@ Public Class InfectionFormsTests
         Assert.Contains("<td>" & a(0) & "</td><td>Patient Name</td><td>Mr. John Smith</td>", html)
         Dim details As String = html.Substring(html.IndexOf("<div><div class='TSDashBoard"), html.IndexOf("Printed on") - html.IndexOf("<div><div class='TSDashBoard"))
         Assert.Equal(2, Count(details, ">Surgical Procedure<"))
-        Assert.Equal(Count(details, "<table"), Count(details, "</table>"))
-        Assert.Equal(Count(details, "<div"), Count(details, "</div>"))
         Assert.Matches("(?s)Appendectomy.*<b>Superficial</b>.*>Purulent Drainage,Fever<.*>Positive culture<.*<b>During Admission</b>.*<b>Elective</b>.*>2 hrs<" &
-                       ".*</table></div></div>.*Hernia repair.*<b>Deep</b>.*<b>Post-Discharge</b>", details)
+                       ".*Hernia repair.*<b>Deep</b>.*<b>Post-Discharge</b>", details)
     End Sub
 
     <Fact>

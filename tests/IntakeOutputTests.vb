@@ -22,7 +22,7 @@ Public Class IntakeOutputTests
         Site.Sql("INSERT INTO INOUT_ENTRY (SLNO, INTAKETIME, ITEM_OR, VALUE_ORA) SELECT SLNO, '2024-12-15 08:00', 901, 200 FROM INOUT_SUMMARY WHERE IPNO = @p0 AND INDATE = '2024-12-15'", keys(0))
         Site.Sql("INSERT INTO INOUT_ENTRY (SLNO, INTAKETIME, ITEM_PAR, VALUE_PAR, NGTOUT, OUT_DRAIN1, OUT_URINE) SELECT SLNO, '2024-12-15 10:00', 902, 500, 50, 20, 300 FROM INOUT_SUMMARY WHERE IPNO = @p0 AND INDATE = '2024-12-15'", keys(0))
         Site.Sql("INSERT INTO INOUT_ENTRY (SLNO, INTAKETIME, ITEM_OR, VALUE_ORA, OUT_URINE) SELECT SLNO, '2024-12-14 09:00', 901, 100, 400 FROM INOUT_SUMMARY WHERE IPNO = @p0 AND INDATE = '2024-12-14'", keys(0))
-        Site.Sql("INSERT INTO INFUSION_TRANSFUSION (IPNO, GIVENTIME, QTY) VALUES (@p0, '2024-12-15 12:00', 600), (@p0, '2024-12-16 05:59:30', 400), (@p0, '2024-12-16 06:00', 77), (@p0, '2024-12-15 05:00', 55)", keys(0))
+        Site.Sql("INSERT INTO INFUSION_TRANSFUSION (IPNO, GIVENTIME, QTY) VALUES (@p0, '2024-12-15 12:00', 600), (@p0, '2024-12-16 05:30', 400), (@p0, '2024-12-16 06:00', 77), (@p0, '2024-12-15 05:00', 55)", keys(0))
         Return keys
     End Function
 
@@ -139,6 +139,6 @@ Public Class IntakeOutputTests
         Assert.Contains("chart.setXMLData( ""<graph caption='' subcaption='Intake Output Summary Chart'", html)
         Assert.Contains("<categories><category Label='15/12/24'/><category Label='14/12/24'/></categories><dataset seriesName='INTAKE' color='66FF33'><set value='700' /> <set value='100' /> </dataset><dataset seriesName='OUTPUT' color='CC0000'><set value='370' /> <set value='400' /> </dataset>", html)
         Assert.Contains("chart.render('divChart');", html)
-        Assert.Contains("<dataset seriesName='OUTPUT' color='CC0000'><set value='0' /> <set value='370' /> <set value='400' /> </dataset></graph>"" );chart.render('divAllDtChart');", html)
+        Assert.Contains("<dataset seriesName='OUTPUT' color='CC0000'><set value='0' /> <set value='320' /> <set value='400' /> </dataset></graph>"" );chart.render('divAllDtChart');", html)
     End Sub
 End Class

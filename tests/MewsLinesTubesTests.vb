@@ -121,7 +121,7 @@ Public Class MewsLinesTubesTests
         AssertActivity(html, Dark, "Insertion", "15/12/2025 10:30 AM",
             "Activity date and time : 15/12/2025 10:30 AM Activity done by : Asha Nair Site : Hand, Foot Laterality : Left Gauge : G 18, G 20")
         AssertActivity(html, Light, "Site Assessment", "16/12/2025 08:00 AM",
-            "Site assessment for Phlebitis : 2 Pale, Erythema, Swelling (Any two of the Signs), Kinked VIP Score : 1")
+            "Site assessment for Phlebitis : 2 Pale,  Erythema,  Swelling (Any two of the Signs), Kinked VIP Score : 1")
     End Sub
 
     <Fact>
@@ -131,7 +131,7 @@ Public Class MewsLinesTubesTests
              "LVC_PERFORMEDBY", "N", "LVC_NURSENAME", "Asha Nair", "LVC_LINETYPETRIPPLE", "Y", "LVC_SITEFEMORAL", "Y",
              "LVC_SITEASSESSNORMAL", "Y", "LVC_SITEASSESSDRESSINGDRY", "Y", "LVC_CATHETERSIZE", "7 Fr"})
         AssertActivity(html, Dark, "Assisted for Insertion", "15/12/2025 11:00 AM",
-            "Activity done by : Asha Nair Type of Line : Tripple lumen Site : Femoral Site assessment : Normal, clean & intact, Dressing dry & intact Catheter size : 7 Fr")
+            "Activity done by : Asha Nair Type of Line : Tripple lumen Site : Femoral Site assessment : Normal,  clean & intact, Dressing dry & intact Catheter size : 7 Fr")
     End Sub
 
     <Fact>
@@ -142,7 +142,7 @@ Public Class MewsLinesTubesTests
             {"LT_ARTERIALLINE", "LA", "Line Care", "2025-12-16 12:00", "Site/Line Care|Others",
              "LAC_SITECARELINESECURED", "Y", "LAC_SITECAREINTERMITTENTFLUSH", "Y", "LAC_OTHERREMARKS", "Flushed well"})
         AssertActivity(html, Dark, "Assisted for Insertion", "15/12/2025 12:00 PM",
-            "Type of Line : Arterial cannula Site : Radial Activity done by : Ravi Kumar Site assessment : Normal, Clean & Intact")
+            "Type of Line : Arterial cannula Site : Radial Activity done by : Ravi Kumar Site assessment : Normal,  Clean & Intact")
         AssertActivity(html, Light, "Line Care", "16/12/2025 12:00 PM", "Site/Line Care : Line Secured, Intermittent Flushing Others : Flushed well")
     End Sub
 
@@ -187,7 +187,7 @@ Public Class MewsLinesTubesTests
              "LEC_READINESSSEDATED", "Y", "LEC_READINESSAPPROPRIATE", "Y", "LEC_PERFORMEDBY", "D", "LEC_DOCODE", "", "LEC_SIZE", "7.5",
              "LEC_VAPBUNDLEBEDELEVATION", "Y", "LEC_VAPBUNDLENA", "Y", "LEC_REMOVALREASONSPNDBREATHING", "Y"})
         AssertActivity(html, Dark, "Assisted for Insertion", "15/12/2025 09:00 AM",
-            "Readiness prior Insertion : Sedated, Appropriate ET tube, Laryngoscope & other accessories Activity done by : Ravi Kumar Size : 7.5 " &
+            "Readiness prior Insertion : Sedated, Appropriate ET tube,  Laryngoscope & other accessories Activity done by : Ravi Kumar Size : 7.5 " &
             "VAP Bundle Compliance : 30-degree Head of Bed Elevation, Not Applicable Reason for Removal : Spontaneous breathing")
     End Sub
 

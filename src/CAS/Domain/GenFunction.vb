@@ -9,6 +9,7 @@ Namespace Cylaza.Mediware.CAS.Domain
     ''' scripts, dates and the error log.
     ''' </summary>
     Public Class GenFunction
+        Private Shared ReadOnly LogLock As New Object
         ''' <summary>
         ''' Sends a request with no signed-in user to the sign-in page (the LoginPage setting) with
         ''' the address to come back to, and ends the request there.
@@ -55,7 +56,9 @@ Namespace Cylaza.Mediware.CAS.Domain
         Public Sub AddToLogFile(ByVal message As String, ByVal ex As Exception, Optional ByVal source As String = "", Optional ByVal extra As String = "")
             Dim folder As String = HttpContext.Current.Server.MapPath(ConfigurationManager.AppSettings("LogFolder"))
             Directory.CreateDirectory(folder)
-            File.AppendAllText(Path.Combine(folder, "Log" & Now.ToString("yyyyMMdd") & ".txt"), Now.ToString("s") & " " & message & " " & source & " " & extra & Environment.NewLine & Convert.ToString(ex) & Environment.NewLine)
+            SyncLock LogLock
+                File.AppendAllText(Path.Combine(folder, "Log" & Now.ToString("yyyyMMdd") & ".txt"), Now.ToString("s") & " " & message & " " & source & " " & extra & Environment.NewLine & Convert.ToString(ex) & Environment.NewLine)
+            End SyncLock
         End Sub
     End Class
 End Namespace
