@@ -54,7 +54,7 @@ Partial Public Class NS_NSPrintPreview
             End If
             _FileData = _FileData.Replace("[DOB]", strDate)
             _FileData = _FileData.Replace("[Home]", HttpUtility.HtmlEncode(ds.Rows(0).Item("PTC_LOPHONE").ToString))
-            _FileData = _FileData.Replace("[Work]", HtmlText(ds.Rows(0).Item("PT_NO")))
+            _FileData = _FileData.Replace("[Work]", HtmlText(ds.Rows(0).Item("PTC_WORKPHONE")))
             _FileData = _FileData.Replace("[Email]", HttpUtility.HtmlEncode(ds.Rows(0).Item("PTC_EMAIL").ToString))
             _FileData = _FileData.Replace("[Mobile]", HttpUtility.HtmlEncode(ds.Rows(0).Item("PTC_MOBILE").ToString))
             _FileData = _FileData.Replace("[Occupation]", HttpUtility.HtmlEncode(ds.Rows(0).Item("Occupation").ToString))

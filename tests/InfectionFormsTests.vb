@@ -59,13 +59,14 @@ Public Class InfectionFormsTests
         Dim a As String() = NewAdmission()
         Dim req As String = Site.NewKey("R"), surgery1 As String = Site.NewKey("S"), surgery2 As String = Site.NewKey("S")
         Site.Sql("INSERT INTO NS_SSI_SURGERY VALUES (@p0, 'Appendectomy'), (@p1, 'Hernia repair')", surgery1, surgery2)
-        Site.Sql("INSERT INTO NS_SURGICALSITEINFECTION (SIN_REQNO, SIN_SLNO, PT_NO, IP_NO, SRC_CODE, SIC_EVENT, SIC_DRAINAGE, SIC_FEVER, SIC_POSITIVECULTURE, SIC_DETECT, SIC_SURGERYTYPE, SIC_SURGERYDURATION)" &
-                 " VALUES (@p0, 1, @p1, @p2, @p3, 'S', 'Y', 'Y', 'Y', 'A', 'E', '2 hrs')", req, a(0), a(1), surgery1)
+        Site.Sql("INSERT INTO NS_SURGICALSITEINFECTION (SIN_REQNO, SIN_SLNO, PT_NO, IP_NO, SRC_CODE, SIC_EVENT, SIC_DRAINAGE, SIC_FEVER, SIC_POSITIVECULTURE, SIC_DETECT, SIC_SURGERYTYPE, SIC_SURGERYDURATION, SID_PDDATE)" &
+                 " VALUES (@p0, 1, @p1, @p2, @p3, 'S', 'Y', 'Y', 'Y', 'A', 'E', '2 hrs', @p4)", req, a(0), a(1), surgery1, New Date(2026, 11, 14, 9, 30, 0))
         Site.Sql("INSERT INTO NS_SURGICALSITEINFECTION (SIN_REQNO, SIN_SLNO, PT_NO, IP_NO, SRC_CODE, SIC_EVENT, SIC_DETECT) VALUES (@p0, 2, @p1, @p2, @p3, 'D', 'P')", req, a(0), a(1), surgery2)
         Dim html As String = Site.GetPage(Site.SignedIn(), "Page=SURGICALSITEINFECTION&PT_NO=" & a(0) & "&IP_NO=" & a(1) & "&DoCode=" & a(2) & "&ReqNo=" & req)
         Assert.Contains("<td>" & a(0) & "</td><td>Patient Name</td><td>Mr. John Smith</td>", html)
         Dim details As String = html.Substring(html.IndexOf("<div><div class='TSDashBoard"), html.IndexOf("Printed on") - html.IndexOf("<div><div class='TSDashBoard"))
         Assert.Equal(2, Count(details, ">Surgical Procedure<"))
+        Assert.Matches("Date of Procedure</td></tr>\s*<tr><td [^>]*>14/11/2026 09:30:00</td>", details)
         Assert.Matches("(?s)Appendectomy.*<b>Superficial</b>.*>Purulent Drainage,Fever<.*>Positive culture<.*<b>During Admission</b>.*<b>Elective</b>.*>2 hrs<" &
                        ".*Hernia repair.*<b>Deep</b>.*<b>Post-Discharge</b>", details)
     End Sub

@@ -50,7 +50,7 @@ Public Class IntakeOutputTests
         Assert.Contains("*" & k(1) & "*", html)
         Assert.Contains("Name: Mr. John Smith", html)
         Assert.Contains("Doctor: Asha Rao", html)
-        Assert.Contains("Admitted: 10/12/2024 02:05:09 PM", html)
+        Assert.Contains("Admitted: 10/12/2024 02:05:09 pm", html)
         Assert.Contains("$('#divsecClose').hide();", html)
         Assert.DoesNotContain("[Details]", html)
     End Sub

@@ -9,7 +9,8 @@ Public Class MewsLinesTubesTests
     Private Shared Function NewAdmission() As (PtNo As String, IpNo As String, DoCode As String)
         Dim keys = (NewKey("P"), NewKey("IP"), NewKey("D"))
         Sql("INSERT INTO DOCTOR (DO_CODE, DOCNAME) VALUES (@p0, 'Ravi Kumar')", keys.Item3)
-        Sql("INSERT INTO PATIENT (PT_NO, PTC_PTNAME, PTC_SEX, PTD_DOB) VALUES (@p0, 'John Smith', 'M', '1980-05-01')", keys.Item1)
+        Sql("INSERT INTO PATIENT (PT_NO, PTC_PTNAME, PTC_SEX, PTD_DOB, PTC_LOPHONE, PTC_WORKPHONE, NEXTOFKIN, KINRELATION)" &
+            " VALUES (@p0, 'John Smith', 'M', '1980-05-01', '044-2211', '044-9000', 'Mary Smith', 'Wife')", keys.Item1)
         Sql("INSERT INTO IP_ADMISSION (IP_NO, PT_NO, DO_CODE, IPD_DATE) VALUES (@p0, @p1, @p2, '2025-12-10 09:15')", keys.Item2, keys.Item1, keys.Item3)
         Return keys
     End Function
@@ -48,7 +49,7 @@ Public Class MewsLinesTubesTests
         Dim html As String = MewsPage(a, "")
         Assert.Contains("Modified Early Warning Score (MEWS) Chart", html)
         Assert.Contains(" John Smith DOB 01/05/1980 ", Text(html))
-        Assert.Contains(" Admitted Date 10/12/2025 09:15:00 AM Doctor Name Ravi Kumar ", Text(html))
+        Assert.Contains(" Admitted Date 10/12/2025 09:15:00 am Doctor Name Ravi Kumar ", Text(html))
         Assert.Contains("<tr><th>Date</th><th>14/12/2025</th><th>15/12/2025</th></tr>", html)
         Assert.Contains("<tr><th>Time</th><th>08:00 AM</th><th>09:30 PM</th></tr>", html)
         Assert.Contains("<tr><td>Respiratory Rate</td><td class='mewsscore1'>16</td><td class='mewsscore0'>12</td></tr>", html)
@@ -118,6 +119,8 @@ Public Class MewsLinesTubesTests
              "LPN_SITEASSESSSCORE", 2, "LPC_SITEASSESSKINKED", "Y", "LPN_VIPSCORE", 1})
         Assert.Contains("Lines and Tubes Care", html)
         Assert.Contains(" Peripheral Line ", Text(html))
+        Assert.Contains(" Phone 044-2211 044-9000 Email ", Text(html))
+        Assert.Contains(" Next of Kin Mary Smith, Wife Source of Information ", Text(html))
         AssertActivity(html, Dark, "Insertion", "15/12/2025 10:30 AM",
             "Activity date and time : 15/12/2025 10:30 AM Activity done by : Asha Nair Site : Hand, Foot Laterality : Left Gauge : G 18, G 20")
         AssertActivity(html, Light, "Site Assessment", "16/12/2025 08:00 AM",
