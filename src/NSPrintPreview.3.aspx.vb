@@ -346,6 +346,8 @@ Partial Public Class NS_NSPrintPreview
                 sHtml = sHtml.Replace("[ConsentForTransfusion]", "")
                 sHtml = sHtml.Replace("[TypeOfBloodComppnent]", "")
                 sHtml = sHtml.Replace("[BloodGroup]", "")
+                sHtml = sHtml.Replace("[SpecialInstrn]", "")
+                sHtml = sHtml.Replace("[Chkdetails]", "")
                 sHtml = sHtml.Replace("[Pulse1]", "")
                 sHtml = sHtml.Replace("[Time1]", "")
                 sHtml = sHtml.Replace("[BP1]", "")

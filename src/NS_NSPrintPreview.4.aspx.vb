@@ -172,6 +172,7 @@ Partial Class NS_NSPrintPreview
 
                 Body = Body & "</table>"
             End If
+            strGetPage = strGetPage.Replace("[Clinical]", "")
 
             strGetPage = strGetPage.Replace("[DETAILS]", Body)
 

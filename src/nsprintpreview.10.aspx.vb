@@ -187,7 +187,7 @@ Partial Public Class NS_NSPrintPreview
                                         sbTypeIncidentDtls.AppendLine("<tr>")
                                         SubClass = "*"
                                         For Each drstr As DataRow In arrCheck1
-                                            SubClass = SubClass & Server.HtmlEncode(drstr("IDC_DESC")) & ","
+                                            SubClass = SubClass & Server.HtmlEncode(Convert.ToString(drstr("IDC_DESC"))) & ","
                                         Next
                                         sbTypeIncidentDtls.AppendLine("<td class='tdcontent'>" & SubClass & "</td>")
                                         sbTypeIncidentDtls.AppendLine("</tr>")

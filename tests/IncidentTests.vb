@@ -89,13 +89,15 @@ Public Class IncidentTests
         Dim slno As String = NewIncident("P001", "John Smith")
         Site.Sql("INSERT INTO INCIDENT_PREV_ACTION VALUES (@p0, 1, 'Retrain', 'Nurse head', @p1, NULL, 'Y'), (@p0, 2, 'Audit', 'QA', NULL, NULL, 'N')", slno, New Date(2024, 4, 1))
         Site.Sql("INSERT INTO INCIDENT_RCA_TEAM VALUES (@p0, 1, 'E10', 'Mary', 'QA Lead')", slno)
+        Site.Sql("INSERT INTO INCIDENT_MASTER VALUES (@p0 || 'M', 'Medication')", slno)
+        Site.Sql("INSERT INTO INCIDENT_REPORT_DETAIL (IR_SLNO, IM_CODE, IDC_DESC) VALUES (@p0, @p0 || 'M', 'Wrong dose'), (@p0, @p0 || 'M', NULL), (@p0, @p0 || 'M', 'Wrong time')", slno)
         Dim folder As String = Path.Combine(Root, "Documents", "Quality", slno)
         Directory.CreateDirectory(folder)
         File.WriteAllBytes(Path.Combine(folder, "scan1.jpg"), {255, 216, 255, 217})
         Dim page As String = PrintArea(Site.GetPage(Site.SignedIn(), "Page=ROUTECAUSE&slno=" & slno))
         For Each text As String In {"INC/" & slno, "<div>Near Miss</div>", "<td>1</td>", "<td>Retrain</td>", "<td>01/04/2024 12:00:00 AM</td>", "<td>Completed</td>",
                                     "<td>2</td>", "<td>Audit</td>", "<td>Pending</td>", "<td>E10</td>", "<td>Mary</td>", "<td>QA Lead</td>",
-                                    "<b>Attachments</b>", "type='image' src='/Documents/Quality/" & slno & "/scan1.jpg'", "$('#divcausehead').css('display','block');",
+                                    "<b>Attachments</b>", "<td class='tdcontent'>*Wrong dose,,Wrong time,</td>", "type='image' src='/Documents/Quality/" & slno & "/scan1.jpg'", "$('#divcausehead').css('display','block');",
                                     "$('#tdRCADATE').css('display','none');", "hidediv();"}
             Assert.Contains(text, page)
         Next

@@ -59,6 +59,12 @@ Public Class LabTransfusionRefundTests
         AssertPatientTable(html)
     End Sub
 
+    <Fact>
+    Public Sub HistopathologyWithoutRequestBlanksClinicalDiagnosis()
+        Dim html As String = Site.GetPage(Client, "Page=HISTOPATHOLOGY&ptno=" & PtNo & "&Pt_No=" & PtNo & "&ipno=" & IpNo & "&pdcode=HIS&Prslno=" & Site.NewKey("PR") & "&NpdCode=N1&docode=" & DoCode)
+        Assert.Contains("<p>Clinical Diagnosis: </p>", html)
+    End Sub
+
     Private Function IvReport(ByVal status As String) As String
         Dim slno As String = Site.NewKey("IV")
         Site.Sql("INSERT INTO IV_PARTICULATE (IPN_SLNO, PT_NO, IP_NO, IPC_SOLUTION, IPC_BATCHNO, IPC_MEDICINEADDED, IPC_MEDICINE, IPD_STARTTIME, IPC_ACTIONDISCONTINUE, IPC_ACTIONSEAL," &
@@ -133,6 +139,24 @@ Public Class LabTransfusionRefundTests
         Assert.Contains("<tr><td>1</td><td></td><td></td><td></td><td></td><td></td></tr>", html)
         Assert.DoesNotContain("[Time", html)
         Assert.DoesNotContain("[Respiration", html)
+    End Sub
+
+    <Fact>
+    Public Sub BloodTransfusionWithoutBagNumberShowsTheNewestBagAlone()
+        Transfusion(True)
+        Dim bag As String = Site.NewKey("B")
+        Site.Sql("INSERT INTO BLOOD_TRANSFUSION (BMN_SLNO, PT_NO, IP_NO, BMC_BAGNO, BMD_DATE) VALUES (@p0, @p1, @p2, @p3, now() + interval '1 hour')", Site.NewKey("T"), PtNo, IpNo, bag)
+        Dim query As String = "Page=BLOODTRANSFUSMONPREVIEW&PT_NO=" & PtNo & "&IP_NO=" & IpNo & "&ipno=" & IpNo & "&DoCode=" & DoCode
+        Dim response As HttpResponseMessage = Client.GetAsync("src/NSPrintPreview.aspx?" & query).Result
+        Assert.Equal("utf-8", response.Content.Headers.ContentType.CharSet)
+        Dim html As String = response.Content.ReadAsStringAsync().Result
+        Assert.Contains("<td>Bag no</td><td>" & bag & "</td>", html)
+        Assert.Contains("<tr><td>1</td><td></td><td></td><td></td><td></td><td></td></tr>", html)
+        Assert.DoesNotContain("In Case of any reaction,", html)
+        html = Site.GetPage(Client, query & "&BAGNO=" & Site.NewKey("B"))
+        Assert.Contains("<td>Bag no</td><td></td>", html)
+        Assert.DoesNotContain("[SpecialInstrn]", html)
+        Assert.DoesNotContain("[Chkdetails]", html)
     End Sub
 
     Private Function Refund(ByVal withItems As Boolean) As String
