@@ -17,3 +17,13 @@ $(document).off('click.intakeOutput').on('click.intakeOutput', '#tbl_InOuthistor
         success: function (response) { $('#divdetail').html(response.d); }
     });
 });
+
+// Intake/output charts: each button of the chart panel shows its chart and hides the others.
+$(document).off('click.intakeCharts');
+$.each({ '#days': '#divDtChartContainer', '#Summarydays': '#divChartContainer', '#Detailsdays': '#divAllDtChartContainer',
+    '.divDtExtChart': '#divDtExtndChartContainer', '.divExtChart': '#divExtndChartContainer' }, function (button, chart) {
+    $(document).on('click.intakeCharts', button, function () {
+        $('#divDtChartContainer, #divDtExtndChartContainer, #divAllDtChartContainer, #divChartContainer, #divExtndChartContainer').hide();
+        $(chart).show();
+    });
+});
