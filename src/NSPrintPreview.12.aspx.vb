@@ -299,16 +299,18 @@ Partial Class NS_NSPrintPreview
                                 ElseIf drHeadlines.Item("LTC_SUBDESC").ToString = "Activity done by" Then
                                     ' The row appears when either name is present. LUC_PERFORMEDBY
                                     ' then picks the doctor name for "D" or the nurse name for
-                                    ' "N".
+                                    ' "N". Any other code leaves the cell empty.
                                     If (Not IsDBNull(drUrinary.Item("doc_name")) Or Not IsDBNull(drUrinary.Item("NR_NAME"))) Then
                                         strContent.AppendLine("<tr style='page-break-inside: avoid;' ><td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; ")
                                         strContent.AppendLine("padding-left:10px; width:20%;'>" + drHeadlines.Item("LTC_SUBDESC").ToString + "</td>")
                                         strContent.AppendLine("<td>:</td>")
                                         strContent.AppendLine("<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; padding-left:10px;' ")
-                                        If drUrinary.Item("LUC_PERFORMEDBY") = "D" Then
+                                        If drUrinary.Item("LUC_PERFORMEDBY").ToString = "D" Then
                                             strContent.AppendLine(">" + HttpUtility.HtmlEncode(drUrinary.Item("doc_name").ToString) + "</td>")
                                         ElseIf drUrinary.Item("LUC_PERFORMEDBY").ToString = "N" Then
                                             strContent.AppendLine(">" + HttpUtility.HtmlEncode(drUrinary.Item("NR_name").ToString) + "</td>")
+                                        Else
+                                            strContent.AppendLine("></td>")
                                         End If
                                     End If
                                 End If
@@ -324,8 +326,9 @@ Partial Class NS_NSPrintPreview
                     ' renders from it.
                     strContent.AppendLine("")
                 Next
-                ' The table is closed only in the branch that opened it.
+                ' The table and its two divs are closed only in the branch that opened them.
                 strContent.AppendLine("</table>")
+                strContent.AppendLine("</div></div>")
             End If
             Return strContent.ToString
 

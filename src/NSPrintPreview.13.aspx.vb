@@ -74,17 +74,19 @@ Partial Public Class NS_NSPrintPreview
                                 ElseIf subrow("LTC_SUBDESC").ToString = "Activity done by" Then
                                     ' The row shows when either name is present. LDC_PERFORMEDBY
                                     ' then chooses which name to print: "D" prints doc_name and
-                                    ' "N" prints NR_NAME.
+                                    ' "N" prints NR_NAME. Any other code leaves the cell empty.
                                     If IsDBNull(rowActivity("doc_name")) = False Or IsDBNull(rowActivity("NR_NAME")) = False Then
                                         strLines.AppendLine("<tr style='page-break-inside: avoid;'><td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; ")
                                         strLines.AppendLine("padding-left:10px; width:20%;' >" & subrow("LTC_SUBDESC").ToString & "</td>")
                                         strLines.AppendLine("<td>:</td>")
                                         strLines.AppendLine("<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; padding-left:10px;' ")
-                                        If (rowActivity("LDC_PERFORMEDBY") = "D") Then
+                                        If (rowActivity("LDC_PERFORMEDBY").ToString = "D") Then
                                             ' Encoded for the same reason as the tube type.
                                             strLines.AppendLine(">" & Server.HtmlEncode(rowActivity("doc_name").ToString) & "</td>")
-                                        ElseIf (rowActivity("LDC_PERFORMEDBY") = "N") Then
+                                        ElseIf (rowActivity("LDC_PERFORMEDBY").ToString = "N") Then
                                             strLines.AppendLine(">" & Server.HtmlEncode(rowActivity("NR_NAME").ToString) & "</td>")
+                                        Else
+                                            strLines.AppendLine("></td>")
                                         End If
                                     End If
 
@@ -267,6 +269,7 @@ Partial Public Class NS_NSPrintPreview
                     strLines.AppendLine()
                 Next
                 strLines.AppendLine("</table>")
+                strLines.AppendLine("</div></div>")
             End If
             Return strLines.ToString()
         Catch ex As Exception

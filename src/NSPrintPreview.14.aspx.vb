@@ -132,16 +132,18 @@ Partial Class NS_NSPrintPreview
                                 ElseIf DataRowItem1("LTC_SUBDESC").ToString() = "Activity done by" Then
                                     ' The row is written when either name is present. The name
                                     ' shown depends on LEC_PERFORMEDBY: "D" prints InsertBy and
-                                    ' "N" prints NR_NAME.
+                                    ' "N" prints NR_NAME. Any other code leaves the cell empty.
                                     If Not IsDBNull(DataRowItem("InsertBy")) Or Not IsDBNull(DataRowItem("NR_NAME")) Then
                                         strFormdetals.AppendLine("<tr style='page-break-inside: avoid;' ><td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; ")
                                         strFormdetals.AppendLine("padding-left:10px; width:20%;' >" + DataRowItem1("LTC_SUBDESC").ToString() + "</td>")
                                         strFormdetals.AppendLine("<td>:</td>")
                                         strFormdetals.AppendLine("<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; padding-left:10px;' ")
-                                        If DataRowItem("LEC_PERFORMEDBY") = "D" Then
+                                        If DataRowItem("LEC_PERFORMEDBY").ToString() = "D" Then
                                             strFormdetals.AppendLine(">" + Server.HtmlEncode(DataRowItem("InsertBy").ToString()) + "")
-                                        ElseIf DataRowItem("LEC_PERFORMEDBY") = "N" Then
+                                        ElseIf DataRowItem("LEC_PERFORMEDBY").ToString() = "N" Then
                                             strFormdetals.AppendLine(">" + Server.HtmlEncode(DataRowItem("NR_NAME").ToString()) + "")
+                                        Else
+                                            strFormdetals.AppendLine(">")
                                         End If
                                         strFormdetals.AppendLine("</td>")
                                     End If
@@ -391,9 +393,10 @@ Partial Class NS_NSPrintPreview
                     ' between serial numbers.
                     strFormdetals.AppendLine()
                 Next
-                ' The table is closed only in this branch. The no-data branch writes just its own
-                ' div.
+                ' The table and its two divs are closed only in this branch. The no-data branch
+                ' writes just its own div.
                 strFormdetals.AppendLine("</table>")
+                strFormdetals.AppendLine("</div></div>")
             End If
 
             Return strFormdetals.ToString()

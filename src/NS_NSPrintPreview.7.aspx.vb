@@ -320,6 +320,7 @@ Partial Public Class NS_NSPrintPreview
                     strbuild.AppendLine()
                 Next
                 strbuild.AppendLine("</table>")
+                strbuild.AppendLine("</div></div>")
             End If
             Dim strPage As String = strbuild.ToString()
             Return strPage

@@ -85,17 +85,19 @@ Partial Class NS_NSPrintPreview
                                 If dr2("LTC_SUBDESC").ToString = "Activity done by" Then
                                     ' The row prints when either name is present. LVC_PERFORMEDBY
                                     ' then chooses the name: "D" shows doc_name and "N" shows
-                                    ' NR_NAME.
+                                    ' NR_NAME. Any other code leaves the cell empty.
                                     If IsDBNull(dr("doc_name")) = False Or IsDBNull(dr("NR_NAME")) = False Then
 
                                         strBuilder.AppendLine("<tr style='page-break-inside: avoid;' ><td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; ")
                                         strBuilder.AppendLine("padding-left:10px; width:20%;' >" + dr2("LTC_SUBDESC").ToString + "</td>")
                                         strBuilder.AppendLine("<td>:</td>")
                                         strBuilder.AppendLine("<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; padding-left:10px;' ")
-                                        If dr("LVC_PERFORMEDBY") = "D" Then
+                                        If dr("LVC_PERFORMEDBY").ToString() = "D" Then
                                             strBuilder.AppendLine(">" + HttpUtility.HtmlEncode(dr("doc_name").ToString()) + "</td>")
-                                        ElseIf dr("LVC_PERFORMEDBY") = "N" Then
+                                        ElseIf dr("LVC_PERFORMEDBY").ToString() = "N" Then
                                             strBuilder.AppendLine(">" + HttpUtility.HtmlEncode(dr("NR_NAME").ToString()) + "</td>")
+                                        Else
+                                            strBuilder.AppendLine("></td>")
                                         End If
 
                                     End If
@@ -262,7 +264,7 @@ Partial Class NS_NSPrintPreview
                                     Dim strSiteAssessment As String = ""
 
                                     If dr("LVC_SITEASSESSNORMAL").ToString() = "Y" Then
-                                        strSiteAssessment = "Normal, clean & intact,"
+                                        strSiteAssessment = "Normal,clean & intact,"
                                     End If
                                     If dr("LVC_SITEASSESSREDNESS").ToString() = "Y" Then
                                         strSiteAssessment = strSiteAssessment & "Redness,"
@@ -377,6 +379,7 @@ Partial Class NS_NSPrintPreview
                     strBuilder.AppendLine()
                 Next
                 strBuilder.AppendLine("</table>")
+                strBuilder.AppendLine("</div></div>")
             End If
 
 

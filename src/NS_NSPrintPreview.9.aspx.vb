@@ -148,7 +148,7 @@ Partial Class NS_NSPrintPreview
                                 ElseIf Inserdr("LTC_SUBDESC").ToString() = "Activity done by" Then
                                     ' The row is written if either name is present, but the value
                                     ' comes from LAC_PERFORMEDBY. "D" prints the doctor name and
-                                    ' "N" prints the nurse name.
+                                    ' "N" prints the nurse name. Any other code leaves the cell empty.
                                     If Not IsDBNull(dr("doc_name")) Or Not IsDBNull(dr("NR_NAME")) Then
                                         sbPrint.AppendLine("<tr style='page-break-inside: avoid;' ><td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; ")
                                         sbPrint.AppendLine("padding-left:10px; width:20%;'>" & Inserdr("LTC_SUBDESC").ToString() & "</td>")
@@ -162,13 +162,15 @@ Partial Class NS_NSPrintPreview
                                             ' NR_NAME column tested above. The same applies to
                                             ' "ACTIVITY" and "Activity".
                                             sbPrint.AppendLine(">" & Server.HtmlEncode(dr("NR_name").ToString()) & "</td>")
+                                        Else
+                                            sbPrint.AppendLine("></td>")
                                         End If
 
                                     End If
                                 ElseIf Inserdr("LTC_SUBDESC").ToString() = "Site assessment" Then
                                     Dim strSiteass As String = ""
                                     If dr("LAC_SITEASSESSNORMAL").ToString() = "Y" Then
-                                        strSiteass = "Normal, Clean & Intact,"
+                                        strSiteass = "Normal,Clean & Intact,"
                                     End If
                                     If dr("LAC_SITEASSESSREDNESS").ToString() = "Y" Then
                                         strSiteass = strSiteass & "Redness,"
@@ -199,9 +201,9 @@ Partial Class NS_NSPrintPreview
                                         strSiteass = strSiteass & "Accidental Removal"
                                     End If
 
-                                    ' The first literal already contains ", ". The Replace below
-                                    ' therefore adds a space after every comma inside it as well
-                                    ' as between items.
+                                    ' The first literal has no space after its inner comma, as the
+                                    ' Replace below adds one after every comma, inside it as well as
+                                    ' between items.
                                     strSiteass = strSiteass.TrimEnd(",")
                                     strSiteass = strSiteass.Replace(",", ", ")
                                     If strSiteass <> "" Then
@@ -291,6 +293,7 @@ Partial Class NS_NSPrintPreview
 
                 Next
                 sbPrint.AppendLine("</table>")
+                sbPrint.AppendLine("</div></div>")
             End If
 
             strprint = sbPrint.ToString()

@@ -256,11 +256,13 @@ Partial Class NS_NSPrintPreview
                                     strHTML.AppendLine("<td>:</td>")
                                     strHTML.AppendLine("<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; padding-left:10px;' ")
                                     ' "D" selects doc_name and "N" selects NR_NAME. Both names are
-                                    ' HTML-encoded.
-                                    If dRow("LNC_PERFORMEDBY") = "D" Then
+                                    ' HTML-encoded. Any other code leaves the cell empty.
+                                    If dRow("LNC_PERFORMEDBY").ToString = "D" Then
                                         strHTML.AppendLine(">" & HttpUtility.HtmlEncode(dRow("doc_name").ToString) & "</td>")
-                                    ElseIf dRow("LNC_PERFORMEDBY") = "N" Then
+                                    ElseIf dRow("LNC_PERFORMEDBY").ToString = "N" Then
                                         strHTML.AppendLine(">" & HttpUtility.HtmlEncode(dRow("NR_NAME").ToString) & "</td>")
+                                    Else
+                                        strHTML.AppendLine("></td>")
                                     End If
                                 End If
                             End If
@@ -276,6 +278,7 @@ Partial Class NS_NSPrintPreview
                 strHTML.AppendLine()
             Next
             strHTML.AppendLine("</table>")
+            strHTML.AppendLine("</div></div>")
             Return strHTML.ToString
         Catch ex As Exception
             Dim objGenFunction As New GenFunction

@@ -125,6 +125,7 @@ Public Class MewsLinesTubesTests
             "Activity date and time : 15/12/2025 10:30 AM Activity done by : Asha Nair Site : Hand, Foot Laterality : Left Gauge : G 18, G 20")
         AssertActivity(html, Light, "Site Assessment", "16/12/2025 08:00 AM",
             "Site assessment for Phlebitis : 2 Pale,  Erythema,  Swelling (Any two of the Signs), Kinked VIP Score : 1")
+        Assert.Matches("</table>\s*</div>\s*</div>\s*<p>Printed on", html)
     End Sub
 
     <Fact>
@@ -134,7 +135,7 @@ Public Class MewsLinesTubesTests
              "LVC_PERFORMEDBY", "N", "LVC_NURSENAME", "Asha Nair", "LVC_LINETYPETRIPPLE", "Y", "LVC_SITEFEMORAL", "Y",
              "LVC_SITEASSESSNORMAL", "Y", "LVC_SITEASSESSDRESSINGDRY", "Y", "LVC_CATHETERSIZE", "7 Fr"})
         AssertActivity(html, Dark, "Assisted for Insertion", "15/12/2025 11:00 AM",
-            "Activity done by : Asha Nair Type of Line : Tripple lumen Site : Femoral Site assessment : Normal,  clean & intact, Dressing dry & intact Catheter size : 7 Fr")
+            "Activity done by : Asha Nair Type of Line : Tripple lumen Site : Femoral Site assessment : Normal, clean & intact, Dressing dry & intact Catheter size : 7 Fr")
     End Sub
 
     <Fact>
@@ -145,8 +146,9 @@ Public Class MewsLinesTubesTests
             {"LT_ARTERIALLINE", "LA", "Line Care", "2025-12-16 12:00", "Site/Line Care|Others",
              "LAC_SITECARELINESECURED", "Y", "LAC_SITECAREINTERMITTENTFLUSH", "Y", "LAC_OTHERREMARKS", "Flushed well"})
         AssertActivity(html, Dark, "Assisted for Insertion", "15/12/2025 12:00 PM",
-            "Type of Line : Arterial cannula Site : Radial Activity done by : Ravi Kumar Site assessment : Normal,  Clean & Intact")
+            "Type of Line : Arterial cannula Site : Radial Activity done by : Ravi Kumar Site assessment : Normal, Clean & Intact")
         AssertActivity(html, Light, "Line Care", "16/12/2025 12:00 PM", "Site/Line Care : Line Secured, Intermittent Flushing Others : Flushed well")
+        Assert.Matches("</table>\s*</div>\s*</div>\s*<p>Printed on", html)
     End Sub
 
     <Fact>
@@ -157,6 +159,7 @@ Public Class MewsLinesTubesTests
              "LNC_PERFORMEDBY", "N", "LNC_NURSENAME", "Asha Nair"})
         AssertActivity(html, Dark, "Assisted for Insertion", "15/12/2025 09:00 AM",
             "Size : 12F Inserted Through : Right Nostril Confirmation : Aspiration, X ray Activity done by : Asha Nair")
+        Assert.Matches("</table>\s*</div>\s*</div>\s*<p>Printed on", html)
     End Sub
 
     <Fact>
@@ -164,12 +167,17 @@ Public Class MewsLinesTubesTests
         Dim html As String = FormPage("Urinary Cathetral",
             {"LT_URINARYCATHETER", "LU", "Assisted for Insertion", "2025-12-15 09:00", "Size|Type of catheter|Lumen|Activity done by",
              "LUC_SIZE14F", "Y", "LUC_CATHETERTYPESILICON", "Y", "LUC_LUMENDOUBLE", "Y", "LUC_PERFORMEDBY", "D", "LUC_DOCODE", ""},
+            {"LT_URINARYCATHETER", "LU", "Catheter Care", "2025-12-16 09:00", "Care|Activity done by",
+             "LUC_CARECATHETER", "Y", "LUC_PERFORMEDBY", "", "LUC_NURSENAME", "Asha Nair"},
             {"LT_URINARYCATHETER", "LU", "Removal", "2025-12-17 18:00", "Reason for Removal|Activity date and time",
              "LUC_REMOVALREASONDRORDER", "Y", "LUC_REMOVALREASONDUECHANGE", "Y"})
         AssertActivity(html, Dark, "Assisted for Insertion", "15/12/2025 09:00 AM",
             "Size : 14F Type of catheter : Silicon Lumen : Double Activity done by : Ravi Kumar")
         AssertActivity(html, Light, "Removal", "17/12/2025 06:00 PM",
             "Reason for Removal : Doctors order, Due for change Activity date and time : 17/12/2025 06:00 PM")
+        AssertActivity(html, Light, "Catheter Care", "16/12/2025 09:00 AM", "Care : Catheter care given Activity done by :")
+        Assert.Matches("Activity done by</td>\s*<td>:</td>\s*<td [^<>]*></td>\s*</tr>", html)
+        Assert.Matches("</table>\s*</div>\s*</div>\s*<p>Printed on", html)
     End Sub
 
     <Fact>
@@ -177,9 +185,13 @@ Public Class MewsLinesTubesTests
         Dim html As String = FormPage("Drains/ Tubes",
             {"LT_DRAINTUBE", "LD", "Assisted for Insertion", "2025-12-15 09:00", "Type of Tube/Drain|Tube/Drain Assessment|Care|Activity done by",
              "LDC_DRAINTUBETYPE", "Chest drain", "LDC_DRAINTUBEASSESSINTACT", "Y", "LDC_DRAINTUBEASSESSOSCILLATING", "Y",
-             "LDC_CARESECURED", "Y", "LDC_PERFORMEDBY", "N", "LDC_NURSENAME", "Asha Nair"})
+             "LDC_CARESECURED", "Y", "LDC_PERFORMEDBY", "N", "LDC_NURSENAME", "Asha Nair"},
+            {"LT_DRAINTUBE", "LD", "Drain Care", "2025-12-16 09:00", "Care|Activity done by",
+             "LDC_CAREFLUSHED", "Y", "LDC_PERFORMEDBY", "", "LDC_NURSENAME", "Asha Nair"})
         AssertActivity(html, Dark, "Assisted for Insertion", "15/12/2025 09:00 AM",
             "Type of Tube/Drain : Chest drain Tube/Drain Assessment : Intact & Patent, Oscillating Care : Secured Activity done by : Asha Nair")
+        AssertActivity(html, Light, "Drain Care", "16/12/2025 09:00 AM", "Care : Flushed Activity done by :")
+        Assert.Matches("Activity done by</td>\s*<td>:</td>\s*<td [^<>]*></td>\s*</tr>", html)
     End Sub
 
     <Fact>
