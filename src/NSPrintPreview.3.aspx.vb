@@ -59,23 +59,23 @@ Partial Public Class NS_NSPrintPreview
                     sHtml = sHtml.Replace("[ConsentForTransfusion]", "")
                 End If
                 If Not (IsDBNull(barcodeBindControl.Rows(0)("BCC_COMPONENTNAME"))) Then
-                    sHtml = sHtml.Replace("[TypeOfBloodComppnent]", barcodeBindControl.Rows(0)("BCC_COMPONENTNAME").ToString())
+                    sHtml = sHtml.Replace("[TypeOfBloodComppnent]", HttpUtility.HtmlEncode(barcodeBindControl.Rows(0)("BCC_COMPONENTNAME").ToString()))
                 Else
                     sHtml = sHtml.Replace("[TypeOfBloodComppnent]", " ")
                 End If
                 If Not (IsDBNull(barcodeBindControl.Rows(0)("BLDGROUPNAME"))) Then
-                    sHtml = sHtml.Replace("[BloodGroup]", barcodeBindControl.Rows(0)("BLDGROUPNAME").ToString())
+                    sHtml = sHtml.Replace("[BloodGroup]", HttpUtility.HtmlEncode(barcodeBindControl.Rows(0)("BLDGROUPNAME").ToString()))
                 Else
                     sHtml = sHtml.Replace("[BloodGroup]", " ")
                 End If
                 If Not (IsDBNull(barcodeBindControl.Rows(0)("BMC_FOLLOWINSTRUCT"))) Then
-                    sHtml = sHtml.Replace("[SpecialInstrn]", barcodeBindControl.Rows(0)("BMC_FOLLOWINSTRUCT").ToString())
+                    sHtml = sHtml.Replace("[SpecialInstrn]", HttpUtility.HtmlEncode(barcodeBindControl.Rows(0)("BMC_FOLLOWINSTRUCT").ToString()))
                 Else
                     sHtml = sHtml.Replace("[SpecialInstrn]", " ")
                 End If
 
                 If Not (IsDBNull(barcodeBindControl.Rows(0)("BMC_BAGNO"))) Then
-                    sHtml = sHtml.Replace("[bagno]", barcodeBindControl.Rows(0)("BMC_BAGNO"))
+                    sHtml = sHtml.Replace("[bagno]", HttpUtility.HtmlEncode(barcodeBindControl.Rows(0)("BMC_BAGNO").ToString()))
                     If Not (IsDBNull(barcodeBindControl.Rows(0)("BMD_BAGDATEOFCOLLECTION"))) Then
                         sHtml = sHtml.Replace("[dateofcollection]", objGenFunction.GetDateString(CDate(barcodeBindControl.Rows(0)("BMD_BAGDATEOFCOLLECTION").ToString()), "dd/MM/yyyy"))
                     Else
@@ -87,7 +87,7 @@ Partial Public Class NS_NSPrintPreview
                         sHtml = sHtml.Replace("[dateofexpiry]", "")
                     End If
                     If Not (IsDBNull(barcodeBindControl.Rows(0)("BAGBLDGROUP"))) Then
-                        sHtml = sHtml.Replace("[bldgrp]", barcodeBindControl.Rows(0)("BAGBLDGROUP"))
+                        sHtml = sHtml.Replace("[bldgrp]", HttpUtility.HtmlEncode(barcodeBindControl.Rows(0)("BAGBLDGROUP").ToString()))
                     Else
                         sHtml = sHtml.Replace("[bldgrp]", "")
                     End If
@@ -153,7 +153,7 @@ Partial Public Class NS_NSPrintPreview
                     If Not (IsDBNull(dr("BMN_CNT"))) Then
                         If (dr("BMN_CNT") = 1) Then
                             If Not (IsDBNull(dr("BMD_TIME"))) Then
-                                sHtml = sHtml.Replace("[Time1]", dr("BMD_TIME"))
+                                sHtml = sHtml.Replace("[Time1]", HttpUtility.HtmlEncode(dr("BMD_TIME").ToString()))
                             Else
                                 sHtml = sHtml.Replace("[Time1]", "")
                             End If
@@ -163,7 +163,7 @@ Partial Public Class NS_NSPrintPreview
                                 sHtml = sHtml.Replace("[Pulse1]", "")
                             End If
                             If Not (IsDBNull(dr("BMN_BP"))) Then
-                                sHtml = sHtml.Replace("[BP1]", dr("BMN_BP"))
+                                sHtml = sHtml.Replace("[BP1]", HttpUtility.HtmlEncode(dr("BMN_BP").ToString()))
                             Else
                                 sHtml = sHtml.Replace("[BP1]", "")
                             End If
@@ -179,7 +179,7 @@ Partial Public Class NS_NSPrintPreview
                             End If
                         ElseIf (dr("BMN_CNT") = 2) Then
                             If Not (IsDBNull(dr("BMD_TIME"))) Then
-                                sHtml = sHtml.Replace("[Time2]", dr("BMD_TIME"))
+                                sHtml = sHtml.Replace("[Time2]", HttpUtility.HtmlEncode(dr("BMD_TIME").ToString()))
                             Else
                                 sHtml = sHtml.Replace("[Time2]", "")
                             End If
@@ -189,7 +189,7 @@ Partial Public Class NS_NSPrintPreview
                                 sHtml = sHtml.Replace("[Pulse2]", "")
                             End If
                             If Not (IsDBNull(dr("BMN_BP"))) Then
-                                sHtml = sHtml.Replace("[BP2]", dr("BMN_BP"))
+                                sHtml = sHtml.Replace("[BP2]", HttpUtility.HtmlEncode(dr("BMN_BP").ToString()))
                             Else
                                 sHtml = sHtml.Replace("[BP2]", "")
                             End If
@@ -205,7 +205,7 @@ Partial Public Class NS_NSPrintPreview
                             End If
                         ElseIf (dr("BMN_CNT") = 3) Then
                             If Not (IsDBNull(dr("BMD_TIME"))) Then
-                                sHtml = sHtml.Replace("[Time3]", dr("BMD_TIME"))
+                                sHtml = sHtml.Replace("[Time3]", HttpUtility.HtmlEncode(dr("BMD_TIME").ToString()))
                             Else
                                 sHtml = sHtml.Replace("[Time3]", "")
                             End If
@@ -215,7 +215,7 @@ Partial Public Class NS_NSPrintPreview
                                 sHtml = sHtml.Replace("[Pulse3]", "")
                             End If
                             If Not (IsDBNull(dr("BMN_BP"))) Then
-                                sHtml = sHtml.Replace("[BP3]", dr("BMN_BP"))
+                                sHtml = sHtml.Replace("[BP3]", HttpUtility.HtmlEncode(dr("BMN_BP").ToString()))
                             Else
                                 sHtml = sHtml.Replace("[BP3]", "")
                             End If
@@ -231,7 +231,7 @@ Partial Public Class NS_NSPrintPreview
                             End If
                         ElseIf (dr("BMN_CNT") = 4) Then
                             If Not (IsDBNull(dr("BMD_TIME"))) Then
-                                sHtml = sHtml.Replace("[Time4]", dr("BMD_TIME"))
+                                sHtml = sHtml.Replace("[Time4]", HttpUtility.HtmlEncode(dr("BMD_TIME").ToString()))
                             Else
                                 sHtml = sHtml.Replace("[Time4]", "")
                             End If
@@ -241,7 +241,7 @@ Partial Public Class NS_NSPrintPreview
                                 sHtml = sHtml.Replace("[Pulse4]", "")
                             End If
                             If Not (IsDBNull(dr("BMN_BP"))) Then
-                                sHtml = sHtml.Replace("[BP4]", dr("BMN_BP"))
+                                sHtml = sHtml.Replace("[BP4]", HttpUtility.HtmlEncode(dr("BMN_BP").ToString()))
                             Else
                                 sHtml = sHtml.Replace("[BP4]", "")
                             End If
@@ -257,7 +257,7 @@ Partial Public Class NS_NSPrintPreview
                             End If
                         ElseIf (dr("BMN_CNT") = 5) Then
                             If Not (IsDBNull(dr("BMD_TIME"))) Then
-                                sHtml = sHtml.Replace("[Time5]", dr("BMD_TIME"))
+                                sHtml = sHtml.Replace("[Time5]", HttpUtility.HtmlEncode(dr("BMD_TIME").ToString()))
                             Else
                                 sHtml = sHtml.Replace("[Time5]", "")
                             End If
@@ -267,7 +267,7 @@ Partial Public Class NS_NSPrintPreview
                                 sHtml = sHtml.Replace("[Pulse5]", "")
                             End If
                             If Not (IsDBNull(dr("BMN_BP"))) Then
-                                sHtml = sHtml.Replace("[BP5]", dr("BMN_BP"))
+                                sHtml = sHtml.Replace("[BP5]", HttpUtility.HtmlEncode(dr("BMN_BP").ToString()))
                             Else
                                 sHtml = sHtml.Replace("[BP5]", "")
                             End If
@@ -283,7 +283,7 @@ Partial Public Class NS_NSPrintPreview
                             End If
                         ElseIf (dr("BMN_CNT") = 6) Then
                             If Not (IsDBNull(dr("BMD_TIME"))) Then
-                                sHtml = sHtml.Replace("[Time6]", dr("BMD_TIME"))
+                                sHtml = sHtml.Replace("[Time6]", HttpUtility.HtmlEncode(dr("BMD_TIME").ToString()))
                             Else
                                 sHtml = sHtml.Replace("[Time6]", "")
                             End If
@@ -293,7 +293,7 @@ Partial Public Class NS_NSPrintPreview
                                 sHtml = sHtml.Replace("[Pulse6]", "")
                             End If
                             If Not (IsDBNull(dr("BMN_BP"))) Then
-                                sHtml = sHtml.Replace("[BP6]", dr("BMN_BP"))
+                                sHtml = sHtml.Replace("[BP6]", HttpUtility.HtmlEncode(dr("BMN_BP").ToString()))
                             Else
                                 sHtml = sHtml.Replace("[BP6]", "")
                             End If
@@ -309,7 +309,7 @@ Partial Public Class NS_NSPrintPreview
                             End If
                         ElseIf (dr("BMN_CNT") = 7) Then
                             If Not (IsDBNull(dr("BMD_TIME"))) Then
-                                sHtml = sHtml.Replace("[Time7]", dr("BMD_TIME"))
+                                sHtml = sHtml.Replace("[Time7]", HttpUtility.HtmlEncode(dr("BMD_TIME").ToString()))
                             Else
                                 sHtml = sHtml.Replace("[Time7]", "")
                             End If
@@ -319,7 +319,7 @@ Partial Public Class NS_NSPrintPreview
                                 sHtml = sHtml.Replace("[Pulse7]", "")
                             End If
                             If Not (IsDBNull(dr("BMN_BP"))) Then
-                                sHtml = sHtml.Replace("[BP7]", dr("BMN_BP"))
+                                sHtml = sHtml.Replace("[BP7]", HttpUtility.HtmlEncode(dr("BMN_BP").ToString()))
                             Else
                                 sHtml = sHtml.Replace("[BP7]", "")
                             End If
@@ -433,22 +433,22 @@ Partial Public Class NS_NSPrintPreview
             toDoctorBindControl = objDoctor.GetDatatable(" A.DO_CODE='" & Replace(_docode, "'", "''") & "'", "", "", "")
             If (toDoctorBindControl.Rows.Count > 0) Then
                 If Not (IsDBNull(toDoctorBindControl.Rows(0)("SalutAlias"))) Then
-                    sHtml = sHtml.Replace("[DSALU]", IIf(Not (IsDBNull(toDoctorBindControl.Rows(0)("SalutAlias"))), toDoctorBindControl.Rows(0)("SalutAlias"), ""))
+                    sHtml = sHtml.Replace("[DSALU]", HttpUtility.HtmlEncode(IIf(Not (IsDBNull(toDoctorBindControl.Rows(0)("SalutAlias"))), toDoctorBindControl.Rows(0)("SalutAlias"), "").ToString()))
                 Else
                     sHtml = sHtml.Replace("[DSALU]", "")
                 End If
                 If Not (IsDBNull(toDoctorBindControl.Rows(0)("DocName"))) Then
-                    sHtml = sHtml.Replace("[DoctorName]", IIf(Not (IsDBNull(toDoctorBindControl.Rows(0)("DocName"))), toDoctorBindControl.Rows(0)("DocName"), ""))
+                    sHtml = sHtml.Replace("[DoctorName]", HttpUtility.HtmlEncode(IIf(Not (IsDBNull(toDoctorBindControl.Rows(0)("DocName"))), toDoctorBindControl.Rows(0)("DocName"), "").ToString()))
                 Else
                     sHtml = sHtml.Replace("[DoctorName]", "")
                 End If
                 If Not (IsDBNull(toDoctorBindControl.Rows(0)("DocQualification"))) Then
-                    sHtml = sHtml.Replace("[DocQualification]", IIf(Not (IsDBNull(toDoctorBindControl.Rows(0)("DocQualification"))), toDoctorBindControl.Rows(0)("DocQualification"), ""))
+                    sHtml = sHtml.Replace("[DocQualification]", HttpUtility.HtmlEncode(IIf(Not (IsDBNull(toDoctorBindControl.Rows(0)("DocQualification"))), toDoctorBindControl.Rows(0)("DocQualification"), "").ToString()))
                 Else
                     sHtml = sHtml.Replace("[DocQualification]", "")
                 End If
                 If Not (IsDBNull(toDoctorBindControl.Rows(0)("DocSpeciality"))) Then
-                    sHtml = sHtml.Replace("[Speciality]", IIf(Not (IsDBNull(toDoctorBindControl.Rows(0)("DocSpeciality"))), toDoctorBindControl.Rows(0)("DocSpeciality"), ""))
+                    sHtml = sHtml.Replace("[Speciality]", HttpUtility.HtmlEncode(IIf(Not (IsDBNull(toDoctorBindControl.Rows(0)("DocSpeciality"))), toDoctorBindControl.Rows(0)("DocSpeciality"), "").ToString()))
                 Else
                     sHtml = sHtml.Replace("[Speciality]", "")
                 End If
@@ -467,6 +467,7 @@ Partial Public Class NS_NSPrintPreview
             PrintAreaDiv.InnerHtml = sHtml
         Catch ex As Exception
             objGenFunction.AddToLogFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl, ex, "", "")
+            objGenFunction.RunScript(Me, "ShowError('Error','The report could not be loaded.');", True)
         End Try
     End Sub
 

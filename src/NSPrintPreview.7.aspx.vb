@@ -70,13 +70,13 @@ Partial Public Class NS_NSPrintPreview
                 _dt = _obj.GetInPatientInfo(Request.QueryString("ipno").ToString)
                 If _dt.Rows.Count > 0 Then
                     refundDetails = refundDetails & "<table width='100%' class='CommonTable  TableData' style='margin-top:10px'>"
-                    refundDetails = refundDetails & "<tbody><tr>"
+                    refundDetails = refundDetails & "<tbody>"
 
                     refundDetails = refundDetails & "<tr>"
                     refundDetails = refundDetails & "<td bgcolor='#F5F5F5' class='style1'>Request No</td>"
 
                     If Not IsDBNull(_getdt.Rows(0)("MRQ_SLNO")) Then
-                        refundDetails = refundDetails & "<td width='37%'><strong>" & _getdt.Rows(0)("MRQ_SLNO") & "</strong></td>"
+                        refundDetails = refundDetails & "<td width='37%'><strong>" & HttpUtility.HtmlEncode(_getdt.Rows(0)("MRQ_SLNO").ToString) & "</strong></td>"
                     Else
                         refundDetails = refundDetails & "<td width='37%'><strong></strong></td>"
                     End If
@@ -92,11 +92,11 @@ Partial Public Class NS_NSPrintPreview
 
                     refundDetails = refundDetails & "</tr>"
 
-                    refundDetails = refundDetails & "<td bgcolor='#F5F5F5' class='style1'>Patient ID</td>"
+                    refundDetails = refundDetails & "<tr><td bgcolor='#F5F5F5' class='style1'>Patient ID</td>"
                     refundDetails = refundDetails & "<td><strong>" & HttpUtility.HtmlEncode(Request("Pt_No").ToString) & "</strong></td>"
                     refundDetails = refundDetails & "<td width='10%' bgcolor='#F5F5F5'>Patient Name</td>"
                     If Not IsDBNull(_dt.Rows(0)("PatientName")) Then
-                        refundDetails = refundDetails & "<td width='37%'><strong>" & StrConv(_dt.Rows(0)("PatientName").ToString, VbStrConv.ProperCase) _
+                        refundDetails = refundDetails & "<td width='37%'><strong>" & HttpUtility.HtmlEncode(StrConv(_dt.Rows(0)("PatientName").ToString, VbStrConv.ProperCase)) _
                                 & "</strong></td>"
                     Else
                         refundDetails = refundDetails & "<td width='37%'><strong></strong></td>"
@@ -120,19 +120,19 @@ Partial Public Class NS_NSPrintPreview
                     refundDetails = refundDetails & " <tr>"
                     refundDetails = refundDetails & "<td bgcolor='#F5F5F5'>Ward Name</td>"
                     If Not IsDBNull(_dt.Rows(0)("NursingStation")) Then
-                        refundDetails = refundDetails & " <td><strong>" & _dt.Rows(0)("NursingStation") & "</strong></td>"
+                        refundDetails = refundDetails & " <td><strong>" & HttpUtility.HtmlEncode(_dt.Rows(0)("NursingStation").ToString) & "</strong></td>"
                     Else
                         refundDetails = refundDetails & " <td><strong></strong></td>"
                     End If
                     refundDetails = refundDetails & "<td bgcolor='#F5F5F5'>Bed</td>"
                     If Not IsDBNull(_dt.Rows(0)("BedNo")) Then
-                        refundDetails = refundDetails & " <td><strong>" & _dt.Rows(0)("BedNo") & "</strong></td>"
+                        refundDetails = refundDetails & " <td><strong>" & HttpUtility.HtmlEncode(_dt.Rows(0)("BedNo").ToString) & "</strong></td>"
                     Else
                         refundDetails = refundDetails & " <td><strong></strong></td>"
                     End If
 
                     refundDetails = refundDetails & "</tr>"
-                    refundDetails = refundDetails & "</tr> </tbody></table>"
+                    refundDetails = refundDetails & " </tbody></table>"
 
                 End If
 
@@ -155,9 +155,9 @@ Partial Public Class NS_NSPrintPreview
 
                     divPrintContent1.AppendLine("<td class='TableData'>")
                     If Not IsDBNull(dr("ITC_desc")) Then
-                        divPrintContent1.AppendLine(dr("ITC_desc"))
+                        divPrintContent1.AppendLine(HttpUtility.HtmlEncode(dr("ITC_desc").ToString))
                     Else
-                        divPrintContent1.AppendLine("<td class='TableData'></td>")
+                        divPrintContent1.AppendLine()
                     End If
 
                     divPrintContent1.AppendLine("</td>")
@@ -190,22 +190,22 @@ Partial Public Class NS_NSPrintPreview
             _dtDoctorname = _getDoctorname.GetDatatable(" A.DO_CODE='" & Replace(_docode, "'", "''") & "'", "", "", "")
             If _dtDoctorname.Rows.Count > 0 Then
                 If Not IsDBNull(_dtDoctorname.Rows(0)("SalutAlias")) Then
-                    _sStylesheet = _sStylesheet.Replace("[DSALU]", IIf(Not IsDBNull(_dtDoctorname.Rows(0)("SalutAlias")), _dtDoctorname.Rows(0)("SalutAlias"), ""))
+                    _sStylesheet = _sStylesheet.Replace("[DSALU]", HttpUtility.HtmlEncode(IIf(Not IsDBNull(_dtDoctorname.Rows(0)("SalutAlias")), _dtDoctorname.Rows(0)("SalutAlias"), "").ToString))
                 Else
                     _sStylesheet = _sStylesheet.Replace("[DSALU]", "")
                 End If
                 If Not IsDBNull(_dtDoctorname.Rows(0)("DocName")) Then
-                    _sStylesheet = _sStylesheet.Replace("[DoctorName]", IIf(Not IsDBNull(_dtDoctorname.Rows(0)("DocName")), _dtDoctorname.Rows(0)("DocName"), ""))
+                    _sStylesheet = _sStylesheet.Replace("[DoctorName]", HttpUtility.HtmlEncode(IIf(Not IsDBNull(_dtDoctorname.Rows(0)("DocName")), _dtDoctorname.Rows(0)("DocName"), "").ToString))
                 Else
                     _sStylesheet = _sStylesheet.Replace("[DoctorName]", "")
                 End If
                 If Not IsDBNull(_dtDoctorname.Rows(0)("DocQualification")) Then
-                    _sStylesheet = _sStylesheet.Replace("[DocQualification]", IIf(Not IsDBNull(_dtDoctorname.Rows(0)("DocQualification")), _dtDoctorname.Rows(0)("DocQualification"), ""))
+                    _sStylesheet = _sStylesheet.Replace("[DocQualification]", HttpUtility.HtmlEncode(IIf(Not IsDBNull(_dtDoctorname.Rows(0)("DocQualification")), _dtDoctorname.Rows(0)("DocQualification"), "").ToString))
                 Else
                     _sStylesheet = _sStylesheet.Replace("[DocQualification]", "")
                 End If
                 If Not IsDBNull(_dtDoctorname.Rows(0)("DocSpeciality")) Then
-                    _sStylesheet = _sStylesheet.Replace("[Speciality]", IIf(Not IsDBNull(_dtDoctorname.Rows(0)("DocSpeciality")), _dtDoctorname.Rows(0)("DocSpeciality"), ""))
+                    _sStylesheet = _sStylesheet.Replace("[Speciality]", HttpUtility.HtmlEncode(IIf(Not IsDBNull(_dtDoctorname.Rows(0)("DocSpeciality")), _dtDoctorname.Rows(0)("DocSpeciality"), "").ToString))
                 Else
                     _sStylesheet = _sStylesheet.Replace("[Speciality]", "")
                 End If
@@ -222,6 +222,7 @@ Partial Public Class NS_NSPrintPreview
         Catch ex As Exception
             Dim GenFunct As New GenFunction
             GenFunct.AddToLogFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().Name & " " & ", Exception: " & ex.Message & " " & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+            GenFunct.RunScript(Me, "ShowError('Error','The report could not be loaded.');", True)
         End Try
     End Sub
 #End Region

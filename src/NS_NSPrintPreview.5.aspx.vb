@@ -99,7 +99,7 @@ Partial Class NS_NSPrintPreview
                     ' IIf evaluates both branches, which is harmless here because both are
                     ' constants. Any value other than "Y" prints "NO".
                     sb &= "<td colspan='3'>" & IIf(dtPrint.Rows(0)("IPC_MEDICINEADDED").ToString().Trim() = "Y", "YES", "NO") & "</td></tr>"
-                    If (dtPrint.Rows(0)("IPC_MEDICINEADDED") = "Y") Then
+                    If (dtPrint.Rows(0)("IPC_MEDICINEADDED").ToString().Trim() = "Y") Then
                         sb &= "<tr><td>Name of the Medicine </td><td>&nbsp:&nbsp</td><td colspan='3'>" & Server.HtmlEncode(dtPrint.Rows(0)("MEDICINE").ToString().ToUpper()) & "</td></tr>"
                     End If
                 Else
@@ -227,10 +227,12 @@ Partial Class NS_NSPrintPreview
 
         Catch ex As Exception
             ' Exceptions are logged with the method name and raw URL and are not rethrown. A
-            ' missing template, a missing row field or a failed load all end here quietly.
+            ' missing template, a missing row field or a failed load all end here, and the page
+            ' says the report could not be loaded.
             genFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & _
                         " , Exception: " & ex.Message & _
                         " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+            genFun.RunScript(Me, "ShowError('Error','The report could not be loaded.');", True)
 
         End Try
 
@@ -256,7 +258,7 @@ Partial Class NS_NSPrintPreview
             'Gettinf patient info from Inpatientinfo and also from ip_admission table because data is differnt
 
             If Request("ipno") Is Nothing Then
-                objadmission = objPatientBLL.GetPatientAdmissonsList(Request("ipno"))
+                objadmission = objPatientBLL.GetPatientAdmissonsList(Request("Pt_No"))
                 If objadmission.Rows.Count > 0 Then
                     dtPatientInfo = objPatientBLL.GetInPatientInfo(objadmission.Rows(0)("IP_NO").ToString())
 
@@ -286,9 +288,8 @@ Partial Class NS_NSPrintPreview
                 'Spearte rowData
                 sb &= " <tr>"
                 sb &= "<td bgcolor='#F5F5F5' class='style1'>IP No.</td>"
-                ' The IP number printed is the query-string value, not a value read from the
-                ' patient row.
-                sb &= " <td><strong>" & Server.HtmlEncode(Request.QueryString("ipno").ToString()) & "</strong></td>"
+                ' The IP number printed is the one of the admission row found.
+                sb &= " <td><strong>" & Server.HtmlEncode(dtPatientInfo.Rows(0)("InPatient_ID").ToString()) & "</strong></td>"
                 sb &= "<td bgcolor='#F5F5F5'>Admit Date</td>"
                 If (Not IsDBNull(dtPatientInfo.Rows(0)("AdmitDate"))) Then
                     sb &= "<td><strong>" & genFunc.GetDateString(CDate(dtPatientInfo.Rows(0)("AdmitDate")), "dd/MM/yyyy hh:mm:ss tt") & "</strong></td>"
@@ -316,8 +317,10 @@ Partial Class NS_NSPrintPreview
                 sb &= "</tr>"
 
 
-                sb &= "</tr> </tbody></table>"
+                sb &= " </tbody></table>"
 
+            Else
+                sb &= "</tr> </tbody></table>"
             End If
 
             GenarateIpPatientInfo = sb
@@ -325,6 +328,7 @@ Partial Class NS_NSPrintPreview
             ' On any exception the caller's Replace receives Nothing. String.Replace then removes
             ' the [PATIENTDETAILS] placeholder rather than failing, and the report prints without
             ' patient details.
+            genFunc.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
             GenarateIpPatientInfo = Nothing
         End Try
     End Function

@@ -18,7 +18,7 @@ Public Class LabTransfusionRefundTests
     Private Shared Sub AssertPatientTable(ByVal html As String)
         Assert.Contains("<strong>Mr. John Smith</strong>", html)
         Assert.Contains("<strong>05/03/2024 02:05:09 PM</strong>", html)
-        Assert.Contains("<td><strong>12</strong></td></tr></tr> </tbody></table>" & vbLf, html)
+        Assert.Contains("<td><strong>12</strong></td></tr> </tbody></table>" & vbLf, html)
     End Sub
 
     <Fact>
@@ -102,7 +102,7 @@ Public Class LabTransfusionRefundTests
         Dim slno As String = Site.NewKey("T")
         Dim bag As String = Site.NewKey("B")
         Site.Sql("INSERT INTO BLOOD_TRANSFUSION (BMN_SLNO, PT_NO, IP_NO, BMC_CONTRANTAKEN, BCC_COMPONENTNAME, BLDGROUPNAME, BMC_FOLLOWINSTRUCT, BMC_BAGNO," &
-                 " BMD_BAGDATEOFCOLLECTION, BMD_BAGDATEOFEXPIRY, BAGBLDGROUP, BMC_CHILLS, BMC_FEVER) VALUES (@p0, @p1, @p2, 1, 'PRBC', 'B+', 'Slow', @p3, @p4, @p5, 'B+', 1, 1)",
+                 " BMD_BAGDATEOFCOLLECTION, BMD_BAGDATEOFEXPIRY, BAGBLDGROUP, BMC_CHILLS, BMC_FEVER) VALUES (@p0, @p1, @p2, 1, 'PRBC', 'B+', 'Slow if Hb < 10 & rising', @p3, @p4, @p5, 'B+', 1, 1)",
                  slno, PtNo, IpNo, bag, New Date(2024, 3, 1), New Date(2024, 4, 5))
         If withReadings Then
             Site.Sql("INSERT INTO BLOOD_TRANSFUSION_READING VALUES (@p0, 1, '10:00', 82, '120/80', 98.6, 18), (@p0, 2, '10:15', 88, '118/76', 99.1, 20)", slno)
@@ -116,6 +116,7 @@ Public Class LabTransfusionRefundTests
         Dim html As String = Transfusion(True)
         Assert.Contains("<td>Consent for transfusion</td><td>Yes</td>", html)
         Assert.Contains("<td>Type of blood component</td><td>PRBC</td>", html)
+        Assert.Contains("<td>Special instructions</td><td>Slow if Hb &lt; 10 &amp; rising</td>", html)
         Assert.Contains("<td>Date of collection</td><td>01/03/2024</td>", html)
         Assert.Contains("<td>Date of expiry</td><td>05/04/2024</td>", html)
         Assert.Contains("In Case of any reaction,", html)
@@ -176,7 +177,7 @@ Public Class LabTransfusionRefundTests
         Assert.Contains("Patient ID</td><td><strong>" & PtNo & "</strong>", html)
         Assert.Contains("<strong>Mr. John Smith</strong>", html)
         Assert.Contains("Admit Date</td><td><strong>05/03/2024 02:05:09 PM</strong>", html)
-        Assert.Contains("Ward Name</td> <td><strong>Ward A</strong></td><td bgcolor='#F5F5F5'>Bed</td> <td><strong>12</strong></td></tr></tr> </tbody></table>" & vbLf, html)
+        Assert.Contains("Ward Name</td> <td><strong>Ward A</strong></td><td bgcolor='#F5F5F5'>Bed</td> <td><strong>12</strong></td></tr> </tbody></table>" & vbLf, html)
         Assert.Contains("<td class='TableData'>1</td>" & vbLf & "<td class='TableData'>" & vbLf & "Paracetamol 500mg" & vbLf & "</td>" & vbLf & "<td class='TableData'> 10 </td>" & vbLf & "<td class='TableData'> 0 </td>", html)
         Assert.Contains("<td class='TableData'>2</td>" & vbLf & "<td class='TableData'>" & vbLf & "Ceftriaxone 1g" & vbLf & "</td>" & vbLf & "<td class='TableData'> 2 </td>" & vbLf & "<td class='TableData'> 1 </td>", html)
         Assert.Contains("<p>Doctor: Dr. Ann Lee MBBS Pathology</p>", html)
