@@ -159,12 +159,11 @@ Partial Class NS_NSPrintPreview
                     Incidentclassify.AppendLine("<table style='width:100%;'>")
                     Incidentclassify.AppendLine("<tr>")
                     For i = 0 To dtclassify.Rows.Count - 1
-                        ' Cells are laid out three per row. A new row opens before index 3 and 6,
-                        ' and rows close after index 2 and 5. The closing tag written after the
-                        ' loop ends the last row. For 7 codes the rows hold 3, 3 and 1 cells. From
-                        ' the tenth code on, no new row is opened, so those cells keep being added
-                        ' to the third row.
-                        If i = 3 Or i = 6 Then
+                        ' Cells are laid out three per row. A new row opens before every third
+                        ' index (3, 6, 9, ...), and each row but the last closes after index 2, 5,
+                        ' 8 and so on. The closing tag written after the loop ends the last row.
+                        ' For 7 codes the rows hold 3, 3 and 1 cells.
+                        If i > 0 And i Mod 3 = 0 Then
                             Incidentclassify.AppendLine("<tr>")
                         End If
                         Incidentclassify.AppendLine("<td style='width:30%;vertical-align:top;'>")
@@ -221,7 +220,7 @@ Partial Class NS_NSPrintPreview
                         Next
                         Incidentclassify.AppendLine("</table>")
                         Incidentclassify.AppendLine("</td>")
-                        If i = 2 Or i = 5 Then
+                        If i Mod 3 = 2 And i < dtclassify.Rows.Count - 1 Then
                             Incidentclassify.AppendLine("</tr>")
                         End If
 

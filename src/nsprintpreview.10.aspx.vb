@@ -141,11 +141,11 @@ Partial Public Class NS_NSPrintPreview
                     dtClass = dv.ToTable(True, "IM_CODE")
                     sbTypeIncidentDtls.AppendLine("<table style='width:100%;'>")
                     sbTypeIncidentDtls.AppendLine("<tr>")
-                    ' Cells are laid out three to a row: a row opens before indexes 3 and 6 and
-                    ' closes after indexes 2 and 5. Codes past the ninth stay in the third row,
-                    ' which is closed after the loop.
+                    ' Cells are laid out three to a row: a row opens before every third index
+                    ' (3, 6, 9, ...) and, but for the last row, closes after indexes 2, 5, 8 and
+                    ' so on. The last row is closed after the loop.
                     For itr = 0 To dtClass.Rows.Count - 1
-                        If itr = 3 Or itr = 6 Then
+                        If itr > 0 And itr Mod 3 = 0 Then
                             sbTypeIncidentDtls.AppendLine("<tr>")
                         End If
                         sbTypeIncidentDtls.AppendLine("<td style='width:30%;vertical-align:top;'>")
@@ -198,7 +198,7 @@ Partial Public Class NS_NSPrintPreview
                         Next
                         sbTypeIncidentDtls.AppendLine("</table>")
                         sbTypeIncidentDtls.AppendLine("</td>")
-                        If itr = 2 Or itr = 5 Then
+                        If itr Mod 3 = 2 And itr < dtClass.Rows.Count - 1 Then
                             sbTypeIncidentDtls.AppendLine("</tr>")
                         End If
                     Next
@@ -430,7 +430,7 @@ Partial Public Class NS_NSPrintPreview
                     FtpImagePath = FtpImagePath.TrimEnd("/"c)
                     WebImagePath = WebImagePath.TrimEnd("/"c)
                     Dim sImgPath As String = WebImagePath & "/" & sUploadedPath
-                    Dim ftpRequest As FtpWebRequest = DirectCast(WebRequest.Create(hosSettingInfo.FtpImagePath & "/" & sUploadedPath), FtpWebRequest)
+                    Dim ftpRequest As FtpWebRequest = DirectCast(WebRequest.Create(FtpImagePath & "/" & sUploadedPath), FtpWebRequest)
 
                     ' A detailed directory listing is requested, one text line per entry, and the
                     ' file name is read out of each line below.
