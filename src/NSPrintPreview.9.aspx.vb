@@ -80,6 +80,7 @@ Partial Class NS_NSPrintPreview
                     ' server culture. A time of 14:07:09 prints as 02:07:09 PM.
                     sDate = sIDate.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture)
                     strHtml = strHtml.Replace("[IncidentDate]", sDate)
+                    strHtml = strHtml.Replace("[IncidentTime]", String.Empty)
 
                 Else
                     strHtml = strHtml.Replace("[IncidentTime]", String.Empty)

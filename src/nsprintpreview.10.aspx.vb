@@ -67,6 +67,7 @@ Partial Public Class NS_NSPrintPreview
                     ' AM/PM marker and separators the same whatever the server culture is.
                     Dim evntdate As String = dtEvent.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture)
                     sHTMLCode = sHTMLCode.Replace("[IncidentDate]", evntdate)
+                    sHTMLCode = sHTMLCode.Replace("[IncidentTime]", String.Empty)
                 Else
                     sHTMLCode = sHTMLCode.Replace("[IncidentTime]", String.Empty)
                     sHTMLCode = sHTMLCode.Replace("[IncidentDate]", String.Empty)
