@@ -148,7 +148,7 @@ Partial Public Class NS_NSPrintPreview
                 sWholeMessage.AppendLine("<th  style='text-align: center;width: 3%;'>ml</th>")
             End If
             sWholeMessage.AppendLine("<th  style='text-align: center;width: 3%;'>Total</th>")
-            sWholeMessage.AppendLine("<tr>")
+            sWholeMessage.AppendLine("</tr>")
 
             Dim iTotalBalance_UKF As Double
             Dim sTotalBalance_UKF, sTotalBladderIrrgn_UKF As Double
@@ -183,10 +183,11 @@ Partial Public Class NS_NSPrintPreview
                     'ORAL
                     Dim strInTakeMaster_UKF As String = ""
                     Dim sStrInTakeItemId As String = ""
-                    ' This reads as "value is not null". A non-null item id must match an item,
-                    ' because Rows(0) throws when the lookup returns no rows.
+                    ' This reads as "value is not null". An item id that matches no active item
+                    ' prints a blank name.
                     If If(IsDBNull(ODTInOut.Rows(ikv)("ITEM_OR")), False, True) Then
-                        strInTakeMaster_UKF = objIntakeOutputBLL.GetInOutItem("", "", "FIRSTIN", "1", ODTInOut.Rows(ikv)("ITEM_OR").ToString(), "").Rows(0)("ITEM")
+                        Dim dtOrItem As DataTable = objIntakeOutputBLL.GetInOutItem("", "", "FIRSTIN", "1", ODTInOut.Rows(ikv)("ITEM_OR").ToString(), "")
+                        strInTakeMaster_UKF = If(dtOrItem.Rows.Count > 0, dtOrItem.Rows(0)("ITEM"), "")
                     Else
                         strInTakeMaster_UKF = ""
                     End If
@@ -202,7 +203,8 @@ Partial Public Class NS_NSPrintPreview
                     Dim strInTakePar As String = ""
                     Dim strdinvalue As String = ""
                     If If(IsDBNull(ODTInOut.Rows(ikv)("ITEM_PAR")), False, True) Then
-                        strInTakePar = objIntakeOutputBLL.GetInOutItem("", "", "SECONDIN", "1", ODTInOut.Rows(ikv)("ITEM_PAR").ToString(), "").Rows(0)("ITEM")
+                        Dim dtParItem As DataTable = objIntakeOutputBLL.GetInOutItem("", "", "SECONDIN", "1", ODTInOut.Rows(ikv)("ITEM_PAR").ToString(), "")
+                        strInTakePar = If(dtParItem.Rows.Count > 0, dtParItem.Rows(0)("ITEM"), "")
                     Else
                         strInTakePar = ""
                     End If
@@ -218,7 +220,8 @@ Partial Public Class NS_NSPrintPreview
                     Dim strInTakeOth As String = ""
                     Dim sStrInTakeItem As String = ""
                     If If(IsDBNull(ODTInOut.Rows(ikv)("ITEM_OTH")), False, True) Then
-                        strInTakeOth = objIntakeOutputBLL.GetInOutItem("", "", "THIRDIN", "1", ODTInOut.Rows(ikv)("ITEM_OTH").ToString(), "").Rows(0)("ITEM")
+                        Dim dtOthItem As DataTable = objIntakeOutputBLL.GetInOutItem("", "", "THIRDIN", "1", ODTInOut.Rows(ikv)("ITEM_OTH").ToString(), "")
+                        strInTakeOth = If(dtOthItem.Rows.Count > 0, dtOthItem.Rows(0)("ITEM"), "")
                     Else
                         strInTakeOth = ""
                     End If
@@ -235,7 +238,8 @@ Partial Public Class NS_NSPrintPreview
                         Dim sStrInTakeBladderItem As String = ""
                         Dim iInTakeBladder As Double = 0.0
                         If If(IsDBNull(ODTInOut.Rows(ikv)("BLADDERINITEM")), False, True) Then
-                            sStrInTakeBladderItem = objIntakeOutputBLL.GetInOutItem("", "", "FIRSTIN", "1", ODTInOut.Rows(ikv)("BLADDERINITEM").ToString(), "").Rows(0)("ITEM")
+                            Dim dtInBladderItem As DataTable = objIntakeOutputBLL.GetInOutItem("", "", "FIRSTIN", "1", ODTInOut.Rows(ikv)("BLADDERINITEM").ToString(), "")
+                            sStrInTakeBladderItem = If(dtInBladderItem.Rows.Count > 0, dtInBladderItem.Rows(0)("ITEM"), "")
                         Else
                             sStrInTakeBladderItem = ""
                         End If
@@ -290,7 +294,7 @@ Partial Public Class NS_NSPrintPreview
                     Dim dtOutItem As New DataTable
                     If If(IsDBNull(ODTInOut.Rows(ikv)("OUT_OTHITEM")), False, True) Then
 
-                        ' Unlike the other lookups, this one checks the row count, so an unknown
+                        ' Like the other lookups, this one checks the row count, so an unknown
                         ' item id prints a blank name instead of throwing.
                         dtOutItem = objIntakeOutputBLL.GetInOutItem("", "", "FOURTHOUT", "1", ODTInOut.Rows(ikv)("OUT_OTHITEM"), "")
                         If dtOutItem.Rows.Count > 0 Then
@@ -322,7 +326,8 @@ Partial Public Class NS_NSPrintPreview
                         Dim sStrOutBladderItem As String = ""
                         Dim iOutBladder As Double = 0.0
                         If If(IsDBNull(ODTInOut.Rows(ikv)("BLADDEROUTITEM")), False, True) Then
-                            sStrOutBladderItem = objIntakeOutputBLL.GetInOutItem("", "", "FIRSTOUT", "1", ODTInOut.Rows(ikv)("BLADDEROUTITEM").ToString(), "").Rows(0)("ITEM")
+                            Dim dtOutBladderItem As DataTable = objIntakeOutputBLL.GetInOutItem("", "", "FIRSTOUT", "1", ODTInOut.Rows(ikv)("BLADDEROUTITEM").ToString(), "")
+                            sStrOutBladderItem = If(dtOutBladderItem.Rows.Count > 0, dtOutBladderItem.Rows(0)("ITEM"), "")
                         Else
                             sStrOutBladderItem = ""
                         End If

@@ -68,7 +68,7 @@ Partial Class NS_NSPrintPreview
             IPConsultDto = IPConsultbll.GetIPConsultation(Request("IPNo"), Request("pt_no"), Request("DoCode"), dtadmsdt, "", "", Date.MinValue)
             Dim dtAdmiss As DataTable = IPConsultbll.Get_IPAdmissDetails(Request("IPNo"))
             criteria.Add("DoCode", "=", Request("DoCode"), "")
-            doctorDto = doctorbll.Retrieve(criteria).ElementAtOrDefault(0)
+            doctorDto = If(doctorbll.Retrieve(criteria).ElementAtOrDefault(0), New DoctorDto)
             Dim AdmitDate As String
             If Request("CallFrom") <> "PNS" Then
                 dtIntakeOuttakeHtml = dtIntakeOuttakeHtml.Replace("[DoctorName]", Server.HtmlEncode(doctorDto.DocName.ToString()))
@@ -244,7 +244,7 @@ Partial Class NS_NSPrintPreview
                 End If
                 InOuttakeHtml.AppendLine("<th  style='text-align: center;width: 3%;'>Total</th>")
 
-                InOuttakeHtml.AppendLine("<tr>")
+                InOuttakeHtml.AppendLine("</tr>")
 
                 IntakeOutputDto.SLNO = dtIntakeOut.Rows(0).Item("SLNO")
                 If Request("CallFrom") <> "" Then
@@ -291,7 +291,8 @@ Partial Class NS_NSPrintPreview
                         Dim orItmVal As String = ""
                         Dim orValue As String = ""
                         If Not IsDBNull(dtInoutEntry.Rows(PtIndex).Item("ITEM_OR")) Then
-                            orItmVal = IntakeOutputBLL.GetInOutItem("", "", "FIRSTIN", "1", dtInoutEntry.Rows(PtIndex).Item("ITEM_OR").ToString(), "").Rows(0).Item("ITEM")
+                            Dim orItm As DataTable = IntakeOutputBLL.GetInOutItem("", "", "FIRSTIN", "1", dtInoutEntry.Rows(PtIndex).Item("ITEM_OR").ToString(), "")
+                            orItmVal = If(orItm.Rows.Count > 0, orItm.Rows(0).Item("ITEM"), "")
                         Else
                             orItmVal = ""
                         End If
@@ -302,7 +303,8 @@ Partial Class NS_NSPrintPreview
                         Dim parItmVal As String = ""
                         Dim parValue As String = ""
                         If Not IsDBNull(dtInoutEntry.Rows(PtIndex).Item("ITEM_PAR")) Then
-                            parItmVal = IntakeOutputBLL.GetInOutItem("", "", "SECONDIN", "1", dtInoutEntry.Rows(PtIndex).Item("ITEM_PAR").ToString(), "").Rows(0).Item("ITEM")
+                            Dim parItm As DataTable = IntakeOutputBLL.GetInOutItem("", "", "SECONDIN", "1", dtInoutEntry.Rows(PtIndex).Item("ITEM_PAR").ToString(), "")
+                            parItmVal = If(parItm.Rows.Count > 0, parItm.Rows(0).Item("ITEM"), "")
                         Else
                             parItmVal = ""
                         End If
@@ -313,7 +315,8 @@ Partial Class NS_NSPrintPreview
                         Dim othItmVal As String = ""
                         Dim othValue As String = ""
                         If Not IsDBNull(dtInoutEntry.Rows(PtIndex).Item("ITEM_OTH")) Then
-                            othItmVal = IntakeOutputBLL.GetInOutItem("", "", "THIRDIN", "1", dtInoutEntry.Rows(PtIndex).Item("ITEM_OTH").ToString(), "").Rows(0).Item("ITEM")
+                            Dim othItm As DataTable = IntakeOutputBLL.GetInOutItem("", "", "THIRDIN", "1", dtInoutEntry.Rows(PtIndex).Item("ITEM_OTH").ToString(), "")
+                            othItmVal = If(othItm.Rows.Count > 0, othItm.Rows(0).Item("ITEM"), "")
                         Else
                             othItmVal = ""
                         End If
@@ -325,7 +328,8 @@ Partial Class NS_NSPrintPreview
                             Dim iBladderitem As String = ""
                             Dim iBladderoutval As Double = 0
                             If Not IsDBNull(dtInoutEntry.Rows(PtIndex).Item("BLADDERINITEM")) Then
-                                iBladderitem = IntakeOutputBLL.GetInOutItem("", "", "FIRSTIN", "1", dtInoutEntry.Rows(PtIndex).Item("BLADDERINITEM").ToString(), "").Rows(0).Item("ITEM")
+                                Dim iBladderItm As DataTable = IntakeOutputBLL.GetInOutItem("", "", "FIRSTIN", "1", dtInoutEntry.Rows(PtIndex).Item("BLADDERINITEM").ToString(), "")
+                                iBladderitem = If(iBladderItm.Rows.Count > 0, iBladderItm.Rows(0).Item("ITEM"), "")
                             Else
                                 iBladderitem = ""
                             End If
@@ -378,7 +382,8 @@ Partial Class NS_NSPrintPreview
                             Dim OBladderitem As String = ""
                             Dim OBladderoutval As Double = 0
                             If Not IsDBNull(dtInoutEntry.Rows(PtIndex).Item("BLADDEROUTITEM")) Then
-                                OBladderitem = IntakeOutputBLL.GetInOutItem("", "", "FIRSTOUT", "1", dtInoutEntry.Rows(PtIndex).Item("BLADDEROUTITEM").ToString(), "").Rows(0).Item("ITEM")
+                                Dim oBladderItm As DataTable = IntakeOutputBLL.GetInOutItem("", "", "FIRSTOUT", "1", dtInoutEntry.Rows(PtIndex).Item("BLADDEROUTITEM").ToString(), "")
+                                OBladderitem = If(oBladderItm.Rows.Count > 0, oBladderItm.Rows(0).Item("ITEM"), "")
                             Else
                                 OBladderitem = ""
                             End If

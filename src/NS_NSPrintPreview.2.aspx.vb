@@ -83,7 +83,7 @@ Partial Public Class NS_NSPrintPreview
             With _Criteria
                 .Add("DoCode", "=", Request.Item("DoCode"), "")
             End With
-            _DoctorDto = _DoctorBLL.Retrieve(_Criteria).ElementAtOrDefault(0)
+            _DoctorDto = If(_DoctorBLL.Retrieve(_Criteria).ElementAtOrDefault(0), New DoctorDto)
             _FileData = _FileData.Replace("[DoctorName]", HttpUtility.HtmlEncode(_DoctorDto.DocName.ToString))
             _FileData = _FileData.Replace("[DocQualification]", HttpUtility.HtmlEncode(_DoctorDto.DocQualification.ToString))
             _FileData = _FileData.Replace("[Speciality]", HttpUtility.HtmlEncode(_DoctorDto.Speciality.ToString))
@@ -151,7 +151,7 @@ Partial Public Class NS_NSPrintPreview
                 .Add("DoCode", "=", Request.Item("DoCode"), "")
             End With
 
-            _DoctorDto = _DoctorBLL.Retrieve(_Criteria).ElementAtOrDefault(0)
+            _DoctorDto = If(_DoctorBLL.Retrieve(_Criteria).ElementAtOrDefault(0), New DoctorDto)
 
             If Request.Item("CallFrom") <> "PNS" Then
                 ' Replace only affects placeholders still in the text. When PatientDetails already

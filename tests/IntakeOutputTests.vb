@@ -99,6 +99,18 @@ Public Class IntakeOutputTests
     End Sub
 
     <Fact>
+    Public Sub ChartAndSlipOfADoctorCodeWithNoDoctorStillPrint()
+        Dim k As String() = TwoEntryDay()
+        Site.Sql("INSERT INTO BLOOD_SUGAR_CHART (IPNO, BSC_DATE, TIME_TYPE, RES_TIME, BLOOD_SUGAR, USC_NAME) VALUES (@p0, CURRENT_DATE, 'Before Breakfast', '07:30', '142', 'Nurse A')", k(0))
+        Dim client As HttpClient = Site.SignedIn()
+        Dim html As String = Site.GetPage(client, "Page=BLOODSUGARCHART&IPNo=" & k(0) & "&PT_NO=" & k(1) & "&DoCode=" & Site.NewKey("D"))
+        Assert.Equal("142", Rows(html.Substring(html.IndexOf("Blood Sugar</th>"))).Single()(3))
+        Assert.Contains("Name: Mr. John Smith", html)
+        html = Site.GetPage(client, String.Format(Slip, k(0), k(1), Site.NewKey("D")) & "&CallFrom=InTake&Indate=15/12/2024")
+        Assert.Equal(EntryB, Rows(html.Substring(html.IndexOf("thIntakeHead")))(0))
+    End Sub
+
+    <Fact>
     Public Sub DayWithoutEntriesSaysNoDetailsFound()
         Dim k As String() = Admission()
         Dim html As String = Site.GetPage(Site.SignedIn(), String.Format(Slip, k(0), k(1), k(2)) & "&CallFrom=InTake&Indate=15/12/2024")
