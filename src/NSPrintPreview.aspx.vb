@@ -777,6 +777,7 @@ Partial Class NS_NSPrintPreview
         Catch ex As Exception
             Dim objfun As New GenFunction()
             objfun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl(), ex, "", "")
+            objfun.RunScript(Me, "ShowError('Error','The report could not be loaded.');", True)
         End Try
     End Function
 End Class
