@@ -74,9 +74,9 @@ Partial Class NS_NSPrintPreview
             ' empty Docode both skip the doctor placeholders.
             If Request("Docode") <> Nothing Then
                 criteria.Add("DoCode", "=", Request("Docode"), "")
-                ' Only the first matching doctor is used. Doctor fields are HTML-encoded because
-                ' they go into InnerHtml.
-                doctor = docBLL.Retrieve(criteria).ElementAtOrDefault(0)
+                ' Only the first matching doctor is used; with none, the placeholders are blanked.
+                ' Doctor fields are HTML-encoded because they go into InnerHtml.
+                doctor = If(docBLL.Retrieve(criteria).ElementAtOrDefault(0), doctor)
                 strHTML = strHTML.Replace("[DoctorName]", HttpUtility.HtmlEncode(doctor.DocName.ToString()))
                 strHTML = strHTML.Replace("[DocQualification]", HttpUtility.HtmlEncode(doctor.DocQualification.ToString()))
                 strHTML = strHTML.Replace("[Speciality]", HttpUtility.HtmlEncode(doctor.Speciality.ToString()))
@@ -132,7 +132,7 @@ Partial Class NS_NSPrintPreview
                             evedetails = String.Empty
                         End If
                         If evedetails <> String.Empty Then
-                            strDynamic = strDynamic & "</tr><td>Event Details:</td><td><b>" & evedetails & "</b></td></tr>"
+                            strDynamic = strDynamic & "<tr><td>Event Details:</td><td><b>" & evedetails & "</b></td></tr>"
                         End If
                         If strDynamic <> String.Empty Then
                             strVisit.AppendLine("<tr><td class='Subtitle'>Event Details</td></tr>")
@@ -203,7 +203,7 @@ Partial Class NS_NSPrintPreview
                             detectdetails = String.Empty
                         End If
                         If detectdetails <> String.Empty Then
-                            strDynamic = strDynamic & "</tr><td>Detected:</td><td><b>" & detectdetails & "</b></td></tr>"
+                            strDynamic = strDynamic & "<tr><td>Detected:</td><td><b>" & detectdetails & "</b></td></tr>"
                         End If
                         If strDynamic <> String.Empty Then
                             strVisit.AppendLine("<tr><td class='Subtitle'>Detected</td></tr>")
@@ -224,7 +224,7 @@ Partial Class NS_NSPrintPreview
                             surgerydetails = String.Empty
                         End If
                         If surgerydetails <> String.Empty Then
-                            strDynamic = strDynamic & "</tr><td>Type of Surgery:</td><td><b>" & surgerydetails & "</b></td></tr>"
+                            strDynamic = strDynamic & "<tr><td>Type of Surgery:</td><td><b>" & surgerydetails & "</b></td></tr>"
                         End If
                         If strDynamic <> String.Empty Then
                             strVisit.AppendLine("<tr><td class='Subtitle'>Type of Surgery</td></tr>")
@@ -257,7 +257,7 @@ Partial Class NS_NSPrintPreview
                             prosdetails = String.Empty
                         End If
                         If prosdetails <> String.Empty Then
-                            strDynamic = strDynamic & "</tr><td>Prosthetic Implant:</td><td><b>" & prosdetails & "</b></td></tr>"
+                            strDynamic = strDynamic & "<tr><td>Prosthetic Implant:</td><td><b>" & prosdetails & "</b></td></tr>"
                         End If
                         If strDynamic <> String.Empty Then
                             strVisit.AppendLine("<tr><td class='Subtitle'>Prosthetic Implant</td></tr>")
@@ -274,7 +274,7 @@ Partial Class NS_NSPrintPreview
                             procdetails = String.Empty
                         End If
                         If procdetails <> String.Empty Then
-                            strDynamic = strDynamic & "</tr><td>Multiple surgical procedures through same incision:</td><td><b>" & procdetails & "</b></td></tr>"
+                            strDynamic = strDynamic & "<tr><td>Multiple surgical procedures through same incision:</td><td><b>" & procdetails & "</b></td></tr>"
                         End If
                         If strDynamic <> String.Empty Then
                             strVisit.AppendLine("<tr><td class='Subtitle'>Multiple surgical procedures through same incision</td></tr>")
@@ -398,6 +398,9 @@ Partial Class NS_NSPrintPreview
                             strVisit.AppendLine("<tr><td  class='Subtitle'>Patient outcome</td></tr>")
                             strVisit.AppendLine(strDynamic)
                         End If
+                        strVisit.AppendLine("</table>")
+                        strVisit.AppendLine("</div>")
+                        strVisit.AppendLine("</div>")
                     Next
                 End If
             Else

@@ -140,7 +140,7 @@ Partial Public Class NS_NSPrintPreview
                 End If
 
                 str = str & "</tr>"
-                str = str & "</tr> </tbody></table>"
+                str = str & "</table>"
             End If
             ' The placeholder is replaced even when no inpatient row was found, so the token never
             ' reaches the printed page.

@@ -89,7 +89,7 @@ Partial Class NS_NSPrintPreview
             If Request("Docode") <> Nothing Then
                 oCriteria.Add("DoCode", "=", Request("Docode"), "")
 
-                oDocAdd = oDocBLL.Retrieve(oCriteria)(0)
+                oDocAdd = If(oDocBLL.Retrieve(oCriteria).ElementAtOrDefault(0), oDocAdd)
                 stData = stData.Replace("[DoctorName]", oDocAdd.DocName.ToString())
                 stData = stData.Replace("[DocQualification]", oDocAdd.DocQualification.ToString())
                 stData = stData.Replace("[Speciality]", oDocAdd.Speciality.ToString())
@@ -163,6 +163,9 @@ Partial Class NS_NSPrintPreview
                             strCurrentRequest.AppendLine("<tr><td  class='Subtitle'>Patient is transferred To/From</td></tr>")
                             strCurrentRequest.AppendLine(strData)
                         End If
+                        strCurrentRequest.AppendLine("</table>")
+                        strCurrentRequest.AppendLine("</div>")
+                        strCurrentRequest.AppendLine("</div>")
 
 
                         strData = String.Empty
@@ -245,27 +248,27 @@ Partial Class NS_NSPrintPreview
                                         If Not IsDBNull(oPro.Rows(i)("ProDesc")) Then
                                             If i = 0 Then
                                                 strProID1 = oPro.Rows(i)("ProCode").ToString
-                                                strCurrentRequest.AppendLine("<td style='width:20%;' class='TableHead'><label id='lblFirstProc' style='font-weight:bold;' runat='server'>" & oPro.Rows(i)("ProDesc").ToString & "</label></td>")
+                                                strCurrentRequest.AppendLine("<td style='width:20%;' class='TableHead'><label id='lblFirstProc' style='font-weight:bold;' runat='server'>" & HttpUtility.HtmlEncode(oPro.Rows(i)("ProDesc").ToString) & "</label></td>")
                                                 RespAcidoesBln = 1
                                             End If
                                             If i = 1 Then
                                                 strProID2 = oPro.Rows(i)("ProCode").ToString
                                                 If strProID2 <> strProID1 Then
-                                                    strCurrentRequest.AppendLine("<td style='width:20%;' class='TableHead'><label id='lblSecondProc' style='font-weight:bold;' runat='server'>" & oPro.Rows(i)("ProDesc").ToString & "</label></td>")
+                                                    strCurrentRequest.AppendLine("<td style='width:20%;' class='TableHead'><label id='lblSecondProc' style='font-weight:bold;' runat='server'>" & HttpUtility.HtmlEncode(oPro.Rows(i)("ProDesc").ToString) & "</label></td>")
                                                     RespAlkalosisBln = 1
                                                 End If
                                             End If
                                             If i = 2 Then
                                                 strProID3 = oPro.Rows(i)("ProCode").ToString
                                                 If strProID3 <> strProID2 And strProID3 <> strProID1 Then
-                                                    strCurrentRequest.AppendLine("<td style='width:20%;' class='TableHead'><label id='lblThirdProc' style='font-weight:bold;' runat='server'>" & oPro.Rows(i)("ProDesc").ToString & "</label></td>")
+                                                    strCurrentRequest.AppendLine("<td style='width:20%;' class='TableHead'><label id='lblThirdProc' style='font-weight:bold;' runat='server'>" & HttpUtility.HtmlEncode(oPro.Rows(i)("ProDesc").ToString) & "</label></td>")
                                                     MetAcidoesBln = 1
                                                 End If
                                             End If
                                             If i = 3 Then
                                                 strProID4 = oPro.Rows(i)("ProCode").ToString
                                                 If strProID4 <> strProID3 And strProID4 <> strProID2 And strProID4 <> strProID1 Then
-                                                    strCurrentRequest.AppendLine("<td style='width:20%;' class='TableHead'><label id='lblThirdProc' style='font-weight:bold;' runat='server'>" & oPro.Rows(i)("ProDesc").ToString & "</label></td>")
+                                                    strCurrentRequest.AppendLine("<td style='width:20%;' class='TableHead'><label id='lblThirdProc' style='font-weight:bold;' runat='server'>" & HttpUtility.HtmlEncode(oPro.Rows(i)("ProDesc").ToString) & "</label></td>")
                                                     MetAlkloseBln = 1
                                                 End If
                                             End If
@@ -303,7 +306,7 @@ Partial Class NS_NSPrintPreview
                                             strCurrentRequest.AppendLine(CDate(oLab.Rows(j)("TSD_ENTDATE")).ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture))
                                         ElseIf j = 8 Then
                                             strCurrentRequest.AppendLine(CDate(oLab.Rows(j)("TSD_ENTDATE")).ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture))
-                                        ElseIf j = 9 Then
+                                        Else
                                             strCurrentRequest.AppendLine(CDate(oLab.Rows(j)("TSD_ENTDATE")).ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture))
                                         End If
                                     End If
@@ -315,61 +318,61 @@ Partial Class NS_NSPrintPreview
 
                                             If j = 0 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 1 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 2 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 3 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 4 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 5 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 6 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 7 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 8 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
-                                            ElseIf j = 9 Then
+                                            Else
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
@@ -379,67 +382,67 @@ Partial Class NS_NSPrintPreview
                                     End If
 
 
-                                    If strProID2 <> String.Empty Then
+                                    If RespAlkalosisBln = 1 Then
                                         strCurrentRequest.AppendLine("<td style='width:15%;padding-left:3px;' class='TableData'>")
                                         If strProID2 = oLab.Rows(j)("PD_CODE").ToString() AndAlso ((Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Or (Not IsDBNull(oLab.Rows(j)("TSN_RESULT")))) Then
 
                                             If j = 0 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 1 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 2 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 3 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 4 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 5 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 6 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 7 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 8 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
-                                            ElseIf j = 9 Then
+                                            Else
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
@@ -449,67 +452,67 @@ Partial Class NS_NSPrintPreview
                                     End If
 
 
-                                    If strProID3 <> String.Empty Then
+                                    If MetAcidoesBln = 1 Then
                                         strCurrentRequest.AppendLine("<td style='width:15%;padding-left:3px;' class='TableData'>")
                                         If strProID3 = oLab.Rows(j)("PD_CODE").ToString() AndAlso ((Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Or (Not IsDBNull(oLab.Rows(j)("TSN_RESULT")))) Then
 
                                             If j = 0 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 1 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 2 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 3 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 4 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 5 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 6 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 7 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 8 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
-                                            ElseIf j = 9 Then
+                                            Else
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
@@ -519,67 +522,67 @@ Partial Class NS_NSPrintPreview
                                     End If
 
 
-                                    If strProID4 <> String.Empty Then
+                                    If MetAlkloseBln = 1 Then
                                         strCurrentRequest.AppendLine("<td style='width:15%;padding-left:3px;' class='TableData'>")
                                         If strProID4 = oLab.Rows(j)("PD_CODE").ToString() AndAlso ((Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Or (Not IsDBNull(oLab.Rows(j)("TSN_RESULT")))) Then
 
                                             If j = 0 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 1 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 2 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 3 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 4 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 5 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 6 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 7 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
                                             ElseIf j = 8 Then
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If
-                                            ElseIf j = 9 Then
+                                            Else
                                                 If (Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Then
-                                                    strCurrentRequest.AppendLine(oLab.Rows(j)("TSC_RESULT").ToString())
+                                                    strCurrentRequest.AppendLine(HttpUtility.HtmlEncode(oLab.Rows(j)("TSC_RESULT").ToString()))
                                                 Else
                                                     strCurrentRequest.AppendLine(oLab.Rows(j)("TSN_RESULT").ToString())
                                                 End If

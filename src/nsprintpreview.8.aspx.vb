@@ -147,8 +147,8 @@ Partial Public Class NS_NSPrintPreview
                 StrIPPatientInfo += "</tr>"
 
 
-                'end row
-                StrIPPatientInfo += "</tr> </tbody></table>"
+                'end table
+                StrIPPatientInfo += "</table>"
             End If
 
             strHtmlString = strHtmlString.Replace("[tableIPPatientInfo]", StrIPPatientInfo)

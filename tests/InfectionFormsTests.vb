@@ -66,6 +66,8 @@ Public Class InfectionFormsTests
         Assert.Contains("<td>" & a(0) & "</td><td>Patient Name</td><td>Mr. John Smith</td>", html)
         Dim details As String = html.Substring(html.IndexOf("<div><div class='TSDashBoard"), html.IndexOf("Printed on") - html.IndexOf("<div><div class='TSDashBoard"))
         Assert.Equal(2, Count(details, ">Surgical Procedure<"))
+        Assert.Equal(Count(details, "<div"), Count(details, "</div>"))
+        Assert.Equal(Count(details, "<table"), Count(details, "</table>"))
         Assert.Matches("Date of Procedure</td></tr>\s*<tr><td [^>]*>14/11/2026 09:30:00</td>", details)
         Assert.Matches("(?s)Appendectomy.*<b>Superficial</b>.*>Purulent Drainage,Fever<.*>Positive culture<.*<b>During Admission</b>.*<b>Elective</b>.*>2 hrs<" &
                        ".*Hernia repair.*<b>Deep</b>.*<b>Post-Discharge</b>", details)
@@ -93,17 +95,23 @@ Public Class InfectionFormsTests
     <Fact>
     Public Sub UtiFormShowsLabResultsByMappedProcedure()
         Dim a As String() = NewUtiRequest()
+        For d As Integer = 17 To 25
+            Site.Sql("INSERT INTO NS_UTI_LABRESULT VALUES (@p0, @p1, 'TLC1', @p2, NULL, @p3)", a(0), a(1), New Date(2024, 3, d, 8, 0, 0), 9000 + d)
+        Next
+        Site.Sql("INSERT INTO NS_UTI_LABRESULT VALUES (@p0, @p1, 'UCS1', @p2, 'Pus cells < 5/hpf & no casts', NULL)", a(0), a(1), New Date(2024, 3, 26, 8, 0, 0))
         Site.Sql("DELETE FROM NS_UTI_PROCEDURE")
-        Site.Sql("INSERT INTO NS_UTI_PROCEDURE VALUES (1, 'TLC1', 'Total count'), (2, 'UCS1', 'Urine culture')")
+        Site.Sql("INSERT INTO NS_UTI_PROCEDURE VALUES (1, 'TLC1', 'Total count'), (2, 'UCS1', 'Urine culture & sensitivity'), (3, 'TLC1', 'Total count')")
         Try
             Dim html As String = Site.GetPage(Site.SignedIn(), "Page=UTIFORMENTRY&PT_NO=" & a(0) & "&IP_NO=" & a(1) & "&DoCode=" & a(2) & "&ReqNo=" & a(3))
             Assert.Matches("Diagnosis</td></tr>\s*<tr><td[^>]*>UTI</td>", html)
             Assert.Contains(">14/03/2024 09:00:00 AM</td>", html)
             Assert.Contains(">Fever ( > 38° C),Urgency</td>", html)
             Assert.Contains(">Blood culture</td>", html)
-            Assert.Matches("<b>Date</b></td>\s*<td[^>]*><label[^>]*>Total count</label></td>\s*<td[^>]*><label[^>]*>Urine culture</label></td>\s*</tr>", html)
+            Assert.Matches("<b>Date</b></td>\s*<td[^>]*><label[^>]*>Total count</label></td>\s*<td[^>]*><label[^>]*>Urine culture &amp; sensitivity</label></td>\s*</tr>", html)
             Assert.Matches("15/03/2024 08:00:00 AM\s*</td>\s*<td[^>]*>\s*11000\s*</td>\s*<td[^>]*>\s*</td>\s*</tr>", html)
             Assert.Matches("16/03/2024 09:30:00 PM\s*</td>\s*<td[^>]*>\s*</td>\s*<td[^>]*>\s*E. coli\s*</td>\s*</tr>", html)
+            Assert.Matches("25/03/2024 08:00:00 AM\s*</td>\s*<td[^>]*>\s*9025\s*</td>\s*<td[^>]*>\s*</td>\s*</tr>", html)
+            Assert.Matches("26/03/2024 08:00:00 AM\s*</td>\s*<td[^>]*>\s*</td>\s*<td[^>]*>\s*Pus cells &lt; 5/hpf &amp; no casts\s*</td>\s*</tr>", html)
             Assert.Matches(">\s*Ceftriaxone\s*</td>\s*<td[^>]*>\s*16/03/2024 10:00:00 AM\s*</td>\s*<td[^>]*>\s*</td>\s*<td[^>]*>\s*3\s*</td>", html)
         Finally
             Site.Sql("DELETE FROM NS_UTI_PROCEDURE")
