@@ -190,10 +190,9 @@ Partial Public Class NS_NSPrintPreview
             htmlTamp = htmlTamp.Replace("[AdmitDate]", AdmitDate)
 
             docCriteria.Add("DoCode", "=", Request("DoCode"), "")
-            ' Relies on at least one doctor matching DoCode. Otherwise taking the first result
-            ' fails and the method returns False.
-            doctorInfo = doctorBusiness.Retrieve(docCriteria)(0)
-            htmlTamp = htmlTamp.Replace("[DoctorName]", doctorInfo.DocName.ToString())
+            ' The first doctor matching DoCode is used; with none, the doctor name is blank.
+            doctorInfo = If(doctorBusiness.Retrieve(docCriteria).ElementAtOrDefault(0), New DoctorDto)
+            htmlTamp = htmlTamp.Replace("[DoctorName]", Server.HtmlEncode(doctorInfo.DocName.ToString()))
 
             PrintAreaDiv.InnerHtml = htmlTamp
             MewsChart = True

@@ -90,9 +90,9 @@ Partial Class NS_NSPrintPreview
                 oCriteria.Add("DoCode", "=", Request("Docode"), "")
 
                 oDocAdd = If(oDocBLL.Retrieve(oCriteria).ElementAtOrDefault(0), oDocAdd)
-                stData = stData.Replace("[DoctorName]", oDocAdd.DocName.ToString())
-                stData = stData.Replace("[DocQualification]", oDocAdd.DocQualification.ToString())
-                stData = stData.Replace("[Speciality]", oDocAdd.Speciality.ToString())
+                stData = stData.Replace("[DoctorName]", HttpUtility.HtmlEncode(oDocAdd.DocName.ToString()))
+                stData = stData.Replace("[DocQualification]", HttpUtility.HtmlEncode(oDocAdd.DocQualification.ToString()))
+                stData = stData.Replace("[Speciality]", HttpUtility.HtmlEncode(oDocAdd.Speciality.ToString()))
 
             End If
 

@@ -71,6 +71,8 @@ Public Class InfectionFormsTests
         Assert.Matches("Date of Procedure</td></tr>\s*<tr><td [^>]*>14/11/2026 09:30:00</td>", details)
         Assert.Matches("(?s)Appendectomy.*<b>Superficial</b>.*>Purulent Drainage,Fever<.*>Positive culture<.*<b>During Admission</b>.*<b>Elective</b>.*>2 hrs<" &
                        ".*Hernia repair.*<b>Deep</b>.*<b>Post-Discharge</b>", details)
+        html = Site.GetPage(Site.SignedIn(), "Page=SURGICALSITEINFECTION&PT_NO=" & a(0) & "&IP_NO=" & a(1) & "&DoCode=" & Site.NewKey("D") & "&ReqNo=" & req)
+        Assert.Equal(2, Count(html, ">Surgical Procedure<"))
     End Sub
 
     <Fact>

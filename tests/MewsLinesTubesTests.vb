@@ -55,6 +55,7 @@ Public Class MewsLinesTubesTests
         Assert.Contains("<tr><td>Respiratory Rate</td><td class='mewsscore1'>16</td><td class='mewsscore0'>12</td></tr>", html)
         Assert.Contains("<tr><td>Heart Rate</td><td class='mewsscore1'>105</td><td class='mewsscore2'>120</td></tr>", html)
         Assert.Contains("<tr><th>MEWS Score</th><th>2</th><th>2</th></tr>", html)
+        Assert.Contains("<tr><th>MEWS Score</th><th>2</th><th>2</th></tr>", MewsPage((a.PtNo, a.IpNo, NewKey("D")), ""))
     End Sub
 
     <Fact>
