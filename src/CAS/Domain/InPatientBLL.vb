@@ -11,9 +11,9 @@ Namespace Cylaza.Mediware.CAS.Domain
                 " FROM IP_ADMISSION I JOIN PATIENT P ON P.PT_NO = I.PT_NO LEFT JOIN DOCTOR D ON D.DO_CODE = I.DO_CODE WHERE I.IP_NO = @p0", ipNo)
         End Function
 
-        ''' <summary>The admissions of a patient (of every patient for Nothing), newest first.</summary>
+        ''' <summary>The admissions of a patient, newest first.</summary>
         Public Function GetPatientAdmissonsList(ByVal ptNo As String) As DataTable
-            Return DataAccess.GetDataTable("SELECT IP_NO, PT_NO, IPD_DATE FROM IP_ADMISSION WHERE CAST(@p0 AS text) IS NULL OR PT_NO = @p0 ORDER BY IPD_DATE DESC", ptNo)
+            Return DataAccess.GetDataTable("SELECT IP_NO, PT_NO, IPD_DATE FROM IP_ADMISSION WHERE PT_NO = @p0 ORDER BY IPD_DATE DESC", ptNo)
         End Function
     End Class
 End Namespace
