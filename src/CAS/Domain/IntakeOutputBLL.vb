@@ -19,19 +19,25 @@ Namespace Cylaza.Mediware.CAS.Domain
                 dto.IPNO, singleDay, dto.INDATE)
         End Function
 
-        ''' <summary>The entries of the day summary dto.SLNO, newest first, with INTIME as display text.</summary>
-        Public Function GetInoutEntryDetails(ByVal dto As IntakeOutputDto, ByVal a As Boolean) As DataTable
+        ''' <summary>
+        ''' The entries of the day summary dto.SLNO, newest first, with INTIME as display text; callFromPR
+        ''' (True from the CallFrom=PR slip) does not change the result.
+        ''' </summary>
+        Public Function GetInoutEntryDetails(ByVal dto As IntakeOutputDto, ByVal callFromPR As Boolean) As DataTable
             Return DataAccess.GetDataTable("SELECT E.*, TO_CHAR(E.INTAKETIME, 'DD/MM/YYYY HH12:MI AM') AS INTIME FROM INOUT_ENTRY E" &
                 " WHERE E.SLNO = CAST(@p0 AS integer) ORDER BY E.INTAKETIME DESC", dto.SLNO)
         End Function
 
         ''' <summary>The item master row (column ITEM) of an item id in a category such as FIRSTIN or FOURTHOUT.</summary>
-        Public Function GetInOutItem(ByVal a As String, ByVal b As String, ByVal category As String, ByVal active As String, ByVal itemId As String, ByVal c As String) As DataTable
+        Public Function GetInOutItem(ByVal unused1 As String, ByVal unused2 As String, ByVal category As String, ByVal active As String, ByVal itemId As String, ByVal unused3 As String) As DataTable
             Return DataAccess.GetDataTable("SELECT ITEM_ID, CATEGORY, ITEM FROM INOUT_ITEM WHERE CATEGORY = @p0 AND ACTIVE = @p1 AND ITEM_ID = CAST(@p2 AS integer)", category, active, itemId)
         End Function
 
-        ''' <summary>The infusion and transfusion quantity given to an admission from fromTime up to (not including) toTime.</summary>
-        Public Function GetTotalInfusionTransQty(ByVal ipNo As String, ByVal fromTime As Date, ByVal toTime As Date, ByVal a As Boolean) As Double
+        ''' <summary>
+        ''' The infusion and transfusion quantity given to an admission from fromTime up to (not including)
+        ''' toTime; callFromPR (True from the CallFrom=PR slip) does not change the result.
+        ''' </summary>
+        Public Function GetTotalInfusionTransQty(ByVal ipNo As String, ByVal fromTime As Date, ByVal toTime As Date, ByVal callFromPR As Boolean) As Double
             Dim dt As DataTable = DataAccess.GetDataTable("SELECT COALESCE(SUM(QTY), 0) AS QTY FROM INFUSION_TRANSFUSION WHERE IPNO = @p0 AND GIVENTIME >= @p1 AND GIVENTIME < @p2", ipNo, fromTime, toTime)
             Return Convert.ToDouble(dt.Rows(0)("QTY"))
         End Function

@@ -12,7 +12,7 @@ Namespace Cylaza.Mediware.CAS.Domain
         End Function
 
         ''' <summary>The blood sugar readings of an admission on one day in time order, date and time as text.</summary>
-        Public Function GetBloodSugarChart(ByVal ipNo As String, ByVal chartDate As Date, ByVal a As Boolean) As DataTable
+        Public Function GetBloodSugarChart(ByVal ipNo As String, ByVal chartDate As Date, ByVal unused As Boolean) As DataTable
             Return DataAccess.GetDataTable("SELECT TO_CHAR(BSC_DATE, 'DD/MM/YYYY') AS BSC_DATE, TIME_TYPE, TO_CHAR(RES_TIME, 'HH24:MI') AS RES_TIME, BLOOD_SUGAR," &
                 " URINE_KETO, INSU_TYPE, INSU_DOSE, USC_NAME, VERIFYUSER FROM BLOOD_SUGAR_CHART WHERE IPNO = @p0 AND BSC_DATE = CAST(@p1 AS date) ORDER BY RES_TIME, BSC_SLNO",
                 ipNo, chartDate)
