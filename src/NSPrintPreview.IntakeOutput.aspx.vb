@@ -275,15 +275,15 @@ Partial Class NS_NSPrintPreview
                         Dim intakeItemOr As Double = 0
                         Dim intakeItemPar As Double = 0
                         Dim intakeItemOth As Double = 0
-                        Dim intakeNgt As Double = 0
-                        Dim outDrain1 As Double = 0
+                        Dim outNgt As Double = 0
+                        Dim outDrain As Double = 0
                         Dim outUrine As Double = 0
                         Dim outAddlVal As Double = 0
                         Dim subTotIn As Double = 0
-                        Dim subTotOut As Double = 0
+                        Dim rowBalance As Double = 0
                         Dim bladderValueIn As Double = 0
                         Dim bladderValueOut As Double = 0
-                        Dim totBaldderOut As Double = 0
+                        Dim subTotOut As Double = 0
                         InOuttakeHtml.AppendLine("<tr style='cursor: none;'>")
                         InOuttakeHtml.AppendLine("<td >" & PtIndex + 1 & "</td>")
 
@@ -326,32 +326,32 @@ Partial Class NS_NSPrintPreview
                         intakeItemOth += Convert.ToDouble(dtInoutEntry.Rows(PtIndex).Item("VALUE_OTH"))
                         If NurseStationDto.SHOWBLADDERIRRGN = True Then
                             Dim iBladderitem As String = ""
-                            Dim iBladderoutval As Double = 0
+                            Dim iBladderInval As Double = 0
                             If Not IsDBNull(dtInoutEntry.Rows(PtIndex).Item("BLADDERINITEM")) Then
                                 Dim iBladderItm As DataTable = IntakeOutputBLL.GetInOutItem("", "", "FIRSTIN", "1", dtInoutEntry.Rows(PtIndex).Item("BLADDERINITEM").ToString(), "")
                                 iBladderitem = If(iBladderItm.Rows.Count > 0, iBladderItm.Rows(0).Item("ITEM"), "")
                             Else
                                 iBladderitem = ""
                             End If
-                            iBladderoutval = dtInoutEntry.Rows(PtIndex).Item("IN_BLADDERVALUE")
+                            iBladderInval = dtInoutEntry.Rows(PtIndex).Item("IN_BLADDERVALUE")
                             InOuttakeHtml.AppendLine("<td style='padding-left: 5px;'>" + Server.HtmlEncode(iBladderitem) + "</td>")
-                            InOuttakeHtml.AppendLine("<td style='text-align: right;'>" & iBladderoutval & "</td>")
+                            InOuttakeHtml.AppendLine("<td style='text-align: right;'>" & iBladderInval & "</td>")
 
                             bladderValueIn += Convert.ToDouble(dtInoutEntry.Rows(PtIndex).Item("IN_BLADDERVALUE"))
                         End If
                         subTotIn = intakeItemOr + intakeItemPar + intakeItemOth + bladderValueIn
                         InOuttakeHtml.AppendLine("<td style='text-align: right;'>" & subTotIn & "</td>")
                         InOuttakeHtml.AppendLine("<td style='text-align: right;'>" & dtInoutEntry.Rows(PtIndex).Item("NGTOUT") & "</td>")
-                        intakeNgt += Convert.ToDouble(dtInoutEntry.Rows(PtIndex).Item("NGTOUT"))
-                        intakeNgt += Convert.ToDouble(dtInoutEntry.Rows(PtIndex).Item("OUT_NGT"))
+                        outNgt += Convert.ToDouble(dtInoutEntry.Rows(PtIndex).Item("NGTOUT"))
+                        outNgt += Convert.ToDouble(dtInoutEntry.Rows(PtIndex).Item("OUT_NGT"))
                         InOuttakeHtml.AppendLine("<td style='text-align: right;'>" & dtInoutEntry.Rows(PtIndex).Item("OUT_DRAIN1") & "</td>")
-                        outDrain1 += Convert.ToDouble(dtInoutEntry.Rows(PtIndex).Item("OUT_DRAIN1"))
+                        outDrain += Convert.ToDouble(dtInoutEntry.Rows(PtIndex).Item("OUT_DRAIN1"))
                         InOuttakeHtml.AppendLine("<td style='text-align: right;'>" & dtInoutEntry.Rows(PtIndex).Item("OUT_DRAIN2") & "</td>")
-                        outDrain1 += Convert.ToDouble(dtInoutEntry.Rows(PtIndex).Item("OUT_DRAIN2"))
+                        outDrain += Convert.ToDouble(dtInoutEntry.Rows(PtIndex).Item("OUT_DRAIN2"))
                         InOuttakeHtml.AppendLine("<td style='text-align: right;'>" & dtInoutEntry.Rows(PtIndex).Item("OUT_DRAIN3") & "</td>")
-                        outDrain1 += Convert.ToDouble(dtInoutEntry.Rows(PtIndex).Item("OUT_DRAIN3"))
+                        outDrain += Convert.ToDouble(dtInoutEntry.Rows(PtIndex).Item("OUT_DRAIN3"))
                         InOuttakeHtml.AppendLine("<td style='text-align: right;'>" & dtInoutEntry.Rows(PtIndex).Item("OUT_DRAIN4") & "</td>")
-                        outDrain1 += Convert.ToDouble(dtInoutEntry.Rows(PtIndex).Item("OUT_DRAIN4"))
+                        outDrain += Convert.ToDouble(dtInoutEntry.Rows(PtIndex).Item("OUT_DRAIN4"))
                         InOuttakeHtml.AppendLine("<td style='text-align: right;'>" & dtInoutEntry.Rows(PtIndex).Item("OUT_URINE") & "</td>")
                         outUrine += Convert.ToDouble(dtInoutEntry.Rows(PtIndex).Item("OUT_URINE"))
 
@@ -393,15 +393,15 @@ Partial Class NS_NSPrintPreview
 
                             bladderValueOut += Convert.ToDouble(dtInoutEntry.Rows(PtIndex).Item("OUT_BLADDERVALUE"))
                         End If
-                        totBaldderOut = intakeNgt + outDrain1 + outUrine + othOutValue + bladderValueOut
+                        subTotOut = outNgt + outDrain + outUrine + othOutValue + bladderValueOut
 
-                        InOuttakeHtml.AppendLine("<td style='text-align: right;'>" & totBaldderOut & "</td>")
+                        InOuttakeHtml.AppendLine("<td style='text-align: right;'>" & subTotOut & "</td>")
 
                         outAddlVal += Convert.ToDouble(dtInoutEntry.Rows(PtIndex).Item("OUT_OTHVALUE"))
-                        subTotOut = intakeItemOr + intakeItemPar + intakeItemOth + bladderValueIn - (intakeNgt + outDrain1 + outUrine + outAddlVal + bladderValueOut)
-                        InOuttakeHtml.AppendLine("<td style='text-align: right;'>" & subTotOut & "</td>")
+                        rowBalance = intakeItemOr + intakeItemPar + intakeItemOth + bladderValueIn - (outNgt + outDrain + outUrine + outAddlVal + bladderValueOut)
+                        InOuttakeHtml.AppendLine("<td style='text-align: right;'>" & rowBalance & "</td>")
                         InOuttakeHtml.AppendLine("</tr>")
-                        TotOutTakeBalance += subTotOut
+                        TotOutTakeBalance += rowBalance
                     Next
 
                     InOuttakeHtml.AppendLine("<tr>")
