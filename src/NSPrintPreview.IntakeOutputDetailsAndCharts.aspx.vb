@@ -36,7 +36,7 @@ Partial Public Class NS_NSPrintPreview
         Dim sThisDate_UKF As String
         Dim sTodate As String
         Dim sFromdate As String
-        Dim sTotInDate_UKF As Double = 0
+        Dim totInfTransQty As Double = 0
         Dim sToDateTime As Date
         Dim sForDateTime As Date
 
@@ -71,11 +71,11 @@ Partial Public Class NS_NSPrintPreview
         objclsDB.ConvertToDate(sTodate, sToDateTime, "dd/MM/yyyy hh:mm:ss tt")
         ' The infusion/transfusion quantity is fetched before the table is built because it alone
         ' can make the table render.
-        sTotInDate_UKF = objIntakeOutputBLL.GetTotalInfusionTransQty(paramData("ipno").ToString.Trim, sForDateTime, sToDateTime, False)
+        totInfTransQty = objIntakeOutputBLL.GetTotalInfusionTransQty(paramData("ipno").ToString.Trim, sForDateTime, sToDateTime, False)
 
         ' VB binds AndAlso tighter than Or, so this reads as (rows present) Or (infusion total >
         ' 0). A day with only an infusion quantity still gets a table.
-        If ODTInOut IsNot Nothing AndAlso ODTInOut.Rows.Count > 0 Or sTotInDate_UKF > 0 Then
+        If ODTInOut IsNot Nothing AndAlso ODTInOut.Rows.Count > 0 Or totInfTransQty > 0 Then
 
             sWholeMessage.AppendLine("<h3 style='text-align: center;'>Intake Output Details on " & HttpUtility.HtmlEncode(paramData("insdate").ToString()) & "</h3>")
             sWholeMessage.AppendLine("<table class='TableData CommonTable' style='width:100%;'>")
@@ -182,7 +182,7 @@ Partial Public Class NS_NSPrintPreview
 
                     'ORAL
                     Dim strInTakeMaster_UKF As String = ""
-                    Dim sStrInTakeItemId As String = ""
+                    Dim strInTakeOralVal As String = ""
                     ' This reads as "value is not null". An item id that matches no active item
                     ' prints a blank name.
                     If If(IsDBNull(ODTInOut.Rows(ikv)("ITEM_OR")), False, True) Then
@@ -192,16 +192,16 @@ Partial Public Class NS_NSPrintPreview
                         strInTakeMaster_UKF = ""
                     End If
 
-                    sStrInTakeItemId = ODTInOut.Rows(ikv)("VALUE_ORA")
+                    strInTakeOralVal = ODTInOut.Rows(ikv)("VALUE_ORA")
                     sWholeMessage.AppendLine("<td style='text-align: right;'>" & HttpUtility.HtmlEncode(strInTakeMaster_UKF) & "</td>")
-                    sWholeMessage.AppendLine("<td style='text-align: right;'>" & HttpUtility.HtmlEncode(sStrInTakeItemId) & "</td>")
+                    sWholeMessage.AppendLine("<td style='text-align: right;'>" & HttpUtility.HtmlEncode(strInTakeOralVal) & "</td>")
 
                     sTotOralVal_UKF += Convert.ToDouble(ODTInOut.Rows(ikv)("VALUE_ORA"))
                     'End of Oral Value
 
                     'PARENTERAL
                     Dim strInTakePar As String = ""
-                    Dim strdinvalue As String = ""
+                    Dim strInTakeParVal As String = ""
                     If If(IsDBNull(ODTInOut.Rows(ikv)("ITEM_PAR")), False, True) Then
                         Dim dtParItem As DataTable = objIntakeOutputBLL.GetInOutItem("", "", "SECONDIN", "1", ODTInOut.Rows(ikv)("ITEM_PAR").ToString(), "")
                         strInTakePar = If(dtParItem.Rows.Count > 0, dtParItem.Rows(0)("ITEM"), "")
@@ -209,16 +209,16 @@ Partial Public Class NS_NSPrintPreview
                         strInTakePar = ""
                     End If
 
-                    strdinvalue = ODTInOut.Rows(ikv)("VALUE_PAR")
+                    strInTakeParVal = ODTInOut.Rows(ikv)("VALUE_PAR")
                     sWholeMessage.AppendLine("<td style='padding-left: 5px;'>" & HttpUtility.HtmlEncode(strInTakePar) & "</td>")
-                    sWholeMessage.AppendLine("<td style='text-align: right;'>" & HttpUtility.HtmlEncode(strdinvalue) & "</td>")
+                    sWholeMessage.AppendLine("<td style='text-align: right;'>" & HttpUtility.HtmlEncode(strInTakeParVal) & "</td>")
 
                     sTotParVal_UKF += Convert.ToDouble(ODTInOut.Rows(ikv)("VALUE_PAR"))
                     'End of Parenteral Value
 
                     'OTHER
                     Dim strInTakeOth As String = ""
-                    Dim sStrInTakeItem As String = ""
+                    Dim strInTakeOthVal As String = ""
                     If If(IsDBNull(ODTInOut.Rows(ikv)("ITEM_OTH")), False, True) Then
                         Dim dtOthItem As DataTable = objIntakeOutputBLL.GetInOutItem("", "", "THIRDIN", "1", ODTInOut.Rows(ikv)("ITEM_OTH").ToString(), "")
                         strInTakeOth = If(dtOthItem.Rows.Count > 0, dtOthItem.Rows(0)("ITEM"), "")
@@ -226,9 +226,9 @@ Partial Public Class NS_NSPrintPreview
                         strInTakeOth = ""
                     End If
 
-                    sStrInTakeItem = ODTInOut.Rows(ikv)("VALUE_OTH")
+                    strInTakeOthVal = ODTInOut.Rows(ikv)("VALUE_OTH")
                     sWholeMessage.AppendLine("<td style='padding-left: 5px;'>" & HttpUtility.HtmlEncode(strInTakeOth) & "</td>")
-                    sWholeMessage.AppendLine("<td style='text-align: right;'>" & HttpUtility.HtmlEncode(sStrInTakeItem) & "</td>")
+                    sWholeMessage.AppendLine("<td style='text-align: right;'>" & HttpUtility.HtmlEncode(strInTakeOthVal) & "</td>")
 
                     sTotOthVal_UKF += Convert.ToDouble(ODTInOut.Rows(ikv)("VALUE_OTH"))
                     ''End of TotOtherIn Value
@@ -389,7 +389,7 @@ Partial Public Class NS_NSPrintPreview
                     sTodate = DateTime.Now.Date.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 06:00:00 AM"
                     objclsDB.ConvertToDate(sTodate, sToDateTime, "dd/MM/yyyy hh:mm:ss tt")
                 End If
-                sTotInDate_UKF = 0
+                totInfTransQty = 0
                 ' The window is rebuilt from insdate, so the infusion figure in the footer covers
                 ' the same 06:00-to-06:00 window as the query before the table, not the current
                 ' day.
@@ -397,7 +397,7 @@ Partial Public Class NS_NSPrintPreview
                 objclsDB.ConvertToDate(sFromdate, sForDateTime, "dd/MM/yyyy hh:mm:ss tt")
                 sTodate = sForDateTime.AddDays(1).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 06:00:00 AM"
                 objclsDB.ConvertToDate(sTodate, sToDateTime, "dd/MM/yyyy hh:mm:ss tt")
-                sTotInDate_UKF = objIntakeOutputBLL.GetTotalInfusionTransQty(paramData("ipno").ToString.Trim, sForDateTime, sToDateTime, False)
+                totInfTransQty = objIntakeOutputBLL.GetTotalInfusionTransQty(paramData("ipno").ToString.Trim, sForDateTime, sToDateTime, False)
 
                 sWholeMessage.AppendLine("<tr>")
                 If nursestationDto.SHOWBLADDERIRRGN = True Then
@@ -405,30 +405,30 @@ Partial Public Class NS_NSPrintPreview
                 Else
                     sWholeMessage.AppendLine("<td colspan='18' style='text-align: right;font-weight: bold;' class='clsInfusionBlance'>Total Infusion/Transfusion</td>")
                 End If
-                sWholeMessage.AppendLine("<td style='text-align: right;font-weight: bold;'>" & sTotInDate_UKF & "</td>")
+                sWholeMessage.AppendLine("<td style='text-align: right;font-weight: bold;'>" & totInfTransQty & "</td>")
                 sWholeMessage.AppendLine("</tr>")
                 ' This row is hidden in the output. Its value is the day balance plus the infusion
                 ' quantity; for example 150 + 1000 = 1150.
                 sWholeMessage.AppendLine("<tr style='display:none;'>")
                 sWholeMessage.AppendLine("<td colspan='18' style='text-align: right;font-weight: bold;'>Total Balance</td>")
-                sWholeMessage.AppendLine("<td style='text-align: right;font-weight: bold;'>" & iTotalBalance_UKF + sTotInDate_UKF & "</td>")
+                sWholeMessage.AppendLine("<td style='text-align: right;font-weight: bold;'>" & iTotalBalance_UKF + totInfTransQty & "</td>")
                 sWholeMessage.AppendLine("</tr>")
             End If
             ' ODTInOut is never Nothing here, so Rows.Count is safe. This branch covers a day with
             ' no entries but an infusion quantity. Balance shows 0 and the total balance equals
             ' the infusion figure.
-            If ODTInOut.Rows.Count = 0 And sTotInDate_UKF > 0 Then
+            If ODTInOut.Rows.Count = 0 And totInfTransQty > 0 Then
                 sWholeMessage.AppendLine("<tr>")
                 sWholeMessage.AppendLine("<td colspan='" & If(nursestationDto.SHOWBLADDERIRRGN, 22, 18) & "' style='text-align: right;font-weight: bold;' class='clsIntakeBlance'>Total Intake Output Balance</td>")
                 sWholeMessage.AppendLine("<td style='text-align: right;font-weight: bold;'>0</td>")
                 sWholeMessage.AppendLine("</tr>")
                 sWholeMessage.AppendLine("<tr>")
                 sWholeMessage.AppendLine("<td colspan='" & If(nursestationDto.SHOWBLADDERIRRGN, 22, 18) & "' style='text-align: right;font-weight: bold;' class='clsInfusionBlance'>Total Infusion/Transfusion</td>")
-                sWholeMessage.AppendLine("<td style='text-align: right;font-weight: bold;'>" & sTotInDate_UKF & "</td>")
+                sWholeMessage.AppendLine("<td style='text-align: right;font-weight: bold;'>" & totInfTransQty & "</td>")
                 sWholeMessage.AppendLine("</tr>")
                 sWholeMessage.AppendLine("<tr>")
                 sWholeMessage.AppendLine("<td colspan='" & If(nursestationDto.SHOWBLADDERIRRGN, 22, 18) & "' style='text-align: right;font-weight: bold;' class='clsInfusionBlance'>Total Balance</td>")
-                sWholeMessage.AppendLine("<td style='text-align: right;font-weight: bold;'>" & sTotInDate_UKF & "</td>")
+                sWholeMessage.AppendLine("<td style='text-align: right;font-weight: bold;'>" & totInfTransQty & "</td>")
                 sWholeMessage.AppendLine("</tr>")
             End If
         End If
