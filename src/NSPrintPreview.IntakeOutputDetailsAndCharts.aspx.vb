@@ -38,7 +38,7 @@ Partial Public Class NS_NSPrintPreview
         Dim sFromdate As String
         Dim totInfTransQty As Double = 0
         Dim sToDateTime As Date
-        Dim sForDateTime As Date
+        Dim sFromDateTime As Date
 
 
         objIO.SLNO = paramData("dssslno").ToString()
@@ -64,14 +64,14 @@ Partial Public Class NS_NSPrintPreview
         ' the window is D 06:00 AM up to D+1 06:00 AM. insdate must be dd/MM/yyyy to match the
         ' parse format.
         sFromdate = paramData("insdate").ToString() & " 06:00:00 AM"
-        objclsDB.ConvertToDate(sFromdate, sForDateTime, "dd/MM/yyyy hh:mm:ss tt")
+        objclsDB.ConvertToDate(sFromdate, sFromDateTime, "dd/MM/yyyy hh:mm:ss tt")
         ' AddDays works on the parsed date, so month and year ends roll over correctly.
         ' InvariantCulture keeps the text in the same dd/MM/yyyy form that ConvertToDate expects.
-        sTodate = sForDateTime.AddDays(1).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 06:00:00 AM"
+        sTodate = sFromDateTime.AddDays(1).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 06:00:00 AM"
         objclsDB.ConvertToDate(sTodate, sToDateTime, "dd/MM/yyyy hh:mm:ss tt")
         ' The infusion/transfusion quantity is fetched before the table is built because it alone
         ' can make the table render.
-        totInfTransQty = objIntakeOutputBLL.GetTotalInfusionTransQty(paramData("ipno").ToString.Trim, sForDateTime, sToDateTime, False)
+        totInfTransQty = objIntakeOutputBLL.GetTotalInfusionTransQty(paramData("ipno").ToString.Trim, sFromDateTime, sToDateTime, False)
 
         ' VB binds AndAlso tighter than Or, so this reads as (rows present) Or (infusion total >
         ' 0). A day with only an infusion quantity still gets a table.
@@ -290,7 +290,7 @@ Partial Public Class NS_NSPrintPreview
                     'OTHER
                     Dim sStrOutOth As String = ""
                     Dim sStrOutOthVal As String = ""
-                    Dim strOutDIREC As String
+                    Dim strOutRemarks As String
                     Dim dtOutItem As New DataTable
                     If If(IsDBNull(ODTInOut.Rows(ikv)("OUT_OTHITEM")), False, True) Then
 
@@ -309,12 +309,12 @@ Partial Public Class NS_NSPrintPreview
                     ' OUT_OTHVALUE must be a non-null numeric string, because CDbl converts it for
                     ' the row output total below.
                     sStrOutOthVal = ODTInOut.Rows(ikv)("OUT_OTHVALUE")
-                    strOutDIREC = "'"
+                    strOutRemarks = "'"
 
                     If If(IsDBNull(ODTInOut.Rows(ikv)("IOC_REMARKS")), False, True) Then
-                        strOutDIREC = ODTInOut.Rows(ikv)("IOC_REMARKS")
+                        strOutRemarks = ODTInOut.Rows(ikv)("IOC_REMARKS")
                     Else
-                        strOutDIREC = ""
+                        strOutRemarks = ""
                     End If
 
                     sWholeMessage.AppendLine("<td style='padding-left: 5px;'>" & HttpUtility.HtmlEncode(sStrOutOth) & "</td>")
@@ -372,19 +372,19 @@ Partial Public Class NS_NSPrintPreview
                 sWholeMessage.AppendLine("<td style='text-align: right;font-weight: bold;'>" & iTotalBalance_UKF & "</td>")
                 sWholeMessage.AppendLine("</tr>")
                 objclsDB.ConvertToDate(sTodate, sToDateTime, "dd/MM/yyyy hh:mm:ss tt")
-                objclsDB.ConvertToDate(sFromdate, sForDateTime, "dd/MM/yyyy hh:mm:ss tt")
+                objclsDB.ConvertToDate(sFromdate, sFromDateTime, "dd/MM/yyyy hh:mm:ss tt")
                 objclsDB.ConvertToDate(sThisDate_UKF, dThisDate, "dd/MM/yyyy hh:mm:ss tt")
-                If sForDateTime <= dThisDate And dThisDate < sToDateTime Then
+                If sFromDateTime <= dThisDate And dThisDate < sToDateTime Then
 
                     sFromdate = DateTime.Now.Date.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 06:00:00 AM"
-                    objclsDB.ConvertToDate(sFromdate, sForDateTime, "dd/MM/yyyy hh:mm:ss tt")
+                    objclsDB.ConvertToDate(sFromdate, sFromDateTime, "dd/MM/yyyy hh:mm:ss tt")
 
                     sTodate = DateTime.Now.AddDays(1).Date.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 06:00:00 AM"
                     objclsDB.ConvertToDate(sTodate, sToDateTime, "dd/MM/yyyy hh:mm:ss tt")
                 Else
 
                     sFromdate = DateTime.Now.AddDays(-1).Date.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 06:00:00 AM"
-                    objclsDB.ConvertToDate(sFromdate, sForDateTime, "dd/MM/yyyy hh:mm:ss tt")
+                    objclsDB.ConvertToDate(sFromdate, sFromDateTime, "dd/MM/yyyy hh:mm:ss tt")
 
                     sTodate = DateTime.Now.Date.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 06:00:00 AM"
                     objclsDB.ConvertToDate(sTodate, sToDateTime, "dd/MM/yyyy hh:mm:ss tt")
@@ -394,10 +394,10 @@ Partial Public Class NS_NSPrintPreview
                 ' the same 06:00-to-06:00 window as the query before the table, not the current
                 ' day.
                 sFromdate = paramData("insdate") & " 06:00:00 AM"
-                objclsDB.ConvertToDate(sFromdate, sForDateTime, "dd/MM/yyyy hh:mm:ss tt")
-                sTodate = sForDateTime.AddDays(1).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 06:00:00 AM"
+                objclsDB.ConvertToDate(sFromdate, sFromDateTime, "dd/MM/yyyy hh:mm:ss tt")
+                sTodate = sFromDateTime.AddDays(1).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 06:00:00 AM"
                 objclsDB.ConvertToDate(sTodate, sToDateTime, "dd/MM/yyyy hh:mm:ss tt")
-                totInfTransQty = objIntakeOutputBLL.GetTotalInfusionTransQty(paramData("ipno").ToString.Trim, sForDateTime, sToDateTime, False)
+                totInfTransQty = objIntakeOutputBLL.GetTotalInfusionTransQty(paramData("ipno").ToString.Trim, sFromDateTime, sToDateTime, False)
 
                 sWholeMessage.AppendLine("<tr>")
                 If nursestationDto.SHOWBLADDERIRRGN = True Then
