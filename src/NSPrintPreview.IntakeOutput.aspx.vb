@@ -22,7 +22,7 @@ Partial Class NS_NSPrintPreview
         Dim IntakeOutputBLL As New Cylaza.Mediware.CAS.Domain.IntakeOutputBLL
         Dim Fn As New GenFunction
         Dim dtIntakeOut As New DataTable
-        Dim dtIntakeOuttakeHtml As String = ""
+        Dim slipHtml As String = ""
         Dim IntakeOuttakeSlip As FileInfo
         Dim path As String = ""
         Dim TotBalance As String = ""
@@ -44,19 +44,19 @@ Partial Class NS_NSPrintPreview
             path = Server.MapPath("~") & "\html\"
             IntakeOuttakeSlip = New FileInfo(path & "IntakeOuttakeSlip.html")
             myFile = IntakeOuttakeSlip.OpenText()
-            dtIntakeOuttakeHtml = Server.HtmlDecode(myFile.ReadToEnd())
+            slipHtml = Server.HtmlDecode(myFile.ReadToEnd())
             myFile.Close()
             NurseStationDto = NurseStationBLL.GetNurseParam(Session("OutletCode"))
             If Request("CallFrom") <> "PNS" Then
-                Fn.HospitalInformation(dtIntakeOuttakeHtml, "")
-                PatientDetails(dtIntakeOuttakeHtml)
+                Fn.HospitalInformation(slipHtml, "")
+                PatientDetails(slipHtml)
             Else
-                dtIntakeOuttakeHtml = dtIntakeOuttakeHtml.Replace("Data-pattblStyle", "style='display:none;'")
-                dtIntakeOuttakeHtml = dtIntakeOuttakeHtml.Replace("[Hospital Name]", "")
-                dtIntakeOuttakeHtml = dtIntakeOuttakeHtml.Replace("[HospitalAddress]", String.Empty)
-                dtIntakeOuttakeHtml = dtIntakeOuttakeHtml.Replace("*[PatientID]*", String.Empty)
-                dtIntakeOuttakeHtml = dtIntakeOuttakeHtml.Replace("Data-pattbllogo", "style='display:none;'")
-                dtIntakeOuttakeHtml = dtIntakeOuttakeHtml.Replace("data-printedate", "style='display:none;'")
+                slipHtml = slipHtml.Replace("Data-pattblStyle", "style='display:none;'")
+                slipHtml = slipHtml.Replace("[Hospital Name]", "")
+                slipHtml = slipHtml.Replace("[HospitalAddress]", String.Empty)
+                slipHtml = slipHtml.Replace("*[PatientID]*", String.Empty)
+                slipHtml = slipHtml.Replace("Data-pattbllogo", "style='display:none;'")
+                slipHtml = slipHtml.Replace("data-printedate", "style='display:none;'")
             End If
             Dim IPConsultDto As New Cylaza.Mediware.CAS.Core.IPConsultDto
             Dim IPConsultbll As New Cylaza.Mediware.CAS.Domain.IPConsultBLL
@@ -71,17 +71,17 @@ Partial Class NS_NSPrintPreview
             doctorDto = If(doctorbll.Retrieve(criteria).ElementAtOrDefault(0), New DoctorDto)
             Dim AdmitDate As String
             If Request("CallFrom") <> "PNS" Then
-                dtIntakeOuttakeHtml = dtIntakeOuttakeHtml.Replace("[DoctorName]", Server.HtmlEncode(doctorDto.DocName.ToString()))
+                slipHtml = slipHtml.Replace("[DoctorName]", Server.HtmlEncode(doctorDto.DocName.ToString()))
 
-                dtIntakeOuttakeHtml = dtIntakeOuttakeHtml.Replace("[DocQualification]", Server.HtmlEncode(doctorDto.DocQualification.ToString()))
-                dtIntakeOuttakeHtml = dtIntakeOuttakeHtml.Replace("[Speciality]", Server.HtmlEncode(doctorDto.Speciality.ToString()))
+                slipHtml = slipHtml.Replace("[DocQualification]", Server.HtmlEncode(doctorDto.DocQualification.ToString()))
+                slipHtml = slipHtml.Replace("[Speciality]", Server.HtmlEncode(doctorDto.Speciality.ToString()))
                 If dtAdmiss IsNot Nothing AndAlso dtAdmiss.Rows.Count > 0 Then
                     AdmitDate = CDate(dtAdmiss.Rows(0).Item("IPD_DATE")).ToString("dd/MM/yyyy hh:mm:ss tt")
-                    dtIntakeOuttakeHtml = dtIntakeOuttakeHtml.Replace("[AdmitDate]", AdmitDate)
+                    slipHtml = slipHtml.Replace("[AdmitDate]", AdmitDate)
                 End If
 
             Else
-                dtIntakeOuttakeHtml = dtIntakeOuttakeHtml.Replace("data-pattblStyle", "style='display:none;'")
+                slipHtml = slipHtml.Replace("data-pattblStyle", "style='display:none;'")
                 dtIntakeOut = objPatientBLL.GetPatientById(Request("PT_NO"), "", "", "", "")
                 lblid.InnerText = Request("PT_NO")
                 lblPatient.InnerText = StrConv(dtIntakeOut.Rows(0).Item("PTC_TITLE").ToString().Replace(".", "") + ". " & dtIntakeOut.Rows(0).Item("PTC_PTNAME"), VbStrConv.ProperCase)
@@ -119,15 +119,15 @@ Partial Class NS_NSPrintPreview
                         For Each drInout As DataRow In dtIntakeOut.Rows
                             Dim INFTRANSQTY As Double = 0
                             If Not IsDBNull(drInout("INDATE")) Then
-                                Dim dtTo As DateTime
+                                Dim dtInDate As DateTime
                                 Dim dtFrom As DateTime
                                 Dim dateenddt As DateTime
                                 Dim dateToNext As DateTime
                                 Dim dateenddtnext As String
                                 Dim datestartdt As String
                                 datestartdt = drInout("INDATE") & " 06:00:00 AM"
-                                Fn.ConvertToDate(drInout("INDATE"), dtTo, "dd/MM/yyyy")
-                                dateToNext = dtTo.AddDays(1)
+                                Fn.ConvertToDate(drInout("INDATE"), dtInDate, "dd/MM/yyyy")
+                                dateToNext = dtInDate.AddDays(1)
                                 dateenddtnext = dateToNext.ToString("dd/MM/yyyy") & " 05:59:00 AM"
                                 Fn.ConvertToDate(datestartdt, dtFrom, "dd/MM/yyyy hh:mm:ss tt")
                                 Fn.ConvertToDate(dateenddtnext, dateenddt, "dd/MM/yyyy hh:mm:ss tt")
@@ -771,9 +771,9 @@ Partial Class NS_NSPrintPreview
                 InOuttakeHtml.AppendLine("</div>")
             End If
 
-            dtIntakeOuttakeHtml = dtIntakeOuttakeHtml.Replace("[Details]", InOuttakeHtml.ToString())
+            slipHtml = slipHtml.Replace("[Details]", InOuttakeHtml.ToString())
 
-            PrintAreaDiv.InnerHtml = dtIntakeOuttakeHtml
+            PrintAreaDiv.InnerHtml = slipHtml
         Catch ex As Exception
             Dim objfun As New GenFunction()
             objfun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl(), ex, "", "")
