@@ -71,10 +71,10 @@ Partial Class NS_NSPrintPreview
             doctorDto = If(doctorbll.Retrieve(criteria).ElementAtOrDefault(0), New DoctorDto)
             Dim AdmitDate As String
             If Request("CallFrom") <> "PNS" Then
-                slipHtml = slipHtml.Replace("[DoctorName]", Server.HtmlEncode(doctorDto.DocName.ToString()))
+                slipHtml = slipHtml.Replace("[DoctorName]", Server.HtmlEncode(doctorDto.DocName))
 
-                slipHtml = slipHtml.Replace("[DocQualification]", Server.HtmlEncode(doctorDto.DocQualification.ToString()))
-                slipHtml = slipHtml.Replace("[Speciality]", Server.HtmlEncode(doctorDto.Speciality.ToString()))
+                slipHtml = slipHtml.Replace("[DocQualification]", Server.HtmlEncode(doctorDto.DocQualification))
+                slipHtml = slipHtml.Replace("[Speciality]", Server.HtmlEncode(doctorDto.Speciality))
                 If dtAdmiss IsNot Nothing AndAlso dtAdmiss.Rows.Count > 0 Then
                     AdmitDate = CDate(dtAdmiss.Rows(0).Item("IPD_DATE")).ToString("dd/MM/yyyy hh:mm:ss tt")
                     slipHtml = slipHtml.Replace("[AdmitDate]", AdmitDate)
@@ -132,7 +132,7 @@ Partial Class NS_NSPrintPreview
                                 Fn.ConvertToDate(datestartdt, dtFrom, "dd/MM/yyyy hh:mm:ss tt")
                                 Fn.ConvertToDate(dateenddtnext, dateenddt, "dd/MM/yyyy hh:mm:ss tt")
 
-                                INFTRANSQTY = IntakeOutputBLL.GetTotalInfusionTransQty(Request.QueryString("IpNo").ToString().Trim(), dtFrom, dateenddt, False)
+                                INFTRANSQTY = IntakeOutputBLL.GetTotalInfusionTransQty(Request.QueryString("IpNo").Trim(), dtFrom, dateenddt, False)
 
                                 drInout("INFTRANSQTY") = INFTRANSQTY
                                 drInout("TOTALBALANCE") = drInout("BALANCE")
@@ -445,14 +445,14 @@ Partial Class NS_NSPrintPreview
                     Dim TotInfQty As Double = 0
                     If Request("CallFrom") <> "" Then
                         If Request("CallFrom") = "PR" Then
-                            TotInfQty = IntakeOutputBLL.GetTotalInfusionTransQty(Request.QueryString("IpNo").ToString().Trim(), curDatetime, curDatetimeEnd, True)
+                            TotInfQty = IntakeOutputBLL.GetTotalInfusionTransQty(Request.QueryString("IpNo").Trim(), curDatetime, curDatetimeEnd, True)
                         ElseIf Request("CallFrom") = "PNS" Then
                             nextdateTime = dtIntakeOut.Rows(0).Item("INDATE") & " 06:00:00 AM"
                             Fn.ConvertToDate(nextdateTime, curDatetime, "dd/MM/yyyy hh:mm:ss tt")
                             nxtdate = curDatetime.AddDays(1)
                             nxtdateEndTime = nxtdate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 06:00:00 AM"
                             Fn.ConvertToDate(nxtdateEndTime, curDatetimeEnd, "dd/MM/yyyy hh:mm:ss tt")
-                            TotInfQty = IntakeOutputBLL.GetTotalInfusionTransQty(Request.QueryString("IpNo").ToString().Trim(), curDatetime, curDatetimeEnd, False)
+                            TotInfQty = IntakeOutputBLL.GetTotalInfusionTransQty(Request.QueryString("IpNo").Trim(), curDatetime, curDatetimeEnd, False)
                         ElseIf Request("CallFrom") = "InTake" Then
                             If Request("Indate") <> "" Then
                                 Fn.ConvertToDate(Request("Indate"), IntakeOutputDto.INDATE, "dd/MM/yyyy")
@@ -462,12 +462,12 @@ Partial Class NS_NSPrintPreview
                             nxtdate = curDatetime.AddDays(1)
                             nxtdateEndTime = nxtdate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 06:00:00 AM"
                             Fn.ConvertToDate(nxtdateEndTime, curDatetimeEnd, "dd/MM/yyyy hh:mm:ss tt")
-                            TotInfQty = IntakeOutputBLL.GetTotalInfusionTransQty(Request.QueryString("IpNo").ToString().Trim(), curDatetime, curDatetimeEnd, False)
+                            TotInfQty = IntakeOutputBLL.GetTotalInfusionTransQty(Request.QueryString("IpNo").Trim(), curDatetime, curDatetimeEnd, False)
                         Else
-                            TotInfQty = IntakeOutputBLL.GetTotalInfusionTransQty(Request.QueryString("IpNo").ToString().Trim(), curDatetime, curDatetimeEnd, False)
+                            TotInfQty = IntakeOutputBLL.GetTotalInfusionTransQty(Request.QueryString("IpNo").Trim(), curDatetime, curDatetimeEnd, False)
                         End If
                     Else
-                        TotInfQty = IntakeOutputBLL.GetTotalInfusionTransQty(Request.QueryString("IpNo").ToString().Trim(), curDatetime, curDatetimeEnd, False)
+                        TotInfQty = IntakeOutputBLL.GetTotalInfusionTransQty(Request.QueryString("IpNo").Trim(), curDatetime, curDatetimeEnd, False)
                     End If
                     InOuttakeHtml.AppendLine("<tr>")
                     If NurseStationDto.SHOWBLADDERIRRGN = True Then

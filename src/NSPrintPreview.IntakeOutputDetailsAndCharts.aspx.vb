@@ -71,7 +71,7 @@ Partial Public Class NS_NSPrintPreview
         objclsDB.ConvertToDate(sTodate, sToDateTime, "dd/MM/yyyy hh:mm:ss tt")
         ' The infusion/transfusion quantity is fetched before the table is built because it alone
         ' can make the table render.
-        totInfTransQty = objIntakeOutputBLL.GetTotalInfusionTransQty(paramData("ipno").ToString.Trim, sFromDateTime, sToDateTime, False)
+        totInfTransQty = objIntakeOutputBLL.GetTotalInfusionTransQty(paramData("ipno").Trim, sFromDateTime, sToDateTime, False)
 
         ' VB binds AndAlso tighter than Or, so this reads as (rows present) Or (infusion total >
         ' 0). A day with only an infusion quantity still gets a table.
@@ -397,7 +397,7 @@ Partial Public Class NS_NSPrintPreview
                 objclsDB.ConvertToDate(sFromdate, sFromDateTime, "dd/MM/yyyy hh:mm:ss tt")
                 sTodate = sFromDateTime.AddDays(1).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 06:00:00 AM"
                 objclsDB.ConvertToDate(sTodate, sToDateTime, "dd/MM/yyyy hh:mm:ss tt")
-                totInfTransQty = objIntakeOutputBLL.GetTotalInfusionTransQty(paramData("ipno").ToString.Trim, sFromDateTime, sToDateTime, False)
+                totInfTransQty = objIntakeOutputBLL.GetTotalInfusionTransQty(paramData("ipno").Trim, sFromDateTime, sToDateTime, False)
 
                 sWholeMessage.AppendLine("<tr>")
                 If nursestationDto.SHOWBLADDERIRRGN = True Then

@@ -84,10 +84,10 @@ Partial Public Class NS_NSPrintPreview
                 .Add("DoCode", "=", Request.Item("DoCode"), "")
             End With
             _DoctorDto = If(_DoctorBLL.Retrieve(_Criteria).ElementAtOrDefault(0), New DoctorDto)
-            _FileData = _FileData.Replace("[DoctorName]", HttpUtility.HtmlEncode(_DoctorDto.DocName.ToString))
-            _FileData = _FileData.Replace("[DocQualification]", HttpUtility.HtmlEncode(_DoctorDto.DocQualification.ToString))
-            _FileData = _FileData.Replace("[Speciality]", HttpUtility.HtmlEncode(_DoctorDto.Speciality.ToString))
-            _FileData = _FileData.Replace("[Department]", "Department of " + HttpUtility.HtmlEncode(StrConv(_DoctorDto.DepartmentName.ToString, VbStrConv.ProperCase)))
+            _FileData = _FileData.Replace("[DoctorName]", HttpUtility.HtmlEncode(_DoctorDto.DocName))
+            _FileData = _FileData.Replace("[DocQualification]", HttpUtility.HtmlEncode(_DoctorDto.DocQualification))
+            _FileData = _FileData.Replace("[Speciality]", HttpUtility.HtmlEncode(_DoctorDto.Speciality))
+            _FileData = _FileData.Replace("[Department]", "Department of " + HttpUtility.HtmlEncode(StrConv(_DoctorDto.DepartmentName, VbStrConv.ProperCase)))
         End If
 
         Return True
@@ -156,9 +156,9 @@ Partial Public Class NS_NSPrintPreview
             If Request.Item("CallFrom") <> "PNS" Then
                 ' Replace only affects placeholders still in the text. When PatientDetails already
                 ' filled these from the same DoCode, these calls change nothing.
-                _FileData = _FileData.Replace("[DoctorName]", HttpUtility.HtmlEncode(_DoctorDto.DocName.ToString))
-                _FileData = _FileData.Replace("[DocQualification]", HttpUtility.HtmlEncode(_DoctorDto.DocQualification.ToString))
-                _FileData = _FileData.Replace("[Speciality]", HttpUtility.HtmlEncode(_DoctorDto.Speciality.ToString))
+                _FileData = _FileData.Replace("[DoctorName]", HttpUtility.HtmlEncode(_DoctorDto.DocName))
+                _FileData = _FileData.Replace("[DocQualification]", HttpUtility.HtmlEncode(_DoctorDto.DocQualification))
+                _FileData = _FileData.Replace("[Speciality]", HttpUtility.HtmlEncode(_DoctorDto.Speciality))
                 If Not _IPAdmissDetailsDt Is Nothing AndAlso _IPAdmissDetailsDt.Rows.Count > 0 Then
                     ' No culture is passed, so the "/" and ":" separators and the AM/PM designator
                     ' come from the current culture, unlike the invariant dates in PatientDetails.
