@@ -113,9 +113,9 @@ Partial Public Class NS_NSPrintPreview
         Try
             spTitle.InnerText = "Blood Sugar Chart"
             Dim _Path = String.Concat(Server.MapPath("~"), "\html\")
-            Dim dir As New System.IO.FileInfo(String.Concat(_Path, "IntakeOuttakeSlip.html"))
+            Dim templateFile As New System.IO.FileInfo(String.Concat(_Path, "IntakeOuttakeSlip.html"))
             Dim objStreamReader1 As StreamReader
-            objStreamReader1 = dir.OpenText
+            objStreamReader1 = templateFile.OpenText
             ' Entities in the template file are decoded before any placeholder is replaced, so the
             ' file's markup is used as literal HTML.
             _FileData = Server.HtmlDecode(objStreamReader1.ReadToEnd)
