@@ -25,13 +25,9 @@ Partial Class NS_NSPrintPreview
         Dim slipHtml As String = ""
         Dim IntakeOuttakeSlip As FileInfo
         Dim path As String = ""
-        Dim TotBalance As String = ""
-        Dim TotInfusionQty As String = ""
         Dim myFile As StreamReader
         Dim InOuttakeHtml As New StringBuilder
         InOuttakeHtml.Append("")
-
-        Dim iCount As Integer = 0
 
         Dim dtInoutEntry As New DataTable
         Dim objPatientBLL As New PatientBLL

@@ -28,7 +28,6 @@ Partial Public Class NS_NSPrintPreview
         Dim objIO As New IntakeOutputDto
         Dim sWholeMessage As New StringBuilder
         Dim objclsDB As New ClassDbFunctions
-        Dim objgenFun As New GenFunction
         Dim nursestationDto As New NurseStationDto
         Dim nursestationBLL As New NurseStationBLL
 

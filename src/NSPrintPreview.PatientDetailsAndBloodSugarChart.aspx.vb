@@ -104,10 +104,8 @@ Partial Public Class NS_NSPrintPreview
         Dim _GenFunction As New GenFunction
         Dim ds As New DataTable
         Dim _FileData As String = ""
-        Dim liSex As String = "", liPTName As String, liAge As String = ""
         Dim _StringBuilder As New StringBuilder()
         _StringBuilder.Append("")
-        Dim PatientList As New DataTable
         Dim _PatientBLL As New PatientBLL
 
         Try
