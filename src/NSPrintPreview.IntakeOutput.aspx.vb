@@ -412,27 +412,27 @@ Partial Class NS_NSPrintPreview
                     Dim curdate As String = Now.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture)
                     Dim nxtdate As DateTime
                     Dim nxtdateEndTime As String
-                    Dim nextdateTime As String
+                    Dim dayStartTime As String
                     Dim curDatetime, curDatetimeEnd As DateTime
 
                     nxtdate = Now.AddDays(1)
                     nxtdateEndTime = nxtdate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 06:00:00 AM"
-                    nextdateTime = Now().ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 06:00:00 AM"
+                    dayStartTime = Now().ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 06:00:00 AM"
                     Fn.ConvertToDate(nxtdateEndTime, curDatetimeEnd, "dd/MM/yyyy hh:mm:ss tt")
-                    Fn.ConvertToDate(nextdateTime, curDatetime, "dd/MM/yyyy hh:mm:ss tt")
+                    Fn.ConvertToDate(dayStartTime, curDatetime, "dd/MM/yyyy hh:mm:ss tt")
                     Fn.ConvertToDate(curdate, nxtdate, "dd/MM/yyyy hh:mm:ss tt")
 
                     If curDatetime <= nxtdate And nxtdate < curDatetimeEnd Then
                         nxtdate = Date.Now
-                        nextdateTime = nxtdate.Date.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 06:00:00 AM"
-                        Fn.ConvertToDate(nextdateTime, curDatetime, "dd/MM/yyyy hh:mm:ss tt")
+                        dayStartTime = nxtdate.Date.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 06:00:00 AM"
+                        Fn.ConvertToDate(dayStartTime, curDatetime, "dd/MM/yyyy hh:mm:ss tt")
                         nxtdate = Date.Now.AddDays(1)
                         nxtdateEndTime = nxtdate.Date.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 06:00:00 AM"
                         Fn.ConvertToDate(nxtdateEndTime, curDatetimeEnd, "dd/MM/yyyy hh:mm:ss tt")
                     Else
                         nxtdate = Date.Now.AddDays(-1)
-                        nextdateTime = nxtdate.Date.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 06:00:00 AM"
-                        Fn.ConvertToDate(nextdateTime, curDatetime, "dd/MM/yyyy hh:mm:ss tt")
+                        dayStartTime = nxtdate.Date.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 06:00:00 AM"
+                        Fn.ConvertToDate(dayStartTime, curDatetime, "dd/MM/yyyy hh:mm:ss tt")
                         nxtdate = Date.Now
                         nxtdateEndTime = nxtdate.Date.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 06:00:00 AM"
                         Fn.ConvertToDate(nxtdateEndTime, curDatetimeEnd, "dd/MM/yyyy hh:mm:ss tt")
@@ -443,8 +443,8 @@ Partial Class NS_NSPrintPreview
                         If Request("CallFrom") = "PR" Then
                             TotInfQty = IntakeOutputBLL.GetTotalInfusionTransQty(Request.QueryString("IpNo").Trim(), curDatetime, curDatetimeEnd, True)
                         ElseIf Request("CallFrom") = "PNS" Then
-                            nextdateTime = dtIntakeOut.Rows(0).Item("INDATE") & " 06:00:00 AM"
-                            Fn.ConvertToDate(nextdateTime, curDatetime, "dd/MM/yyyy hh:mm:ss tt")
+                            dayStartTime = dtIntakeOut.Rows(0).Item("INDATE") & " 06:00:00 AM"
+                            Fn.ConvertToDate(dayStartTime, curDatetime, "dd/MM/yyyy hh:mm:ss tt")
                             nxtdate = curDatetime.AddDays(1)
                             nxtdateEndTime = nxtdate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 06:00:00 AM"
                             Fn.ConvertToDate(nxtdateEndTime, curDatetimeEnd, "dd/MM/yyyy hh:mm:ss tt")
@@ -453,8 +453,8 @@ Partial Class NS_NSPrintPreview
                             If Request("Indate") <> "" Then
                                 Fn.ConvertToDate(Request("Indate"), IntakeOutputDto.INDATE, "dd/MM/yyyy")
                             End If
-                            nextdateTime = IntakeOutputDto.INDATE.ToString("dd/MM/yyyy") & " 06:00:00 AM"
-                            Fn.ConvertToDate(nextdateTime, curDatetime, "dd/MM/yyyy hh:mm:ss tt")
+                            dayStartTime = IntakeOutputDto.INDATE.ToString("dd/MM/yyyy") & " 06:00:00 AM"
+                            Fn.ConvertToDate(dayStartTime, curDatetime, "dd/MM/yyyy hh:mm:ss tt")
                             nxtdate = curDatetime.AddDays(1)
                             nxtdateEndTime = nxtdate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 06:00:00 AM"
                             Fn.ConvertToDate(nxtdateEndTime, curDatetimeEnd, "dd/MM/yyyy hh:mm:ss tt")
