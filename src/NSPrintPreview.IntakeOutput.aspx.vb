@@ -59,9 +59,7 @@ Partial Class NS_NSPrintPreview
             Dim doctorDto As New DoctorDto
             Dim doctorbll As New DoctorBLL
             Dim criteria As New Criteria
-            Dim dtadmsdt As New DateTime
-            dtadmsdt = System.DateTime.Now
-            IPConsultDto = IPConsultbll.GetIPConsultation(Request("IPNo"), Request("pt_no"), Request("DoCode"), dtadmsdt, "", "", Date.MinValue)
+            IPConsultDto = IPConsultbll.GetIPConsultation(Request("IPNo"), Request("pt_no"), Request("DoCode"), System.DateTime.Now, "", "", Date.MinValue)
             Dim dtAdmiss As DataTable = IPConsultbll.Get_IPAdmissDetails(Request("IPNo"))
             criteria.Add("DoCode", "=", Request("DoCode"), "")
             doctorDto = If(doctorbll.Retrieve(criteria).ElementAtOrDefault(0), New DoctorDto)

@@ -140,8 +140,7 @@ Partial Public Class NS_NSPrintPreview
             Dim _Criteria As New Criteria
             Dim _IPAdmissDetailsDt As Data.DataTable
 
-            Dim PrintDate As Date = DateTime.Now
-            _IPConsultDto = _IPConsultBLL.GetIPConsultation(Request.Item("IPNo"), Request.Item("pt_no"), Request.Item("DoCode"), PrintDate, "", "", Nothing)
+            _IPConsultDto = _IPConsultBLL.GetIPConsultation(Request.Item("IPNo"), Request.Item("pt_no"), Request.Item("DoCode"), DateTime.Now, "", "", Nothing)
             _IPAdmissDetailsDt = _IPConsultBLL.Get_IPAdmissDetails(Request.Item("IPNo"))
 
             'Doctor
@@ -160,8 +159,7 @@ Partial Public Class NS_NSPrintPreview
                 If Not _IPAdmissDetailsDt Is Nothing AndAlso _IPAdmissDetailsDt.Rows.Count > 0 Then
                     ' No culture is passed, so the "/" and ":" separators and the AM/PM designator
                     ' come from the current culture, unlike the invariant dates in PatientDetails.
-                    Dim sDate As String = CDate(_IPAdmissDetailsDt.Rows(0)("IPD_DATE")).ToString("dd/MM/yyyy hh:mm:ss tt")
-                    _FileData = _FileData.Replace("[AdmitDate]", sDate)
+                    _FileData = _FileData.Replace("[AdmitDate]", CDate(_IPAdmissDetailsDt.Rows(0)("IPD_DATE")).ToString("dd/MM/yyyy hh:mm:ss tt"))
                 End If
             Else
                 _FileData = _FileData.Replace("data-pattblStyle", "style='display:none;'")
@@ -176,8 +174,7 @@ Partial Public Class NS_NSPrintPreview
             End If
 
             If Not _IPAdmissDetailsDt Is Nothing AndAlso _IPAdmissDetailsDt.Rows.Count > 0 Then
-                Dim sDate As String = CDate(_IPAdmissDetailsDt.Rows(0)("IPD_DATE")).ToString("dd/MM/yyyy hh:mm:ss tt")
-                _FileData = _FileData.Replace("[AdmitDate]", sDate)
+                _FileData = _FileData.Replace("[AdmitDate]", CDate(_IPAdmissDetailsDt.Rows(0)("IPD_DATE")).ToString("dd/MM/yyyy hh:mm:ss tt"))
             End If
             _FileData = _FileData.Replace("[Heading]", "Blood Sugar Chart")
             Dim _InDateChart As Date
