@@ -272,9 +272,9 @@ Partial Public Class NS_NSPrintPreview
             ElseIf Request("Form").ToUpper = "ARTERIAL LINE" Then
                 htmlTamp = htmlTamp.Replace("[Details]", LoadArterialLine(Request("Form"), patientid, ipCode, DoctorCode, formSlno))
             ElseIf Request("Form").ToUpper = "NASO/OROGASTRIC TUBE" Then
-                htmlTamp = htmlTamp.Replace("[Details]", LoadNasoOrgastricTube(Request("Form"), patientid, ipCode, DoctorCode, formSlno))
+                htmlTamp = htmlTamp.Replace("[Details]", LoadNasoOrogastricTube(Request("Form"), patientid, ipCode, DoctorCode, formSlno))
             ElseIf Request("Form").ToUpper = "URINARY CATHETRAL" Then
-                htmlTamp = htmlTamp.Replace("[Details]", LoadUrinaryCathetral(Request("Form"), patientid, ipCode, DoctorCode, formSlno))
+                htmlTamp = htmlTamp.Replace("[Details]", LoadUrinaryCatheter(Request("Form"), patientid, ipCode, DoctorCode, formSlno))
             ElseIf Request("Form").ToUpper = "DRAINS/ TUBES" Then
                 htmlTamp = htmlTamp.Replace("[Details]", LoadDrainsTubes(Request("Form"), patientid, ipCode, DoctorCode, formSlno))
             ElseIf Request("Form").ToUpper = "ENDOTRACHEAL TUBE CARE" Then

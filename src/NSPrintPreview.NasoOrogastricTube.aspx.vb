@@ -22,7 +22,7 @@ Partial Class NS_NSPrintPreview
     ''' empty string and is passed through unchanged. Callers must handle three results: the full
     ''' table, the no-data message, or Nothing after a logged exception.
     ''' </summary>
-    Public Function LoadNasoOrgastricTube(ByVal Form As String, ByVal PtNo As String, _
+    Public Function LoadNasoOrogastricTube(ByVal Form As String, ByVal PtNo As String, _
                          ByVal IPNo As String, ByVal DoCode As String, Optional ByVal FormSlno As String = "") As String
         Dim objLinesTubes As New LinesAndTubesCareBLL
         Dim dt As New DataTable

@@ -33,7 +33,7 @@ Partial Class NS_NSPrintPreview
     ''' coloured header row for each catheter activity, followed by one label, colon and value row
     ''' for each headline field that has data.
     ''' </summary>
-    Public Function LoadUrinaryCathetral(ByVal Form As String, ByVal PtNo As String, ByVal IPNo As String, ByVal DoCode As String, Optional ByVal FormSlno As String = "") As String
+    Public Function LoadUrinaryCatheter(ByVal Form As String, ByVal PtNo As String, ByVal IPNo As String, ByVal DoCode As String, Optional ByVal FormSlno As String = "") As String
         Dim objBll As New LinesAndTubesCareBLL
         Dim dtUrinary As New DataTable
         Dim dtHeadlines As New DataTable
@@ -56,7 +56,7 @@ Partial Class NS_NSPrintPreview
                 For i As Integer = 0 To dtFormSerial.Rows.Count - 1
                     ' Activity entries are fetched once for each LCN_SLNO returned above. A serial
                     ' with no entries adds nothing to the table.
-                    dtUrinary = objBll.GetUrinaryCathetral(dtFormSerial.Rows(i).Item("LCN_SLNO").ToString, "Y")
+                    dtUrinary = objBll.GetUrinaryCatheter(dtFormSerial.Rows(i).Item("LCN_SLNO").ToString, "Y")
                     If dtUrinary.Rows.Count > 0 Then
                         For Each drUrinary In dtUrinary.Rows
                             ' Insertion entries get a darker header colour so they stand out from

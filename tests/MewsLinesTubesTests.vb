@@ -164,7 +164,7 @@ Public Class MewsLinesTubesTests
     End Sub
 
     <Fact>
-    Public Sub UrinaryCathetral()
+    Public Sub UrinaryCatheter()
         Dim html As String = FormPage("Urinary Cathetral",
             {"LT_URINARYCATHETER", "LU", "Assisted for Insertion", "2025-12-15 09:00", "Size|Type of catheter|Lumen|Activity done by",
              "LUC_SIZE14F", "Y", "LUC_CATHETERTYPESILICON", "Y", "LUC_LUMENDOUBLE", "Y", "LUC_PERFORMEDBY", "D", "LUC_DOCODE", ""},

@@ -32,7 +32,7 @@ Namespace Cylaza.Mediware.CAS.Domain
             Return GetActivities("LT_NASOOROGASTRICTUBE", "LN", "doc_name", lcnSlno, active)
         End Function
 
-        Public Function GetUrinaryCathetral(ByVal lcnSlno As String, ByVal active As String) As DataTable
+        Public Function GetUrinaryCatheter(ByVal lcnSlno As String, ByVal active As String) As DataTable
             Return GetActivities("LT_URINARYCATHETER", "LU", "doc_name", lcnSlno, active)
         End Function
 
