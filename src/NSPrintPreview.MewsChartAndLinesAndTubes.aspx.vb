@@ -15,14 +15,14 @@ Partial Public Class NS_NSPrintPreview
         Dim sb As New Text.StringBuilder
         Dim Header1 As New Text.StringBuilder
         Dim fromdate As Date
-        Dim VIPid As String = ""
+        Dim ipNo As String = ""
         Dim PT_NO As String = ""
         Dim reader As StreamReader
         Dim ipbl As New IPConsultBLL
         Dim Vitaltype As String = ""
         Dim DoctorCode As String = ""
-        Dim dTemp As String = "N"
-        Dim currentpage As Integer = 0
+        Dim allVitalReq As String = "N"
+        Dim pageCount As Integer = 0
         ' Sets the number of date columns per printed page, 18 when the parameter is missing or
         ' empty. A non-numeric value makes CInt throw, which ends in the catch block.
         Dim totalcolumns As Integer = CInt(
@@ -31,13 +31,13 @@ Partial Public Class NS_NSPrintPreview
                 Request("TotalDateColumnPage") = "", 18, Request("TotalDateColumnPage")))
         Dim ToVitalTable As New DataTable
         Dim DistinctDatesTable As New DataTable
-        Dim dtTolalVitalTypes As New DataTable
+        Dim pageDatesTable As New DataTable
         Dim vitaltypeTable As New DataTable
         Dim AdmitDate As String
         Dim error_finding As Boolean
         Dim distinctdatestring As String = ""
         Dim fromstr As String = ""
-        Dim tm As Date
+        Dim todate As Date
         Dim tostr As String = ""
         Dim MewsBLL As New MewsChartBLL
         AdmitDate = ""
@@ -51,9 +51,9 @@ Partial Public Class NS_NSPrintPreview
             sb.Append("")
             Header1.Append("")
             PT_NO = Request("PT_NO")
-            VIPid = Request("IPNo")
+            ipNo = Request("IPNo")
             DoctorCode = Request("DoCode")
-            dTemp = Request("allvitalreq")
+            allVitalReq = Request("allvitalreq")
             'Load template
             Dim FI As New FileInfo(Server.MapPath("~") + "\html\" + "MewsChart.htm")
             reader = FI.OpenText
@@ -74,7 +74,7 @@ Partial Public Class NS_NSPrintPreview
                 tostr = CStr(Request("tostr"))
                 ' Both request dates must be in exactly this format to be converted.
                 gen.ConvertToDate(fromstr, fromdate, "dd/MM/yyyy hh:mm:ss tt")
-                gen.ConvertToDate(tostr, tm, "dd/MM/yyyy hh:mm:ss tt")
+                gen.ConvertToDate(tostr, todate, "dd/MM/yyyy hh:mm:ss tt")
             Else
                 ' With no range given, the chart covers today from the first second after midnight
                 ' up to now. Invariant culture keeps the AM/PM text in the expected form.
@@ -82,9 +82,9 @@ Partial Public Class NS_NSPrintPreview
                 gen.ConvertToDate(fromstr, fromdate, "dd/MM/yyyy hh:mm:ss tt")
 
                 tostr = DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture)
-                gen.ConvertToDate(tostr, tm, "dd/MM/yyyy hh:mm:ss tt")
+                gen.ConvertToDate(tostr, todate, "dd/MM/yyyy hh:mm:ss tt")
             End If
-            ds = MewsBLL.GetVitalTypes(VIPid, fromdate, tm, dTemp)
+            ds = MewsBLL.GetVitalTypes(ipNo, fromdate, todate, allVitalReq)
 
             ToVitalTable = ds.Tables(0)
             DistinctDatesTable = ds.Tables(1)
@@ -138,16 +138,16 @@ Partial Public Class NS_NSPrintPreview
                 Else
                     ' Page count is the ceiling of dates divided by columns. For example, 40 dates
                     ' at 18 per page gives 2.22, so 3 pages; 36 dates gives exactly 2.
-                    currentpage = CInt(IIf(DistinctDatesTable.Rows.Count Mod (totalcolumns) = 0, CInt(Math.Floor((DistinctDatesTable.Rows.Count) / (totalcolumns))),
+                    pageCount = CInt(IIf(DistinctDatesTable.Rows.Count Mod (totalcolumns) = 0, CInt(Math.Floor((DistinctDatesTable.Rows.Count) / (totalcolumns))),
                                                  CInt(Math.Floor(((DistinctDatesTable.Rows.Count) / (totalcolumns)) + 1))))
                     Dim tostart As Integer = 1
                     Dim toLast As Integer = totalcolumns
-                    For pcount As Integer = 1 To currentpage
+                    For pcount As Integer = 1 To pageCount
 
                         ' Takes the date rows whose rownumber falls in this page's range, e.g.
                         ' 1-18, then 19-36, then 37-54. CopyToDataTable throws when no row
                         ' matches, so rownumber must run from 1 without gaps.
-                        dtTolalVitalTypes = DistinctDatesTable.Select("rownumber >= " & tostart & " and rownumber<=" & toLast).CopyToDataTable()
+                        pageDatesTable = DistinctDatesTable.Select("rownumber >= " & tostart & " and rownumber<=" & toLast).CopyToDataTable()
                         tostart = (pcount * totalcolumns) + 1
                         toLast = toLast + totalcolumns
 
@@ -156,7 +156,7 @@ Partial Public Class NS_NSPrintPreview
                         ' content is in the template.
                         sb.AppendLine(Header1.ToString())
                         sb.AppendLine("<div id='div_mewschart'><table id='tblvitaltype' class='mewsdata table'><tbody>")
-                        distinctdatestring = MewsBLL.GetContentToDisplay(ToVitalTable, dtTolalVitalTypes, error_finding)
+                        distinctdatestring = MewsBLL.GetContentToDisplay(ToVitalTable, pageDatesTable, error_finding)
 
 
                         sb.AppendLine(distinctdatestring)
