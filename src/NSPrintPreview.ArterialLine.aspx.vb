@@ -13,32 +13,32 @@ Partial Class NS_NSPrintPreview
     Public Function LoadArterialLine(ByVal Form As String, ByVal PtNo As String, ByVal IPNo As String, ByVal DoCode As String,
    Optional ByVal FormSlno As String = "") As String
         Dim objLTB As New LinesAndTubesCareBLL
-        Dim Arterial As New DataTable
-        Dim Insertion As New DataTable
-        Dim Inserdt As New DataTable
+        Dim dtFormSerial As New DataTable
+        Dim dtActivities As New DataTable
+        Dim dtHeadlines As New DataTable
         Dim sbPrint As New StringBuilder
         Try
             ' FormSlno defaults to "" and is passed through as given, so any narrowing to a single
             ' form entry happens in GetFormSerialNo.
-            Arterial = objLTB.GetFormSerialNo(Form, PtNo, IPNo, DoCode, FormSlno)
+            dtFormSerial = objLTB.GetFormSerialNo(Form, PtNo, IPNo, DoCode, FormSlno)
             Dim strprint As String
             Dim dr As DataRow
-            Dim Inserdr As DataRow
-            Dim lndex As Integer
-            ' When Arterial is Nothing this test is False, so the Else branch runs. Only an empty
+            Dim drHeadline As DataRow
+            Dim index As Integer
+            ' When dtFormSerial is Nothing this test is False, so the Else branch runs. Only an empty
             ' table produces the "No data found" block.
-            If Not Arterial Is Nothing AndAlso Arterial.Rows.Count = 0 Then
+            If Not dtFormSerial Is Nothing AndAlso dtFormSerial.Rows.Count = 0 Then
                 sbPrint.AppendLine("<div id='divNoData' class='NoData'><b>No data found.</b></div>")
             Else
                 sbPrint.AppendLine("<div class='TSDashBoard SixtyPerW W98' style='overflow:hidden; width:100%;'>")
                 sbPrint.AppendLine("<div class='W90 FLM10' style=' width:100%;'>")
                 sbPrint.AppendLine("<table style='width:100%;' cellspacing='0' cellpadding='0' border='0'>")
-                For lndex = 0 To Arterial.Rows.Count - 1
+                For index = 0 To dtFormSerial.Rows.Count - 1
                     ' Each form entry's LCN_SLNO fetches its own activity rows. An entry with no
                     ' activities adds only a newline.
-                    Insertion = objLTB.GetArterialLine(Arterial.Rows(lndex)("LCN_SLNO").ToString(), "Y")
-                    If Insertion.Rows.Count > 0 Then
-                        For Each dr In Insertion.Rows
+                    dtActivities = objLTB.GetArterialLine(dtFormSerial.Rows(index)("LCN_SLNO").ToString(), "Y")
+                    If dtActivities.Rows.Count > 0 Then
+                        For Each dr In dtActivities.Rows
                             ' The insertion activity gets the darker header colour. All other
                             ' activities use the lighter one, and the markup is otherwise
                             ' identical.
@@ -58,25 +58,25 @@ Partial Class NS_NSPrintPreview
 
                             ' Label rows are fetched per activity, so each activity type can show
                             ' a different set of fields.
-                            Inserdt = objLTB.GetLeftHeadlines(Form, dr("ACTIVITY").ToString())
-                            For Each Inserdr In Inserdt.Rows
+                            dtHeadlines = objLTB.GetLeftHeadlines(Form, dr("ACTIVITY").ToString())
+                            For Each drHeadline In dtHeadlines.Rows
                                 ' Each label row from GetLeftHeadlines selects one field of the
                                 ' current activity row. The label list therefore decides both
                                 ' which fields print and their order. Label text must match these
                                 ' literals exactly, or only the closing tag below is written.
-                                If Inserdr("LTC_SUBDESC").ToString() = "Type of Line" Then
+                                If drHeadline("LTC_SUBDESC").ToString() = "Type of Line" Then
                                     ' A DBNull line type skips the whole row rather than printing
                                     ' an empty value. The other single-value fields follow the
                                     ' same rule.
                                     If Not IsDBNull(dr("LAC_LINETYPE")) Then
                                         sbPrint.AppendLine("<tr style='page-break-inside: avoid;' ><td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; ")
-                                        sbPrint.AppendLine("padding-left:10px; width:20%;'>" & Inserdr("LTC_SUBDESC").ToString() & "</td>")
+                                        sbPrint.AppendLine("padding-left:10px; width:20%;'>" & drHeadline("LTC_SUBDESC").ToString() & "</td>")
                                         sbPrint.AppendLine("<td>:</td>")
                                         sbPrint.AppendLine("<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; padding-left:10px;'")
                                         sbPrint.AppendLine(">" & Server.HtmlEncode(dr("LAC_LINETYPE").ToString()) & "</td>")
                                     End If
 
-                                ElseIf Inserdr("LTC_SUBDESC").ToString() = "Laterality" Then
+                                ElseIf drHeadline("LTC_SUBDESC").ToString() = "Laterality" Then
                                     Dim strLat As String = ""
                                     If dr("LAC_LATERALITYRIGHT").ToString() = "Y" Then
                                         strLat = "Right,"
@@ -97,7 +97,7 @@ Partial Class NS_NSPrintPreview
                                     strLat = strLat.Replace(",", ", ")
                                     If strLat <> "" Then
                                         sbPrint.AppendLine("<tr style='page-break-inside: avoid;' ><td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; ")
-                                        sbPrint.AppendLine("padding-left:10px; width:20%;'>" & Inserdr("LTC_SUBDESC").ToString() & "</td>")
+                                        sbPrint.AppendLine("padding-left:10px; width:20%;'>" & drHeadline("LTC_SUBDESC").ToString() & "</td>")
                                         sbPrint.AppendLine("<td>:</td>")
                                         ' strLat is built only from the fixed literals above, so
                                         ' it is written without HtmlEncode. Database values
@@ -106,7 +106,7 @@ Partial Class NS_NSPrintPreview
                                         sbPrint.AppendLine("</td>")
                                     End If
 
-                                ElseIf Inserdr("LTC_SUBDESC").ToString() = "Site" Then
+                                ElseIf drHeadline("LTC_SUBDESC").ToString() = "Site" Then
                                     Dim strSite As String = ""
                                     If dr("LAC_SITERADIAL").ToString() = "Y" Then
                                         strSite = "Radial,"
@@ -131,27 +131,27 @@ Partial Class NS_NSPrintPreview
                                     strSite = strSite.Replace(",", ", ")
                                     If strSite <> "" Then
                                         sbPrint.AppendLine("<tr style='page-break-inside: avoid;' ><td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; ")
-                                        sbPrint.AppendLine("padding-left:10px; width:20%;'>" & Inserdr("LTC_SUBDESC").ToString() & "</td>")
+                                        sbPrint.AppendLine("padding-left:10px; width:20%;'>" & drHeadline("LTC_SUBDESC").ToString() & "</td>")
                                         sbPrint.AppendLine("<td>:</td>")
                                         sbPrint.AppendLine("<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; padding-left:10px;' >" & strSite & "")
                                         sbPrint.AppendLine("</td>")
                                     End If
 
-                                ElseIf Inserdr("LTC_SUBDESC").ToString() = "Indication for insertion" Then
+                                ElseIf drHeadline("LTC_SUBDESC").ToString() = "Indication for insertion" Then
                                     If Not IsDBNull(dr("LAC_INSERTIONINDICATION")) Then
                                         sbPrint.AppendLine("<tr style='page-break-inside: avoid;' ><td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; ")
-                                        sbPrint.AppendLine("padding-left:10px; width:20%;'>" & Inserdr("LTC_SUBDESC").ToString() & "</td>")
+                                        sbPrint.AppendLine("padding-left:10px; width:20%;'>" & drHeadline("LTC_SUBDESC").ToString() & "</td>")
                                         sbPrint.AppendLine("<td>:</td>")
                                         sbPrint.AppendLine("<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; padding-left:10px;' ")
                                         sbPrint.AppendLine(">" & Server.HtmlEncode(dr("LAC_INSERTIONINDICATION").ToString()) & "</td>")
                                     End If
-                                ElseIf Inserdr("LTC_SUBDESC").ToString() = "Activity done by" Then
+                                ElseIf drHeadline("LTC_SUBDESC").ToString() = "Activity done by" Then
                                     ' The row is written if either name is present, but the value
                                     ' comes from LAC_PERFORMEDBY. "D" prints the doctor name and
                                     ' "N" prints the nurse name. Any other code leaves the cell empty.
                                     If Not IsDBNull(dr("doc_name")) Or Not IsDBNull(dr("NR_NAME")) Then
                                         sbPrint.AppendLine("<tr style='page-break-inside: avoid;' ><td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; ")
-                                        sbPrint.AppendLine("padding-left:10px; width:20%;'>" & Inserdr("LTC_SUBDESC").ToString() & "</td>")
+                                        sbPrint.AppendLine("padding-left:10px; width:20%;'>" & drHeadline("LTC_SUBDESC").ToString() & "</td>")
                                         sbPrint.AppendLine("<td>:</td>")
                                         sbPrint.AppendLine("<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; padding-left:10px;' ")
                                         If dr("LAC_PERFORMEDBY").ToString() = "D" Then
@@ -167,7 +167,7 @@ Partial Class NS_NSPrintPreview
                                         End If
 
                                     End If
-                                ElseIf Inserdr("LTC_SUBDESC").ToString() = "Site assessment" Then
+                                ElseIf drHeadline("LTC_SUBDESC").ToString() = "Site assessment" Then
                                     Dim strSiteass As String = ""
                                     If dr("LAC_SITEASSESSNORMAL").ToString() = "Y" Then
                                         strSiteass = "Normal,Clean & Intact,"
@@ -208,13 +208,13 @@ Partial Class NS_NSPrintPreview
                                     strSiteass = strSiteass.Replace(",", ", ")
                                     If strSiteass <> "" Then
                                         sbPrint.AppendLine("<tr style='page-break-inside: avoid;' ><td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; ")
-                                        sbPrint.AppendLine("padding-left:10px; width:20%;'>" & Inserdr("LTC_SUBDESC").ToString() & "</td>")
+                                        sbPrint.AppendLine("padding-left:10px; width:20%;'>" & drHeadline("LTC_SUBDESC").ToString() & "</td>")
                                         sbPrint.AppendLine("<td>:</td>")
                                         sbPrint.AppendLine("<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; padding-left:10px;' >" & strSiteass & "")
                                         sbPrint.AppendLine("</td>")
                                     End If
 
-                                ElseIf Inserdr("LTC_SUBDESC").ToString() = "Site/Line Care" Then
+                                ElseIf drHeadline("LTC_SUBDESC").ToString() = "Site/Line Care" Then
                                     Dim strSitecase As String = ""
                                     If dr("LAC_SITECARELINESECURED").ToString() = "Y" Then
                                         strSitecase = "Line Secured,"
@@ -250,28 +250,28 @@ Partial Class NS_NSPrintPreview
                                     strSitecase = strSitecase.Replace(",", ", ")
                                     If strSitecase <> "" Then
                                         sbPrint.AppendLine("<tr style='page-break-inside: avoid;' ><td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; ")
-                                        sbPrint.AppendLine("padding-left:10px; width:20%;'>" & Inserdr("LTC_SUBDESC").ToString() & "</td>")
+                                        sbPrint.AppendLine("padding-left:10px; width:20%;'>" & drHeadline("LTC_SUBDESC").ToString() & "</td>")
                                         sbPrint.AppendLine("<td>:</td>")
                                         sbPrint.AppendLine("<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; padding-left:10px;' >" & strSitecase & "")
                                         sbPrint.AppendLine("</td>")
                                     End If
 
-                                ElseIf Inserdr("LTC_SUBDESC").ToString() = "Others" Then
+                                ElseIf drHeadline("LTC_SUBDESC").ToString() = "Others" Then
                                     If Not IsDBNull(dr("LAC_OTHERREMARKS")) Then
                                         sbPrint.AppendLine("<tr style='page-break-inside: avoid;' ><td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; ")
-                                        sbPrint.AppendLine("padding-left:10px; width:20%;'>" & Inserdr("LTC_SUBDESC").ToString() & "</td>")
+                                        sbPrint.AppendLine("padding-left:10px; width:20%;'>" & drHeadline("LTC_SUBDESC").ToString() & "</td>")
                                         sbPrint.AppendLine("<td>:</td>")
                                         sbPrint.AppendLine("<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; padding-left:10px;page-break-inside: avoid;'")
                                         sbPrint.AppendLine(">" & Server.HtmlEncode(dr("LAC_OTHERREMARKS").ToString()) & "</td>")
                                     End If
 
-                                ElseIf Inserdr("LTC_SUBDESC").ToString() = "Activity date and time" Then
+                                ElseIf drHeadline("LTC_SUBDESC").ToString() = "Activity date and time" Then
                                     ' The activity date already appears in the header span. This
                                     ' row adds it again only when the label list includes
                                     ' "Activity date and time".
                                     If Not IsDBNull(dr("LAD_ACTIVITYDATE")) Then
                                         sbPrint.AppendLine("<tr style='page-break-inside: avoid;' ><td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; ")
-                                        sbPrint.AppendLine("padding-left:10px; width:20%;' >" & Inserdr("LTC_SUBDESC").ToString() & "</td>")
+                                        sbPrint.AppendLine("padding-left:10px; width:20%;' >" & drHeadline("LTC_SUBDESC").ToString() & "</td>")
                                         sbPrint.AppendLine("<td> : </td>")
                                         sbPrint.AppendLine("<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px;padding-left:10px;' ")
                                         sbPrint.AppendLine(">" & Server.HtmlEncode(dr("LAD_ACTIVITYDATE").ToString()) & "</td>")
