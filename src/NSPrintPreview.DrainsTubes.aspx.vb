@@ -15,7 +15,7 @@ Partial Public Class NS_NSPrintPreview
     Function LoadDrainsTubes(ByVal Form As String, ByVal PtNo As String, ByVal IPNo As String, ByVal DoCode As String, Optional ByVal FormSlno As String = "") As String
         Dim objLn_LinesBll As New LinesAndTubesCareBLL
         Dim dtLh_SubHead As DataTable = New Data.DataTable
-        Dim dtLeftHead As DataTable = New Data.DataTable
+        Dim dtActivities As DataTable = New Data.DataTable
         Dim dtFormSlno As DataTable = New Data.DataTable
 
         Dim strLines = New System.Text.StringBuilder()
@@ -33,12 +33,12 @@ Partial Public Class NS_NSPrintPreview
 
                     ' Activities are fetched for each form serial number, read from the LCN_SLNO
                     ' column.
-                    dtLeftHead = objLn_LinesBll.GetDrainsTubes(dtFormSlno.Rows(i).Item("LCN_SLNO").ToString, "Y")
+                    dtActivities = objLn_LinesBll.GetDrainsTubes(dtFormSlno.Rows(i).Item("LCN_SLNO").ToString, "Y")
 
                     ' A form with no activities adds nothing to the table.
-                    If dtLeftHead.Rows.Count > 0 Then
+                    If dtActivities.Rows.Count > 0 Then
 
-                        For Each rowActivity As DataRow In dtLeftHead.Rows
+                        For Each rowActivity As DataRow In dtActivities.Rows
                             ' "Assisted for Insertion" gets the darker heading band. Every other
                             ' activity uses the lighter one.
                             If rowActivity("Activity") = "Assisted for Insertion" Then
@@ -151,23 +151,23 @@ Partial Public Class NS_NSPrintPreview
                                 ElseIf (subrow("LTC_SUBDESC").ToString = "Colour of the Drain") Then
                                     ' Same flag-to-list pattern as the assessment, for the drain
                                     ' colour flags.
-                                    Dim strAsses As String = ""
+                                    Dim strColour As String = ""
                                     If rowActivity("LDC_DRAINCOLORBLOODY").ToString = "Y" Then
-                                        strAsses = "Bloody,"
+                                        strColour = "Bloody,"
                                     End If
                                     If rowActivity("LDC_DRAINCOLORBLOODTINGED").ToString = "Y" Then
                                         ' Last colour item, so no trailing comma.
-                                        strAsses = strAsses + "Blood Tinged"
+                                        strColour = strColour + "Blood Tinged"
                                     End If
 
-                                    strAsses = strAsses.TrimEnd(",")
-                                    strAsses = strAsses.Replace(",", ", ")
+                                    strColour = strColour.TrimEnd(",")
+                                    strColour = strColour.Replace(",", ", ")
                                     ' The colour row is left out when neither colour flag is set.
-                                    If strAsses <> "" Then
+                                    If strColour <> "" Then
                                         strLines.AppendLine("<tr style='page-break-inside: avoid;'><td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; ")
                                         strLines.AppendLine("padding-left:10px; width:20%;' >" & subrow("LTC_SUBDESC").ToString & "</td>")
                                         strLines.AppendLine("<td>:</td>")
-                                        strLines.AppendLine("<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; padding-left:10px;' >" & strAsses & "")
+                                        strLines.AppendLine("<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; padding-left:10px;' >" & strColour & "")
                                         strLines.AppendLine("</td>")
                                     End If
                                 ElseIf (subrow("LTC_SUBDESC").ToString = "Gauge") Then
@@ -207,30 +207,30 @@ Partial Public Class NS_NSPrintPreview
                                 ElseIf (subrow("LTC_SUBDESC").ToString = "Care") Then
                                     ' Same flag-to-list pattern for the care flags, with "Removed"
                                     ' as the last item and no comma after it.
-                                    Dim strAsses As String = ""
+                                    Dim strCare As String = ""
                                     If rowActivity("LDC_CAREFLUSHED").ToString = "Y" Then
-                                        strAsses = "Flushed,"
+                                        strCare = "Flushed,"
                                     End If
                                     If rowActivity("LDC_CARESECURED").ToString = "Y" Then
-                                        strAsses = strAsses + "Secured,"
+                                        strCare = strCare + "Secured,"
                                     End If
                                     If rowActivity("LDC_CARECONTINUOUSDRAIN").ToString = "Y" Then
-                                        strAsses = strAsses + "Continuous Drainage,"
+                                        strCare = strCare + "Continuous Drainage,"
                                     End If
                                     If rowActivity("LDC_CAREADHESIVECHANGED").ToString = "Y" Then
-                                        strAsses = strAsses + "Adhesive Changed,"
+                                        strCare = strCare + "Adhesive Changed,"
                                     End If
                                     If rowActivity("LDC_CAREREMOVED").ToString = "Y" Then
-                                        strAsses = strAsses + "Removed"
+                                        strCare = strCare + "Removed"
                                     End If
-                                    strAsses = strAsses.TrimEnd(",")
-                                    strAsses = strAsses.Replace(",", ", ")
+                                    strCare = strCare.TrimEnd(",")
+                                    strCare = strCare.Replace(",", ", ")
                                     ' The care row is left out when no care flag is set.
-                                    If strAsses <> "" Then
+                                    If strCare <> "" Then
                                         strLines.AppendLine("<tr style='page-break-inside: avoid;'><td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; ")
                                         strLines.AppendLine("padding-left:10px; width:20%;' >" & subrow("LTC_SUBDESC").ToString & "</td>")
                                         strLines.AppendLine("<td>:</td>")
-                                        strLines.AppendLine("<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; padding-left:10px;'>" & strAsses & "")
+                                        strLines.AppendLine("<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; padding-left:10px;'>" & strCare & "")
                                         strLines.AppendLine("</td>")
                                     End If
 
@@ -273,10 +273,10 @@ Partial Public Class NS_NSPrintPreview
             End If
             Return strLines.ToString()
         Catch ex As Exception
-            Dim objException As New GenFunction
+            Dim objGenFun As New GenFunction
             ' The log entry records the method name, the exception message, the request URL and
             ' the exception source.
-            objException.AddToLogFile("Method Name : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception Name: " & ex.Message & " Exception Path : " & Request.RawUrl & " Exception Source : " & ex.Source, ex, "", "")
+            objGenFun.AddToLogFile("Method Name : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception Name: " & ex.Message & " Exception Path : " & Request.RawUrl & " Exception Source : " & ex.Source, ex, "", "")
             ' Callers get Nothing here rather than partial HTML. They must tell this apart from
             ' the "No data found" block.
             Return Nothing
