@@ -389,8 +389,8 @@ Partial Class NS_NSPrintPreview
         Catch ex As Exception
             ' Only the message is logged, prefixed with the function name. The stack trace is not
             ' logged, and the caller then gets Nothing instead of partial markup.
-            Dim objException As New GenFunction()
-            objException.AddToLogFile("LoadCentralVenousLines : " + ex.Message, Nothing, "", "")
+            Dim objGenFun As New GenFunction()
+            objGenFun.AddToLogFile("LoadCentralVenousLines : " + ex.Message, Nothing, "", "")
             Return Nothing
         End Try
     End Function
