@@ -23,8 +23,8 @@ Partial Class NS_NSPrintPreview
         Dim LeftHeadData As DataTable
         Dim EndotrachealTubeCareData As DataTable
         Dim FormSerialNo As DataTable
-        Dim obj_EndotrachealTubyeCareData As LinesAndTubesCareBLL
-        obj_EndotrachealTubyeCareData = New LinesAndTubesCareBLL
+        Dim objLinesAndTubesBll As LinesAndTubesCareBLL
+        objLinesAndTubesBll = New LinesAndTubesCareBLL
         LeftHeadData = New DataTable
         EndotrachealTubeCareData = New DataTable
         FormSerialNo = New DataTable
@@ -36,7 +36,7 @@ Partial Class NS_NSPrintPreview
 
             ' FormSlno defaults to an empty string and is passed through unchanged. Every row
             ' returned here produces its own activity lookup below.
-            FormSerialNo = obj_EndotrachealTubyeCareData.GetFormSerialNo(Form, PtNo, IPNo, DoCode, FormSlno)
+            FormSerialNo = objLinesAndTubesBll.GetFormSerialNo(Form, PtNo, IPNo, DoCode, FormSlno)
             ' A table that is Nothing fails this test and falls into the Else branch. Reading its
             ' Rows there throws, so the catch block runs and the method returns Nothing rather
             ' than the no-data message.
@@ -49,7 +49,7 @@ Partial Class NS_NSPrintPreview
                 For K As Integer = 0 To FormSerialNo.Rows.Count - 1
                     ' Each serial number is looked up separately, so one activity table is fetched
                     ' per serial. A serial with no activity rows adds nothing to the table.
-                    EndotrachealTubeCareData = obj_EndotrachealTubyeCareData.GetEndotrachealTubeCare(FormSerialNo.Rows(K)("LCN_SLNO").ToString(), "Y")
+                    EndotrachealTubeCareData = objLinesAndTubesBll.GetEndotrachealTubeCare(FormSerialNo.Rows(K)("LCN_SLNO").ToString(), "Y")
                     If EndotrachealTubeCareData.Rows.Count > 0 Then
 
                         For Each DataRowItem As DataRow In EndotrachealTubeCareData.Rows
@@ -78,7 +78,7 @@ Partial Class NS_NSPrintPreview
                             ' whose headline is not returned is never shown, even if the activity
                             ' row holds a value for it. The "ACTIVITY" lookup finds the "Activity"
                             ' column because DataRow column names are matched case-insensitively.
-                            LeftHeadData = obj_EndotrachealTubyeCareData.GetLeftHeadlines(Form, DataRowItem("ACTIVITY").ToString())
+                            LeftHeadData = objLinesAndTubesBll.GetLeftHeadlines(Form, DataRowItem("ACTIVITY").ToString())
 
                             For Each DataRowItem1 As DataRow In LeftHeadData.Rows
                                 ' Each branch matches one headline text exactly. Headline rows
@@ -207,76 +207,76 @@ Partial Class NS_NSPrintPreview
                                 ElseIf DataRowItem1("LTC_SUBDESC").ToString() = "Placement confirmed by" Then
                                     ' Placement checks are shown in this fixed order, whatever
                                     ' order they were recorded in.
-                                    Dim ReplacementCon As String = ""
+                                    Dim PlacementConfirmed As String = ""
                                     If (DataRowItem("LEC_PLACECONFIRMEDAUSCULTATION").ToString() = "Y") Then
-                                        ReplacementCon = "Auscultation,"
+                                        PlacementConfirmed = "Auscultation,"
                                     End If
                                     If (DataRowItem("LEC_PLACECONFIRMEDBYCHESTXRAY").ToString() = "Y") Then
-                                        ReplacementCon = ReplacementCon + "Chest X ray,"
+                                        PlacementConfirmed = PlacementConfirmed + "Chest X ray,"
                                     End If
                                     If (DataRowItem("LEC_PLACECONFIRMEDCAPNOGRAPHY").ToString() = "Y") Then
-                                        ReplacementCon = ReplacementCon + "Capnography,"
+                                        PlacementConfirmed = PlacementConfirmed + "Capnography,"
                                     End If
                                     If (DataRowItem("LEC_PLACECONFIRMEDBILATCHESTMV").ToString() = "Y") Then
-                                        ReplacementCon = ReplacementCon + "Bilateral Chest movement,"
+                                        PlacementConfirmed = PlacementConfirmed + "Bilateral Chest movement,"
                                     End If
                                     If (DataRowItem("LEC_PLACECONFIRMEDO2SATURATION").ToString() = "Y") Then
                                         ' O2 saturation is the last possible item, so it is added
                                         ' without a comma. The TrimEnd below only has to deal with
                                         ' a comma left by an earlier item.
-                                        ReplacementCon = ReplacementCon + "O2 saturation"
+                                        PlacementConfirmed = PlacementConfirmed + "O2 saturation"
                                     End If
-                                    ReplacementCon = ReplacementCon.TrimEnd(",")
-                                    ReplacementCon = ReplacementCon.Replace(",", ", ")
-                                    If ReplacementCon <> "" Then
+                                    PlacementConfirmed = PlacementConfirmed.TrimEnd(",")
+                                    PlacementConfirmed = PlacementConfirmed.Replace(",", ", ")
+                                    If PlacementConfirmed <> "" Then
                                         strFormdetals.AppendLine("<tr style='page-break-inside: avoid;' ><td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; ")
                                         strFormdetals.AppendLine("padding-left:10px; width:20%;' >" + DataRowItem1("LTC_SUBDESC").ToString() + "</td>")
                                         strFormdetals.AppendLine("<td>:</td>")
-                                        strFormdetals.AppendLine("<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; padding-left:10px;'>" + ReplacementCon + "")
+                                        strFormdetals.AppendLine("<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; padding-left:10px;'>" + PlacementConfirmed + "")
                                         strFormdetals.AppendLine("</td>")
                                     End If
                                 ElseIf DataRowItem1("LTC_SUBDESC").ToString() = "Care" Then
                                     ' Care items print in the fixed order listed here. The list
                                     ' can mix care during intubation with care after removal.
-                                    Dim ReplacementCon As String = ""
+                                    Dim Care As String = ""
                                     If (DataRowItem("LEC_CARETUBESECURED").ToString() = "Y") Then
-                                        ReplacementCon = "Tube secured,"
+                                        Care = "Tube secured,"
                                     End If
                                     If (DataRowItem("LEC_CARESUCTIONED").ToString() = "Y") Then
-                                        ReplacementCon = ReplacementCon + "Suctioned,"
+                                        Care = Care + "Suctioned,"
                                     End If
                                     If (DataRowItem("LEC_CAREVENTILATORCONNECTED").ToString() = "Y") Then
-                                        ReplacementCon = ReplacementCon + "Ventilator connected,"
+                                        Care = Care + "Ventilator connected,"
                                     End If
                                     If (DataRowItem("LEC_CAREORALCARE").ToString() = "Y") Then
-                                        ReplacementCon = ReplacementCon + "Oral care,"
+                                        Care = Care + "Oral care,"
                                     End If
                                     If (DataRowItem("LEC_CARESUBGLOTTICSUCTION").ToString() = "Y") Then
-                                        ReplacementCon = ReplacementCon + "Subglottic suction,"
+                                        Care = Care + "Subglottic suction,"
                                     End If
                                     If (DataRowItem("LEC_CARECUFFDEFLATED").ToString() = "Y") Then
-                                        ReplacementCon = ReplacementCon + "Cuff deflated,"
+                                        Care = Care + "Cuff deflated,"
                                     End If
                                     If (DataRowItem("LEC_CAREOROPHARYNGEALSUCTION").ToString() = "Y") Then
-                                        ReplacementCon = ReplacementCon + "Oropharyngeal suction,"
+                                        Care = Care + "Oropharyngeal suction,"
                                     End If
                                     If (DataRowItem("LEC_CAREO2BYFACEMASK").ToString() = "Y") Then
-                                        ReplacementCon = ReplacementCon + "O2 by face mask after removal of endotracheal removal,"
+                                        Care = Care + "O2 by face mask after removal of endotracheal removal,"
                                     End If
                                     If (DataRowItem("LEC_CAREFOWLERPOSITION").ToString() = "Y") Then
                                         ' Fowler's position is the last item in this list and
                                         ' carries no comma. The label uses a typographic
                                         ' apostrophe, and it is written without HTML encoding like
                                         ' the other fixed labels.
-                                        ReplacementCon = ReplacementCon + "Fowler’s position"
+                                        Care = Care + "Fowler’s position"
                                     End If
-                                    ReplacementCon = ReplacementCon.TrimEnd(",")
-                                    ReplacementCon = ReplacementCon.Replace(",", ", ")
-                                    If ReplacementCon <> "" Then
+                                    Care = Care.TrimEnd(",")
+                                    Care = Care.Replace(",", ", ")
+                                    If Care <> "" Then
                                         strFormdetals.AppendLine("<tr style='page-break-inside: avoid;' ><td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; ")
                                         strFormdetals.AppendLine("padding-left:10px; width:20%;' >" + DataRowItem1("LTC_SUBDESC").ToString() + "</td>")
                                         strFormdetals.AppendLine("<td>:</td>")
-                                        strFormdetals.AppendLine("<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; padding-left:10px;'>" + ReplacementCon + "")
+                                        strFormdetals.AppendLine("<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; padding-left:10px;'>" + Care + "")
                                         strFormdetals.AppendLine("</td>")
                                     End If
                                 ElseIf DataRowItem1("LTC_SUBDESC").ToString() = "VAP Bundle Compliance " Then
