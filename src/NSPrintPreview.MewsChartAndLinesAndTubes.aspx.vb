@@ -35,7 +35,7 @@ Partial Public Class NS_NSPrintPreview
         Dim vitaltypeTable As New DataTable
         Dim AdmitDate As String
         Dim error_finding As Boolean
-        Dim distinctdatestring As String = ""
+        Dim chartRows As String = ""
         Dim fromstr As String = ""
         Dim todate As Date
         Dim tostr As String = ""
@@ -129,10 +129,10 @@ Partial Public Class NS_NSPrintPreview
                 If DistinctDatesTable.Rows.Count <= (totalcolumns) Then
                     sb.AppendLine(Header1.ToString())
                     sb.AppendLine("<div id='div_mewschart'><table id='tblvitaltype' class='mewsdata table'><tbody>")
-                    distinctdatestring = MewsBLL.GetContentToDisplay(ToVitalTable, DistinctDatesTable, error_finding)
+                    chartRows = MewsBLL.GetContentToDisplay(ToVitalTable, DistinctDatesTable, error_finding)
 
 
-                    sb.AppendLine(distinctdatestring)
+                    sb.AppendLine(chartRows)
 
                     sb.AppendLine("</tbody></table></div></center></div>")
                 Else
@@ -156,10 +156,10 @@ Partial Public Class NS_NSPrintPreview
                         ' content is in the template.
                         sb.AppendLine(Header1.ToString())
                         sb.AppendLine("<div id='div_mewschart'><table id='tblvitaltype' class='mewsdata table'><tbody>")
-                        distinctdatestring = MewsBLL.GetContentToDisplay(ToVitalTable, pageDatesTable, error_finding)
+                        chartRows = MewsBLL.GetContentToDisplay(ToVitalTable, pageDatesTable, error_finding)
 
 
-                        sb.AppendLine(distinctdatestring)
+                        sb.AppendLine(chartRows)
 
                         sb.AppendLine("</tbody></table></div></center></div>")
                     Next
