@@ -43,7 +43,7 @@ Partial Public Class NS_NSPrintPreview
             objGenFunction.HospitalInformation(sHtml, "")
             Dim strStatus = ""
             Dim strIPPatientInfo = ""
-            strIPPatientInfo = GenarateIpPatientInfo("")
+            strIPPatientInfo = GenerateIpPatientInfo("")
             sHtml = sHtml.Replace("[tableIPPatientInfo]", strIPPatientInfo)
 
             '2.3 Patient Information

@@ -61,7 +61,7 @@ Partial Class NS_NSPrintPreview
             ' is used for it, along with any other occurrences, since Replace substitutes them
             ' all.
             htmlData = htmlData.Replace("[Heading]", "REPORTING FOR PARTICULATE MATTER IN I/V BOTTLES")
-            htmlData = htmlData.Replace("[PATIENTDETAILS]", GenarateIpPatientInfo(""))
+            htmlData = htmlData.Replace("[PATIENTDETAILS]", GenerateIpPatientInfo(""))
             ' Only the first returned row is read. Pt_No and ipno come straight from the request,
             ' and slno selects the particular report.
             dtPrint = objIVPbll.Loadpreviousdetails(Request("Pt_No"), Request("ipno"), slno)
@@ -239,7 +239,7 @@ Partial Class NS_NSPrintPreview
 
     End Sub
 
-    Public Function GenarateIpPatientInfo(Optional ByVal type As String = "") As String
+    Public Function GenerateIpPatientInfo(Optional ByVal type As String = "") As String
         Dim objPatientBLL As New InPatientBLL
         Dim dtPatientInfo, objadmission As New DataTable
         Dim sb As String = ""
@@ -323,13 +323,13 @@ Partial Class NS_NSPrintPreview
                 sb &= "</tr> </tbody></table>"
             End If
 
-            GenarateIpPatientInfo = sb
+            GenerateIpPatientInfo = sb
         Catch ex As Exception
             ' On any exception the caller's Replace receives Nothing. String.Replace then removes
             ' the [PATIENTDETAILS] placeholder rather than failing, and the report prints without
             ' patient details.
             genFunc.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
-            GenarateIpPatientInfo = Nothing
+            GenerateIpPatientInfo = Nothing
         End Try
     End Function
 

@@ -152,7 +152,7 @@ Partial Public Class NS_NSPrintPreview
             _GenFunction = New GenFunction
             _GenFunction.HospitalInformation(strHtmlString, "")
             Dim strPatienttext As String = ""
-            strPatienttext = GenarateIpPatientInfo("")
+            strPatienttext = GenerateIpPatientInfo("")
             strHtmlString = strHtmlString.Replace("[tableIPPatientInfo]", strPatienttext)
             strHtmlString = strHtmlString.Replace("[Clinical]", "")
             Dim _Datatable As New DataTable

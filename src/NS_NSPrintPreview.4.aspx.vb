@@ -53,7 +53,7 @@ Partial Class NS_NSPrintPreview
 
             Call objGeneralFunction.HospitalInformation(strGetPage, "")
             Dim tableIPPatientInfo As String = ""
-            tableIPPatientInfo = GenarateIpPatientInfo("")
+            tableIPPatientInfo = GenerateIpPatientInfo("")
             strGetPage = strGetPage.Replace("[tableIPPatientInfo]", tableIPPatientInfo)
 
             Dim historepostory As New MicroBiologyBLL
