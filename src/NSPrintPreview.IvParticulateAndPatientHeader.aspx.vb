@@ -258,7 +258,7 @@ Partial Class NS_NSPrintPreview
             'Gettinf patient info from Inpatientinfo and also from ip_admission table because data is differnt
 
             If Request("ipno") Is Nothing Then
-                objadmission = objPatientBLL.GetPatientAdmissonsList(Request("Pt_No"))
+                objadmission = objPatientBLL.GetPatientAdmissionsList(Request("Pt_No"))
                 If objadmission.Rows.Count > 0 Then
                     dtPatientInfo = objPatientBLL.GetInPatientInfo(objadmission.Rows(0)("IP_NO").ToString())
 

@@ -12,7 +12,7 @@ Namespace Cylaza.Mediware.CAS.Domain
         End Function
 
         ''' <summary>The admissions of a patient, newest first.</summary>
-        Public Function GetPatientAdmissonsList(ByVal ptNo As String) As DataTable
+        Public Function GetPatientAdmissionsList(ByVal ptNo As String) As DataTable
             Return DataAccess.GetDataTable("SELECT IP_NO, PT_NO, IPD_DATE FROM IP_ADMISSION WHERE PT_NO = @p0 ORDER BY IPD_DATE DESC", ptNo)
         End Function
     End Class
