@@ -48,46 +48,46 @@ Partial Public Class NS_NSPrintPreview
 
             '2.3 Patient Information
             Dim objBloodTM As NSBloodTransfusionMonitoringBLL = New NSBloodTransfusionMonitoringBLL()
-            Dim barcodeBindControl As DataTable = New DataTable()
-            barcodeBindControl = objBloodTM.LoadBloodTMDetailsForPrint(Request("Pt_No"), Ipno, _Bagno)
-            If (barcodeBindControl.Rows.Count > 0) Then
-                If (barcodeBindControl.Rows(0)("BMC_CONTRANTAKEN") = 1) Then
+            Dim dtTransfusion As DataTable = New DataTable()
+            dtTransfusion = objBloodTM.LoadBloodTMDetailsForPrint(Request("Pt_No"), Ipno, _Bagno)
+            If (dtTransfusion.Rows.Count > 0) Then
+                If (dtTransfusion.Rows(0)("BMC_CONTRANTAKEN") = 1) Then
                     sHtml = sHtml.Replace("[ConsentForTransfusion]", "Yes")
-                ElseIf (barcodeBindControl.Rows(0)("BMC_CONTRANTAKEN") = 0) Then
+                ElseIf (dtTransfusion.Rows(0)("BMC_CONTRANTAKEN") = 0) Then
                     sHtml = sHtml.Replace("[ConsentForTransfusion]", "No")
                 Else
                     sHtml = sHtml.Replace("[ConsentForTransfusion]", "")
                 End If
-                If Not (IsDBNull(barcodeBindControl.Rows(0)("BCC_COMPONENTNAME"))) Then
-                    sHtml = sHtml.Replace("[TypeOfBloodComppnent]", HttpUtility.HtmlEncode(barcodeBindControl.Rows(0)("BCC_COMPONENTNAME").ToString()))
+                If Not (IsDBNull(dtTransfusion.Rows(0)("BCC_COMPONENTNAME"))) Then
+                    sHtml = sHtml.Replace("[TypeOfBloodComppnent]", HttpUtility.HtmlEncode(dtTransfusion.Rows(0)("BCC_COMPONENTNAME").ToString()))
                 Else
                     sHtml = sHtml.Replace("[TypeOfBloodComppnent]", " ")
                 End If
-                If Not (IsDBNull(barcodeBindControl.Rows(0)("BLDGROUPNAME"))) Then
-                    sHtml = sHtml.Replace("[BloodGroup]", HttpUtility.HtmlEncode(barcodeBindControl.Rows(0)("BLDGROUPNAME").ToString()))
+                If Not (IsDBNull(dtTransfusion.Rows(0)("BLDGROUPNAME"))) Then
+                    sHtml = sHtml.Replace("[BloodGroup]", HttpUtility.HtmlEncode(dtTransfusion.Rows(0)("BLDGROUPNAME").ToString()))
                 Else
                     sHtml = sHtml.Replace("[BloodGroup]", " ")
                 End If
-                If Not (IsDBNull(barcodeBindControl.Rows(0)("BMC_FOLLOWINSTRUCT"))) Then
-                    sHtml = sHtml.Replace("[SpecialInstrn]", HttpUtility.HtmlEncode(barcodeBindControl.Rows(0)("BMC_FOLLOWINSTRUCT").ToString()))
+                If Not (IsDBNull(dtTransfusion.Rows(0)("BMC_FOLLOWINSTRUCT"))) Then
+                    sHtml = sHtml.Replace("[SpecialInstrn]", HttpUtility.HtmlEncode(dtTransfusion.Rows(0)("BMC_FOLLOWINSTRUCT").ToString()))
                 Else
                     sHtml = sHtml.Replace("[SpecialInstrn]", " ")
                 End If
 
-                If Not (IsDBNull(barcodeBindControl.Rows(0)("BMC_BAGNO"))) Then
-                    sHtml = sHtml.Replace("[bagno]", HttpUtility.HtmlEncode(barcodeBindControl.Rows(0)("BMC_BAGNO").ToString()))
-                    If Not (IsDBNull(barcodeBindControl.Rows(0)("BMD_BAGDATEOFCOLLECTION"))) Then
-                        sHtml = sHtml.Replace("[dateofcollection]", objGenFunction.GetDateString(CDate(barcodeBindControl.Rows(0)("BMD_BAGDATEOFCOLLECTION").ToString()), "dd/MM/yyyy"))
+                If Not (IsDBNull(dtTransfusion.Rows(0)("BMC_BAGNO"))) Then
+                    sHtml = sHtml.Replace("[bagno]", HttpUtility.HtmlEncode(dtTransfusion.Rows(0)("BMC_BAGNO").ToString()))
+                    If Not (IsDBNull(dtTransfusion.Rows(0)("BMD_BAGDATEOFCOLLECTION"))) Then
+                        sHtml = sHtml.Replace("[dateofcollection]", objGenFunction.GetDateString(CDate(dtTransfusion.Rows(0)("BMD_BAGDATEOFCOLLECTION").ToString()), "dd/MM/yyyy"))
                     Else
                         sHtml = sHtml.Replace("[dateofcollection]", "")
                     End If
-                    If Not (IsDBNull(barcodeBindControl.Rows(0)("BMD_BAGDATEOFEXPIRY"))) Then
-                        sHtml = sHtml.Replace("[dateofexpiry]", objGenFunction.GetDateString(CDate(barcodeBindControl.Rows(0)("BMD_BAGDATEOFEXPIRY").ToString()), "dd/MM/yyyy"))
+                    If Not (IsDBNull(dtTransfusion.Rows(0)("BMD_BAGDATEOFEXPIRY"))) Then
+                        sHtml = sHtml.Replace("[dateofexpiry]", objGenFunction.GetDateString(CDate(dtTransfusion.Rows(0)("BMD_BAGDATEOFEXPIRY").ToString()), "dd/MM/yyyy"))
                     Else
                         sHtml = sHtml.Replace("[dateofexpiry]", "")
                     End If
-                    If Not (IsDBNull(barcodeBindControl.Rows(0)("BAGBLDGROUP"))) Then
-                        sHtml = sHtml.Replace("[bldgrp]", HttpUtility.HtmlEncode(barcodeBindControl.Rows(0)("BAGBLDGROUP").ToString()))
+                    If Not (IsDBNull(dtTransfusion.Rows(0)("BAGBLDGROUP"))) Then
+                        sHtml = sHtml.Replace("[bldgrp]", HttpUtility.HtmlEncode(dtTransfusion.Rows(0)("BAGBLDGROUP").ToString()))
                     Else
                         sHtml = sHtml.Replace("[bldgrp]", "")
                     End If
@@ -99,46 +99,46 @@ Partial Public Class NS_NSPrintPreview
                 End If
 
                 sb.AppendLine("<table class='TableData' style='width:98%;margin-left:0%;'>")
-                If (barcodeBindControl.Rows(0)("BMC_CHILLS") = 1 Or barcodeBindControl.Rows(0)("BMC_DYSPNOEA") = 1 _
-               Or barcodeBindControl.Rows(0)("BMC_FEVER") = 1 Or barcodeBindControl.Rows(0)("BMC_HEMOGLOBINURIA") = 1 _
-               Or barcodeBindControl.Rows(0)("BMC_HYPOTENSION") = 1 Or barcodeBindControl.Rows(0)("BMC_OLIGURIAANURIA") = 1 _
-               Or barcodeBindControl.Rows(0)("BMC_PAINATTRANSFUSION") = 1 Or barcodeBindControl.Rows(0)("BMC_SHOCK") = 1 Or barcodeBindControl.Rows(0)("BMC_URTICARIA") = 1) Then
+                If (dtTransfusion.Rows(0)("BMC_CHILLS") = 1 Or dtTransfusion.Rows(0)("BMC_DYSPNOEA") = 1 _
+               Or dtTransfusion.Rows(0)("BMC_FEVER") = 1 Or dtTransfusion.Rows(0)("BMC_HEMOGLOBINURIA") = 1 _
+               Or dtTransfusion.Rows(0)("BMC_HYPOTENSION") = 1 Or dtTransfusion.Rows(0)("BMC_OLIGURIAANURIA") = 1 _
+               Or dtTransfusion.Rows(0)("BMC_PAINATTRANSFUSION") = 1 Or dtTransfusion.Rows(0)("BMC_SHOCK") = 1 Or dtTransfusion.Rows(0)("BMC_URTICARIA") = 1) Then
                     sb.AppendLine("<th class='TableHead' align='left' style='width:40%;font-size: medium;' colspan='12'><b>In Case of any reaction,</b></th><th></th></tr><tr><td></td><td></td></tr>")
-                    If (barcodeBindControl.Rows(0)("BMC_CHILLS") = 1) Then
+                    If (dtTransfusion.Rows(0)("BMC_CHILLS") = 1) Then
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td class='TableData' align='left' style='width:40%;'>Chills</td>")
                         sb.AppendLine("<td></td>")
                     End If
-                    If (barcodeBindControl.Rows(0)("BMC_DYSPNOEA") = 1) Then
+                    If (dtTransfusion.Rows(0)("BMC_DYSPNOEA") = 1) Then
                         sb.AppendLine("<td class='TableData' align='left' style='width:40%;'>Dyspnoea</td>")
                         sb.AppendLine("<td></td>")
                     End If
-                    If (barcodeBindControl.Rows(0)("BMC_FEVER") = 1) Then
+                    If (dtTransfusion.Rows(0)("BMC_FEVER") = 1) Then
                         sb.AppendLine("<td class='TableData' align='left' style='width:40%;'>Fever</td>")
                         sb.AppendLine("<td></td>")
                     End If
-                    If (barcodeBindControl.Rows(0)("BMC_HEMOGLOBINURIA") = 1) Then
+                    If (dtTransfusion.Rows(0)("BMC_HEMOGLOBINURIA") = 1) Then
                         sb.AppendLine("<td class='TableData' align='left' style='width:40%;'>Hemoglobinuria</td>")
                         sb.AppendLine("<td></td>")
                     End If
-                    If (barcodeBindControl.Rows(0)("BMC_HYPOTENSION") = 1) Then
+                    If (dtTransfusion.Rows(0)("BMC_HYPOTENSION") = 1) Then
                         sb.AppendLine("<td class='TableData' align='left' style='width:40%;padding-left:30px;'>Hypotension</td>")
                         sb.AppendLine("<td></td></tr>")
                     End If
-                    If (barcodeBindControl.Rows(0)("BMC_OLIGURIAANURIA") = 1) Then
+                    If (dtTransfusion.Rows(0)("BMC_OLIGURIAANURIA") = 1) Then
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td class='TableData' align='left' style='width:40%;'>Oliguria/Anuria</td>")
                         sb.AppendLine("<td></td>")
                     End If
-                    If (barcodeBindControl.Rows(0)("BMC_PAINATTRANSFUSION") = 1) Then
+                    If (dtTransfusion.Rows(0)("BMC_PAINATTRANSFUSION") = 1) Then
                         sb.AppendLine("<td class='TableData' align='left' style='width:40%;'>Pain at Site of Transfusion</td>")
                         sb.AppendLine("<td></td>")
                     End If
-                    If (barcodeBindControl.Rows(0)("BMC_SHOCK") = 1) Then
+                    If (dtTransfusion.Rows(0)("BMC_SHOCK") = 1) Then
                         sb.AppendLine("<td class='TableData' align='left' style='width:40%;'>Shock</td>")
                         sb.AppendLine("<td></td>")
                     End If
-                    If (barcodeBindControl.Rows(0)("BMC_URTICARIA") = 1) Then
+                    If (dtTransfusion.Rows(0)("BMC_URTICARIA") = 1) Then
                         sb.AppendLine("<td class='TableData' align='left' style='width:40%;'>Urticaria</td>")
                         sb.AppendLine("<td></td></tr>")
                     End If
@@ -148,7 +148,7 @@ Partial Public Class NS_NSPrintPreview
                 End If
                 sHtml = sHtml.Replace("[Chkdetails]", sb.ToString)
 
-                For Each dr As DataRow In barcodeBindControl.Rows
+                For Each dr As DataRow In dtTransfusion.Rows
 
                     If Not (IsDBNull(dr("BMN_CNT"))) Then
                         If (dr("BMN_CNT") = 1) Then
@@ -391,31 +391,31 @@ Partial Public Class NS_NSPrintPreview
             'VITALS
             Dim objDischargeNotes As DischargeTransNotesBll = New DischargeTransNotesBll()
             Dim nursestation As NurseStationBLL = New NurseStationBLL()
-            Dim GetDatatableQry As DataTable = New DataTable()
-            GetDatatableQry = objDischargeNotes.LoadVitals(Request("IP_NO"))
-            If (GetDatatableQry.Rows.Count > 0) Then
-                If Not (IsDBNull(GetDatatableQry.Rows(0)("Temperature"))) Then
-                    sHtml = sHtml.Replace("[Temperature]", GetDatatableQry.Rows(0)("Temperature") & "  ℃")
+            Dim dtVitals As DataTable = New DataTable()
+            dtVitals = objDischargeNotes.LoadVitals(Request("IP_NO"))
+            If (dtVitals.Rows.Count > 0) Then
+                If Not (IsDBNull(dtVitals.Rows(0)("Temperature"))) Then
+                    sHtml = sHtml.Replace("[Temperature]", dtVitals.Rows(0)("Temperature") & "  ℃")
                 Else
                     sHtml = sHtml.Replace("[Temperature]", "")
                 End If
-                If Not (IsDBNull(GetDatatableQry.Rows(0)("Pulse"))) Then
-                    sHtml = sHtml.Replace("[Pulse]", GetDatatableQry.Rows(0)("Pulse") & "  / Min")
+                If Not (IsDBNull(dtVitals.Rows(0)("Pulse"))) Then
+                    sHtml = sHtml.Replace("[Pulse]", dtVitals.Rows(0)("Pulse") & "  / Min")
                 Else
                     sHtml = sHtml.Replace("[Pulse]", "")
                 End If
-                If Not (IsDBNull(GetDatatableQry.Rows(0)("Respiration"))) Then
-                    sHtml = sHtml.Replace("[RespRate]", GetDatatableQry.Rows(0)("Respiration") & "  / Min")
+                If Not (IsDBNull(dtVitals.Rows(0)("Respiration"))) Then
+                    sHtml = sHtml.Replace("[RespRate]", dtVitals.Rows(0)("Respiration") & "  / Min")
                 Else
                     sHtml = sHtml.Replace("[RespRate]", "")
                 End If
-                If Not (IsDBNull(GetDatatableQry.Rows(0)("SPO2"))) Then
-                    sHtml = sHtml.Replace("[Spo2]", GetDatatableQry.Rows(0)("SPO2"))
+                If Not (IsDBNull(dtVitals.Rows(0)("SPO2"))) Then
+                    sHtml = sHtml.Replace("[Spo2]", dtVitals.Rows(0)("SPO2"))
                 Else
                     sHtml = sHtml.Replace("[Spo2]", "")
                 End If
-                If Not (IsDBNull(GetDatatableQry.Rows(0)("SBP"))) Then
-                    sHtml = sHtml.Replace("[BP]", GetDatatableQry.Rows(0)("SBP") & "  mmHg")
+                If Not (IsDBNull(dtVitals.Rows(0)("SBP"))) Then
+                    sHtml = sHtml.Replace("[BP]", dtVitals.Rows(0)("SBP") & "  mmHg")
                 Else
                     sHtml = sHtml.Replace("[BP]", "")
                 End If
