@@ -25,9 +25,9 @@ Partial Public Class NS_NSPrintPreview
 
 
         Dim DtHospitalInfo As New DataTable
-        Dim _sStylesheet As String = ""
+        Dim _sHtml As String = ""
 
-        _sStylesheet = ""
+        _sHtml = ""
         Dim divPrintContent1 As New StringBuilder
         Dim divBottomContent1 As New StringBuilder
         Dim DocPath As String
@@ -49,11 +49,11 @@ Partial Public Class NS_NSPrintPreview
             fi = New FileInfo(DocPath + filename)
 
             sr = fi.OpenText()
-            _sStylesheet = sr.ReadToEnd()
+            _sHtml = sr.ReadToEnd()
             sr.Close()
             Dim GenFunct As New GenFunction
 
-            GenFunct.HospitalInformation(_sStylesheet, "")
+            GenFunct.HospitalInformation(_sHtml, "")
 
             Dim docdetails As String = ""
             Dim refundDetails As String = ""
@@ -183,40 +183,40 @@ Partial Public Class NS_NSPrintPreview
                 Next
                 divPrintContent1.AppendLine("</table>")
             End If
-            _sStylesheet = _sStylesheet.Replace("[tableIPPatientInfo]", refundDetails)
+            _sHtml = _sHtml.Replace("[tableIPPatientInfo]", refundDetails)
 
             Dim _getDoctorname As New DoctorBLL
             Dim _dtDoctorname As New DataTable
             _dtDoctorname = _getDoctorname.GetDatatable(" A.DO_CODE='" & Replace(_docode, "'", "''") & "'", "", "", "")
             If _dtDoctorname.Rows.Count > 0 Then
                 If Not IsDBNull(_dtDoctorname.Rows(0)("SalutAlias")) Then
-                    _sStylesheet = _sStylesheet.Replace("[DSALU]", HttpUtility.HtmlEncode(IIf(Not IsDBNull(_dtDoctorname.Rows(0)("SalutAlias")), _dtDoctorname.Rows(0)("SalutAlias"), "").ToString))
+                    _sHtml = _sHtml.Replace("[DSALU]", HttpUtility.HtmlEncode(IIf(Not IsDBNull(_dtDoctorname.Rows(0)("SalutAlias")), _dtDoctorname.Rows(0)("SalutAlias"), "").ToString))
                 Else
-                    _sStylesheet = _sStylesheet.Replace("[DSALU]", "")
+                    _sHtml = _sHtml.Replace("[DSALU]", "")
                 End If
                 If Not IsDBNull(_dtDoctorname.Rows(0)("DocName")) Then
-                    _sStylesheet = _sStylesheet.Replace("[DoctorName]", HttpUtility.HtmlEncode(IIf(Not IsDBNull(_dtDoctorname.Rows(0)("DocName")), _dtDoctorname.Rows(0)("DocName"), "").ToString))
+                    _sHtml = _sHtml.Replace("[DoctorName]", HttpUtility.HtmlEncode(IIf(Not IsDBNull(_dtDoctorname.Rows(0)("DocName")), _dtDoctorname.Rows(0)("DocName"), "").ToString))
                 Else
-                    _sStylesheet = _sStylesheet.Replace("[DoctorName]", "")
+                    _sHtml = _sHtml.Replace("[DoctorName]", "")
                 End If
                 If Not IsDBNull(_dtDoctorname.Rows(0)("DocQualification")) Then
-                    _sStylesheet = _sStylesheet.Replace("[DocQualification]", HttpUtility.HtmlEncode(IIf(Not IsDBNull(_dtDoctorname.Rows(0)("DocQualification")), _dtDoctorname.Rows(0)("DocQualification"), "").ToString))
+                    _sHtml = _sHtml.Replace("[DocQualification]", HttpUtility.HtmlEncode(IIf(Not IsDBNull(_dtDoctorname.Rows(0)("DocQualification")), _dtDoctorname.Rows(0)("DocQualification"), "").ToString))
                 Else
-                    _sStylesheet = _sStylesheet.Replace("[DocQualification]", "")
+                    _sHtml = _sHtml.Replace("[DocQualification]", "")
                 End If
                 If Not IsDBNull(_dtDoctorname.Rows(0)("DocSpeciality")) Then
-                    _sStylesheet = _sStylesheet.Replace("[Speciality]", HttpUtility.HtmlEncode(IIf(Not IsDBNull(_dtDoctorname.Rows(0)("DocSpeciality")), _dtDoctorname.Rows(0)("DocSpeciality"), "").ToString))
+                    _sHtml = _sHtml.Replace("[Speciality]", HttpUtility.HtmlEncode(IIf(Not IsDBNull(_dtDoctorname.Rows(0)("DocSpeciality")), _dtDoctorname.Rows(0)("DocSpeciality"), "").ToString))
                 Else
-                    _sStylesheet = _sStylesheet.Replace("[Speciality]", "")
+                    _sHtml = _sHtml.Replace("[Speciality]", "")
                 End If
             End If
 
-            _sStylesheet = _sStylesheet.Replace("[PrintDate]", DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture))
-            _sStylesheet = _sStylesheet.Replace("[UserName]", StrConv(Session("UserName"), VbStrConv.ProperCase))
+            _sHtml = _sHtml.Replace("[PrintDate]", DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture))
+            _sHtml = _sHtml.Replace("[UserName]", StrConv(Session("UserName"), VbStrConv.ProperCase))
             GenFunct.RunScript(Me, "$('#divsecClose').hide();", True)
 
-            _sStylesheet = _sStylesheet.Replace("[Details]", divPrintContent1.ToString)
-            PrintAreaDiv.InnerHtml = _sStylesheet
+            _sHtml = _sHtml.Replace("[Details]", divPrintContent1.ToString)
+            PrintAreaDiv.InnerHtml = _sHtml
 
 
         Catch ex As Exception
