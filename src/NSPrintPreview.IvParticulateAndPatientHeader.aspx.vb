@@ -48,9 +48,9 @@ Partial Class NS_NSPrintPreview
 
             ' The template is read from the html folder under the application root on every
             ' request. If the file is absent, OpenText throws and the catch below logs it.
-            Dim tblhtml As String = Server.MapPath("~") & "\html\"
-            Dim folderInfo As New IO.FileInfo(tblhtml & "IvparticulateReporting.html")
-            sr = folderInfo.OpenText()
+            Dim htmlFolder As String = Server.MapPath("~") & "\html\"
+            Dim templateFile As New IO.FileInfo(htmlFolder & "IvparticulateReporting.html")
+            sr = templateFile.OpenText()
             ' The template is HTML-decoded before the placeholders are replaced. The bracketed
             ' tokens are plain text, so decoding leaves them intact for the Replace calls below.
             htmlData = Server.HtmlDecode(sr.ReadToEnd())
