@@ -42,9 +42,7 @@ Partial Public Class NS_NSPrintPreview
             '2.2 Hospital Information
             objGenFunction.HospitalInformation(sHtml, "")
             Dim strStatus = ""
-            Dim strIPPatientInfo = ""
-            strIPPatientInfo = GenerateIpPatientInfo("")
-            sHtml = sHtml.Replace("[tableIPPatientInfo]", strIPPatientInfo)
+            sHtml = sHtml.Replace("[tableIPPatientInfo]", GenerateIpPatientInfo(""))
 
             '2.3 Patient Information
             Dim objBloodTM As NSBloodTransfusionMonitoringBLL = New NSBloodTransfusionMonitoringBLL()
