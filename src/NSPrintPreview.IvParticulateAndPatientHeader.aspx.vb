@@ -240,8 +240,8 @@ Partial Class NS_NSPrintPreview
     End Sub
 
     Public Function GenerateIpPatientInfo(Optional ByVal type As String = "") As String
-        Dim objPatientBLL As New InPatientBLL
-        Dim dtPatientInfo, objadmission As New DataTable
+        Dim objInPatientBLL As New InPatientBLL
+        Dim dtPatientInfo, dtAdmissions As New DataTable
         Dim sb As String = ""
         Dim genFunc As New GenFunction
         Dim dtTemp As New DataTable
@@ -258,16 +258,16 @@ Partial Class NS_NSPrintPreview
             'Gettinf patient info from Inpatientinfo and also from ip_admission table because data is differnt
 
             If Request("ipno") Is Nothing Then
-                objadmission = objPatientBLL.GetPatientAdmissionsList(Request("Pt_No"))
-                If objadmission.Rows.Count > 0 Then
-                    dtPatientInfo = objPatientBLL.GetInPatientInfo(objadmission.Rows(0)("IP_NO").ToString())
+                dtAdmissions = objInPatientBLL.GetPatientAdmissionsList(Request("Pt_No"))
+                If dtAdmissions.Rows.Count > 0 Then
+                    dtPatientInfo = objInPatientBLL.GetInPatientInfo(dtAdmissions.Rows(0)("IP_NO").ToString())
 
                     sb &= "<td><strong>" & Server.HtmlEncode(Request("Pt_No").ToString()) & "</strong></td>"
                 End If
             Else
                 ' This branch reads ipno from the query string only. A value posted in the form
                 ' would not be seen here, although Request("ipno") above checks both.
-                dtPatientInfo = objPatientBLL.GetInPatientInfo(Request.QueryString("ipno").ToString())
+                dtPatientInfo = objInPatientBLL.GetInPatientInfo(Request.QueryString("ipno").ToString())
                 sb &= "<td><strong>" & Server.HtmlEncode(Request("Pt_No").ToString()) & "</strong></td>"
             End If
 
