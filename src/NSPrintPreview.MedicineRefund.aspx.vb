@@ -58,12 +58,12 @@ Partial Public Class NS_NSPrintPreview
             Dim docdetails As String = ""
             Dim refundDetails As String = ""
 
-            Dim _getdetails As New NSMedRefundReqBLL
-            Dim _getdt As New DataTable
+            Dim _refundBLL As New NSMedRefundReqBLL
+            Dim _dtRefundItems As New DataTable
 
-            _getdt = _getdetails.LoadMedRefundRequestList(Ipno, ReqNo)
+            _dtRefundItems = _refundBLL.LoadMedRefundRequestList(Ipno, ReqNo)
             Dim i As Integer = 1
-            If _getdt.Rows.Count > 0 Then
+            If _dtRefundItems.Rows.Count > 0 Then
 
                 Dim _obj As New InPatientBLL
                 Dim _dt As New DataTable
@@ -75,16 +75,16 @@ Partial Public Class NS_NSPrintPreview
                     refundDetails = refundDetails & "<tr>"
                     refundDetails = refundDetails & "<td bgcolor='#F5F5F5' class='style1'>Request No</td>"
 
-                    If Not IsDBNull(_getdt.Rows(0)("MRQ_SLNO")) Then
-                        refundDetails = refundDetails & "<td width='37%'><strong>" & HttpUtility.HtmlEncode(_getdt.Rows(0)("MRQ_SLNO").ToString) & "</strong></td>"
+                    If Not IsDBNull(_dtRefundItems.Rows(0)("MRQ_SLNO")) Then
+                        refundDetails = refundDetails & "<td width='37%'><strong>" & HttpUtility.HtmlEncode(_dtRefundItems.Rows(0)("MRQ_SLNO").ToString) & "</strong></td>"
                     Else
                         refundDetails = refundDetails & "<td width='37%'><strong></strong></td>"
                     End If
 
                     refundDetails = refundDetails & "<td width='10%' bgcolor='#F5F5F5'>Request Date</td>"
 
-                    If Not IsDBNull(_getdt.Rows(0)("MRD_DATE")) Then
-                        refundDetails = refundDetails & "<td><strong>" & GenFunct.GetDateString(CDate(_getdt.Rows(0)("MRD_DATE")) _
+                    If Not IsDBNull(_dtRefundItems.Rows(0)("MRD_DATE")) Then
+                        refundDetails = refundDetails & "<td><strong>" & GenFunct.GetDateString(CDate(_dtRefundItems.Rows(0)("MRD_DATE")) _
                                              , "dd/MM/yyyy hh:mm:ss tt") & "</strong></td>"
                     Else
                         refundDetails = refundDetails & "<td><strong></strong></td>"
@@ -147,7 +147,7 @@ Partial Public Class NS_NSPrintPreview
                 divPrintContent1.AppendLine("</tr>")
 
                 Dim SlNo As Integer = 0
-                For Each dr As DataRow In _getdt.Rows
+                For Each dr As DataRow In _dtRefundItems.Rows
 
                     SlNo += 1
                     divPrintContent1.AppendLine("<tr>")
