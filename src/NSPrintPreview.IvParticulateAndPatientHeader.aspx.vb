@@ -48,9 +48,9 @@ Partial Class NS_NSPrintPreview
 
             ' The template is read from the html folder under the application root on every
             ' request. If the file is absent, OpenText throws and the catch below logs it.
-            Dim tblhtml As String = Server.MapPath("~") & "\html\"
-            Dim folderInfo As New IO.FileInfo(tblhtml & "IvparticulateReporting.html")
-            sr = folderInfo.OpenText()
+            Dim htmlFolder As String = Server.MapPath("~") & "\html\"
+            Dim templateFile As New IO.FileInfo(htmlFolder & "IvparticulateReporting.html")
+            sr = templateFile.OpenText()
             ' The template is HTML-decoded before the placeholders are replaced. The bracketed
             ' tokens are plain text, so decoding leaves them intact for the Replace calls below.
             htmlData = Server.HtmlDecode(sr.ReadToEnd())
@@ -61,7 +61,7 @@ Partial Class NS_NSPrintPreview
             ' is used for it, along with any other occurrences, since Replace substitutes them
             ' all.
             htmlData = htmlData.Replace("[Heading]", "REPORTING FOR PARTICULATE MATTER IN I/V BOTTLES")
-            htmlData = htmlData.Replace("[PATIENTDETAILS]", GenarateIpPatientInfo(""))
+            htmlData = htmlData.Replace("[PATIENTDETAILS]", GenerateIpPatientInfo(""))
             ' Only the first returned row is read. Pt_No and ipno come straight from the request,
             ' and slno selects the particular report.
             dtPrint = objIVPbll.Loadpreviousdetails(Request("Pt_No"), Request("ipno"), slno)
@@ -239,9 +239,9 @@ Partial Class NS_NSPrintPreview
 
     End Sub
 
-    Public Function GenarateIpPatientInfo(Optional ByVal type As String = "") As String
-        Dim objPatientBLL As New InPatientBLL
-        Dim dtPatientInfo, objadmission As New DataTable
+    Public Function GenerateIpPatientInfo(Optional ByVal type As String = "") As String
+        Dim objInPatientBLL As New InPatientBLL
+        Dim dtPatientInfo, dtAdmissions As New DataTable
         Dim sb As String = ""
         Dim genFunc As New GenFunction
         Dim dtTemp As New DataTable
@@ -258,16 +258,16 @@ Partial Class NS_NSPrintPreview
             'Gettinf patient info from Inpatientinfo and also from ip_admission table because data is differnt
 
             If Request("ipno") Is Nothing Then
-                objadmission = objPatientBLL.GetPatientAdmissonsList(Request("Pt_No"))
-                If objadmission.Rows.Count > 0 Then
-                    dtPatientInfo = objPatientBLL.GetInPatientInfo(objadmission.Rows(0)("IP_NO").ToString())
+                dtAdmissions = objInPatientBLL.GetPatientAdmissionsList(Request("Pt_No"))
+                If dtAdmissions.Rows.Count > 0 Then
+                    dtPatientInfo = objInPatientBLL.GetInPatientInfo(dtAdmissions.Rows(0)("IP_NO").ToString())
 
                     sb &= "<td><strong>" & Server.HtmlEncode(Request("Pt_No").ToString()) & "</strong></td>"
                 End If
             Else
                 ' This branch reads ipno from the query string only. A value posted in the form
                 ' would not be seen here, although Request("ipno") above checks both.
-                dtPatientInfo = objPatientBLL.GetInPatientInfo(Request.QueryString("ipno").ToString())
+                dtPatientInfo = objInPatientBLL.GetInPatientInfo(Request.QueryString("ipno").ToString())
                 sb &= "<td><strong>" & Server.HtmlEncode(Request("Pt_No").ToString()) & "</strong></td>"
             End If
 
@@ -323,13 +323,13 @@ Partial Class NS_NSPrintPreview
                 sb &= "</tr> </tbody></table>"
             End If
 
-            GenarateIpPatientInfo = sb
+            GenerateIpPatientInfo = sb
         Catch ex As Exception
             ' On any exception the caller's Replace receives Nothing. String.Replace then removes
             ' the [PATIENTDETAILS] placeholder rather than failing, and the report prints without
             ' patient details.
             genFunc.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
-            GenarateIpPatientInfo = Nothing
+            GenerateIpPatientInfo = Nothing
         End Try
     End Function
 

@@ -25,9 +25,9 @@ Partial Public Class NS_NSPrintPreview
 
 
         Dim DtHospitalInfo As New DataTable
-        Dim _sStylesheet As String = ""
+        Dim _sHtml As String = ""
 
-        _sStylesheet = ""
+        _sHtml = ""
         Dim divPrintContent1 As New StringBuilder
         Dim divBottomContent1 As New StringBuilder
         Dim DocPath As String
@@ -49,21 +49,21 @@ Partial Public Class NS_NSPrintPreview
             fi = New FileInfo(DocPath + filename)
 
             sr = fi.OpenText()
-            _sStylesheet = sr.ReadToEnd()
+            _sHtml = sr.ReadToEnd()
             sr.Close()
             Dim GenFunct As New GenFunction
 
-            GenFunct.HospitalInformation(_sStylesheet, "")
+            GenFunct.HospitalInformation(_sHtml, "")
 
             Dim docdetails As String = ""
             Dim refundDetails As String = ""
 
-            Dim _getdetails As New NSMedRefundReqBLL
-            Dim _getdt As New DataTable
+            Dim _refundBLL As New NSMedRefundReqBLL
+            Dim _dtRefundItems As New DataTable
 
-            _getdt = _getdetails.LoadMedRefundRequestList(Ipno, ReqNo)
+            _dtRefundItems = _refundBLL.LoadMedRefundRequestList(Ipno, ReqNo)
             Dim i As Integer = 1
-            If _getdt.Rows.Count > 0 Then
+            If _dtRefundItems.Rows.Count > 0 Then
 
                 Dim _obj As New InPatientBLL
                 Dim _dt As New DataTable
@@ -75,16 +75,16 @@ Partial Public Class NS_NSPrintPreview
                     refundDetails = refundDetails & "<tr>"
                     refundDetails = refundDetails & "<td bgcolor='#F5F5F5' class='style1'>Request No</td>"
 
-                    If Not IsDBNull(_getdt.Rows(0)("MRQ_SLNO")) Then
-                        refundDetails = refundDetails & "<td width='37%'><strong>" & HttpUtility.HtmlEncode(_getdt.Rows(0)("MRQ_SLNO").ToString) & "</strong></td>"
+                    If Not IsDBNull(_dtRefundItems.Rows(0)("MRQ_SLNO")) Then
+                        refundDetails = refundDetails & "<td width='37%'><strong>" & HttpUtility.HtmlEncode(_dtRefundItems.Rows(0)("MRQ_SLNO").ToString) & "</strong></td>"
                     Else
                         refundDetails = refundDetails & "<td width='37%'><strong></strong></td>"
                     End If
 
                     refundDetails = refundDetails & "<td width='10%' bgcolor='#F5F5F5'>Request Date</td>"
 
-                    If Not IsDBNull(_getdt.Rows(0)("MRD_DATE")) Then
-                        refundDetails = refundDetails & "<td><strong>" & GenFunct.GetDateString(CDate(_getdt.Rows(0)("MRD_DATE")) _
+                    If Not IsDBNull(_dtRefundItems.Rows(0)("MRD_DATE")) Then
+                        refundDetails = refundDetails & "<td><strong>" & GenFunct.GetDateString(CDate(_dtRefundItems.Rows(0)("MRD_DATE")) _
                                              , "dd/MM/yyyy hh:mm:ss tt") & "</strong></td>"
                     Else
                         refundDetails = refundDetails & "<td><strong></strong></td>"
@@ -147,7 +147,7 @@ Partial Public Class NS_NSPrintPreview
                 divPrintContent1.AppendLine("</tr>")
 
                 Dim SlNo As Integer = 0
-                For Each dr As DataRow In _getdt.Rows
+                For Each dr As DataRow In _dtRefundItems.Rows
 
                     SlNo += 1
                     divPrintContent1.AppendLine("<tr>")
@@ -183,40 +183,40 @@ Partial Public Class NS_NSPrintPreview
                 Next
                 divPrintContent1.AppendLine("</table>")
             End If
-            _sStylesheet = _sStylesheet.Replace("[tableIPPatientInfo]", refundDetails)
+            _sHtml = _sHtml.Replace("[tableIPPatientInfo]", refundDetails)
 
             Dim _getDoctorname As New DoctorBLL
             Dim _dtDoctorname As New DataTable
             _dtDoctorname = _getDoctorname.GetDatatable(" A.DO_CODE='" & Replace(_docode, "'", "''") & "'", "", "", "")
             If _dtDoctorname.Rows.Count > 0 Then
                 If Not IsDBNull(_dtDoctorname.Rows(0)("SalutAlias")) Then
-                    _sStylesheet = _sStylesheet.Replace("[DSALU]", HttpUtility.HtmlEncode(IIf(Not IsDBNull(_dtDoctorname.Rows(0)("SalutAlias")), _dtDoctorname.Rows(0)("SalutAlias"), "").ToString))
+                    _sHtml = _sHtml.Replace("[DSALU]", HttpUtility.HtmlEncode(IIf(Not IsDBNull(_dtDoctorname.Rows(0)("SalutAlias")), _dtDoctorname.Rows(0)("SalutAlias"), "").ToString))
                 Else
-                    _sStylesheet = _sStylesheet.Replace("[DSALU]", "")
+                    _sHtml = _sHtml.Replace("[DSALU]", "")
                 End If
                 If Not IsDBNull(_dtDoctorname.Rows(0)("DocName")) Then
-                    _sStylesheet = _sStylesheet.Replace("[DoctorName]", HttpUtility.HtmlEncode(IIf(Not IsDBNull(_dtDoctorname.Rows(0)("DocName")), _dtDoctorname.Rows(0)("DocName"), "").ToString))
+                    _sHtml = _sHtml.Replace("[DoctorName]", HttpUtility.HtmlEncode(IIf(Not IsDBNull(_dtDoctorname.Rows(0)("DocName")), _dtDoctorname.Rows(0)("DocName"), "").ToString))
                 Else
-                    _sStylesheet = _sStylesheet.Replace("[DoctorName]", "")
+                    _sHtml = _sHtml.Replace("[DoctorName]", "")
                 End If
                 If Not IsDBNull(_dtDoctorname.Rows(0)("DocQualification")) Then
-                    _sStylesheet = _sStylesheet.Replace("[DocQualification]", HttpUtility.HtmlEncode(IIf(Not IsDBNull(_dtDoctorname.Rows(0)("DocQualification")), _dtDoctorname.Rows(0)("DocQualification"), "").ToString))
+                    _sHtml = _sHtml.Replace("[DocQualification]", HttpUtility.HtmlEncode(IIf(Not IsDBNull(_dtDoctorname.Rows(0)("DocQualification")), _dtDoctorname.Rows(0)("DocQualification"), "").ToString))
                 Else
-                    _sStylesheet = _sStylesheet.Replace("[DocQualification]", "")
+                    _sHtml = _sHtml.Replace("[DocQualification]", "")
                 End If
                 If Not IsDBNull(_dtDoctorname.Rows(0)("DocSpeciality")) Then
-                    _sStylesheet = _sStylesheet.Replace("[Speciality]", HttpUtility.HtmlEncode(IIf(Not IsDBNull(_dtDoctorname.Rows(0)("DocSpeciality")), _dtDoctorname.Rows(0)("DocSpeciality"), "").ToString))
+                    _sHtml = _sHtml.Replace("[Speciality]", HttpUtility.HtmlEncode(IIf(Not IsDBNull(_dtDoctorname.Rows(0)("DocSpeciality")), _dtDoctorname.Rows(0)("DocSpeciality"), "").ToString))
                 Else
-                    _sStylesheet = _sStylesheet.Replace("[Speciality]", "")
+                    _sHtml = _sHtml.Replace("[Speciality]", "")
                 End If
             End If
 
-            _sStylesheet = _sStylesheet.Replace("[PrintDate]", DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture))
-            _sStylesheet = _sStylesheet.Replace("[UserName]", StrConv(Session("UserName"), VbStrConv.ProperCase))
+            _sHtml = _sHtml.Replace("[PrintDate]", DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture))
+            _sHtml = _sHtml.Replace("[UserName]", StrConv(Session("UserName"), VbStrConv.ProperCase))
             GenFunct.RunScript(Me, "$('#divsecClose').hide();", True)
 
-            _sStylesheet = _sStylesheet.Replace("[Details]", divPrintContent1.ToString)
-            PrintAreaDiv.InnerHtml = _sStylesheet
+            _sHtml = _sHtml.Replace("[Details]", divPrintContent1.ToString)
+            PrintAreaDiv.InnerHtml = _sHtml
 
 
         Catch ex As Exception
