@@ -10,9 +10,9 @@ Namespace Cylaza.Mediware.CAS.Domain
         Public Function Retrieve(ByVal criteria As Criteria) As List(Of DoctorDto)
             Dim where As New List(Of String)
             Dim values As New List(Of Object)
-            For Each c As String() In criteria.Items
-                where.Add(Fields(c(0)) & " " & c(1) & " @p" & values.Count)
-                values.Add(c(2))
+            For Each condition As String() In criteria.Items
+                where.Add(Fields(condition(0)) & " " & condition(1) & " @p" & values.Count)
+                values.Add(condition(2))
             Next
             Dim dt As DataTable = DataAccess.GetDataTable(SelectDoctor & If(where.Count > 0, " WHERE " & String.Join(" AND ", where), ""), values.ToArray())
             Return dt.AsEnumerable().Select(Function(r) New DoctorDto With {
@@ -20,8 +20,11 @@ Namespace Cylaza.Mediware.CAS.Domain
                 .Speciality = Convert.ToString(r("DOCSPECIALITY")), .DepartmentName = Convert.ToString(r("DEPARTMENTNAME"))}).ToList()
         End Function
 
-        ''' <summary>The doctors that meet a WHERE condition on the doctor table, aliased A.</summary>
-        Public Function GetDatatable(ByVal where As String, ByVal orderBy As String, ByVal a As String, ByVal b As String) As DataTable
+        ''' <summary>
+        ''' The doctors that meet a WHERE condition on the doctor table, aliased A. The page passes "" for
+        ''' the other arguments, which are not read.
+        ''' </summary>
+        Public Function GetDatatable(ByVal where As String, ByVal orderBy As String, ByVal unused1 As String, ByVal unused2 As String) As DataTable
             Return DataAccess.GetDataTable(SelectDoctor & " WHERE " & where)
         End Function
     End Class

@@ -23,10 +23,10 @@ Namespace Cylaza.Mediware.CAS.Domain
 
         ''' <summary>
         ''' Fills [Hospital Name] and [HospitalAddress] of a template from the hospital table; an
-        ''' empty code means the default hospital.
+        ''' empty hospital code means the default hospital.
         ''' </summary>
-        Public Function HospitalInformation(ByRef html As String, Optional ByVal code As String = "") As Boolean
-            Dim dt As DataTable = DataAccess.GetDataTable("SELECT HO_NAME, HO_ADDRESS FROM HOSPITAL WHERE HO_CODE = @p0 OR (@p0 = '' AND HO_DEFAULT = 'Y') ORDER BY HO_CODE LIMIT 1", If(code, ""))
+        Public Function HospitalInformation(ByRef html As String, Optional ByVal hospitalCode As String = "") As Boolean
+            Dim dt As DataTable = DataAccess.GetDataTable("SELECT HO_NAME, HO_ADDRESS FROM HOSPITAL WHERE HO_CODE = @p0 OR (@p0 = '' AND HO_DEFAULT = 'Y') ORDER BY HO_CODE LIMIT 1", If(hospitalCode, ""))
             If dt.Rows.Count = 0 Then Return False
             html = html.Replace("[Hospital Name]", HttpUtility.HtmlEncode(Convert.ToString(dt.Rows(0)("HO_NAME"))))
             html = html.Replace("[HospitalAddress]", HttpUtility.HtmlEncode(Convert.ToString(dt.Rows(0)("HO_ADDRESS"))))
