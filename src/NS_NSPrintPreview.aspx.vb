@@ -57,7 +57,7 @@ Partial Class NS_NSPrintPreview
                 Case "INCIDENTREPORTPRINT"
                     LoadIncidentReport(Request("slno"))
                 Case "ROUTECAUSE"
-                    LoadrouteCauseAnalysisReport(Request("slno"))
+                    LoadRootCauseAnalysisReport(Request("slno"))
                 Case "MEWSCHART"
                     Dim oBLLMewsChart As New MewsChartBLL
                     Dim MewsChartConfig As String

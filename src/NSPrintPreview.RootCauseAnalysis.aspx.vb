@@ -12,7 +12,7 @@ Partial Public Class NS_NSPrintPreview
     ''' template, replaces its bracketed placeholders section by section, and assigns the result to
     ''' PrintAreaDiv. Sections with no data are blanked and hidden.
     ''' </summary>
-    Private Sub LoadrouteCauseAnalysisReport(SerialNo As String)
+    Private Sub LoadRootCauseAnalysisReport(SerialNo As String)
         Dim sHTMLCode As String = ""
         Dim gfunc As New GenFunction
         Dim dt As New DataTable
