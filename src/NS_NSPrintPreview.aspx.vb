@@ -32,9 +32,9 @@ Partial Class NS_NSPrintPreview
                     LoadBloodSugarChart()
                 Case "INCIDENTREPORT"
                     Dim SLNO As String = Request("slno")
-                    LoadIncdentreport(Request("slno"))
+                    LoadUnusualIncidentReport(Request("slno"))
                 Case "MICROBIOLOGY"
-                    LoadMicrobilogyRequests()
+                    LoadMicrobiologyRequests()
                 Case "HISTOPATHOLOGY"
                     LoadHistopathologyRequests()
                 Case "IVPARTICULATEREPORT"

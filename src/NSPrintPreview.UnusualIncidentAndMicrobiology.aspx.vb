@@ -5,7 +5,7 @@ Imports Cylaza.Mediware.CAS.Domain
 Partial Public Class NS_NSPrintPreview
     Inherits System.Web.UI.Page
 
-    Private Sub LoadIncdentreport(ByVal slno As String)
+    Private Sub LoadUnusualIncidentReport(ByVal slno As String)
         Dim objUnusual As Cylaza.Mediware.CAS.Domain.HospitalBLL = New Cylaza.Mediware.CAS.Domain.HospitalBLL
         Dim _dtHospitalTable As DataTable = New DataTable
         Dim strHtmlString As String = ""
@@ -120,8 +120,8 @@ Partial Public Class NS_NSPrintPreview
         End Try
     End Sub
 
-    ' Load Microbilogy Requests 
-    Private Sub LoadMicrobilogyRequests()
+    ' Load Microbiology Requests 
+    Private Sub LoadMicrobiologyRequests()
         Dim _MicroBiologyBLL As New Cylaza.Mediware.CAS.Domain.MicroBiologyBLL
         Dim _DtSpecimens As New DataTable
         Dim strHtmlString As String = ""
