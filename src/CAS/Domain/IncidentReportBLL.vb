@@ -3,13 +3,13 @@ Imports Cylaza.Mediware.CAS.DAL
 Namespace Cylaza.Mediware.CAS.Domain
     Public Class IncidentReportBLL
         ''' <summary>The incident report of a serial number with its location; the page narrows by nothing else.</summary>
-        Public Function GetIncidentReport(ByVal serialNo As String, ByVal fromDate As Date, ByVal toDate As Date, ByVal a As String,
-                                          ByVal b As String, ByVal c As String, ByVal d As String, ByVal e As Boolean) As DataTable
+        Public Function GetIncidentReport(ByVal serialNo As String, ByVal fromDate As Date, ByVal toDate As Date, ByVal unused1 As String,
+                                          ByVal unused2 As String, ByVal unused3 As String, ByVal unused4 As String, ByVal unusedFlag As Boolean) As DataTable
             Return DataAccess.GetDataTable("SELECT R.*, L.HLC_LOCATION FROM INCIDENT_REPORT R LEFT JOIN HOSPITAL_LOCATION L ON L.HL_CODE = R.HL_CODE WHERE R.IR_SLNO = @p0", serialNo)
         End Function
 
         ''' <summary>The incident types ticked on a report: category code and caption with each detail.</summary>
-        Public Function LoadIncidents(ByVal a As String, ByVal b As String, ByVal serialNo As String) As DataTable
+        Public Function LoadIncidents(ByVal unused1 As String, ByVal unused2 As String, ByVal serialNo As String) As DataTable
             Return DataAccess.GetDataTable("SELECT D.IM_CODE, M.IMC_DESC AS IMC_Desc, D.IDC_DESC FROM INCIDENT_REPORT_DETAIL D JOIN INCIDENT_MASTER M ON M.IM_CODE = D.IM_CODE" &
                 " WHERE D.IR_SLNO = @p0 ORDER BY D.IRD_ID", serialNo)
         End Function

@@ -6,7 +6,7 @@ Namespace Cylaza.Mediware.CAS.Domain
         ''' One microbiology request (test, patient, admission, prescription serial) with one row per
         ''' specimen asked for; a request with no specimen gives one row with PMN_SLNO empty.
         ''' </summary>
-        Public Function GetSpecimens(ByVal pdCode As String, ByVal ptNo As String, ByVal ipNo As String, ByVal prSlNo As String, ByVal other As String) As DataTable
+        Public Function GetSpecimens(ByVal pdCode As String, ByVal ptNo As String, ByVal ipNo As String, ByVal prSlNo As String, ByVal unused As String) As DataTable
             Return DataAccess.GetDataTable("SELECT R.PMC_REQTYPE, R.PMC_CLINICALNOTES, R.PMC_ANTIBIOTIC, R.PMD_REQDATE, S.PMN_SLNO, S.PMC_REMARKS" &
                 " FROM MICRO_REQUEST R LEFT JOIN MICRO_REQUEST_SPECIMEN S ON S.PR_SLNO = R.PR_SLNO AND S.PD_CODE = R.PD_CODE" &
                 " WHERE R.PD_CODE = @p0 AND R.PT_NO = @p1 AND R.IP_NO = @p2 AND R.PR_SLNO = @p3 ORDER BY S.PMN_SLNO", pdCode, ptNo, ipNo, prSlNo)
