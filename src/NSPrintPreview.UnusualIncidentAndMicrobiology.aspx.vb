@@ -161,7 +161,7 @@ Partial Public Class NS_NSPrintPreview
 
             Dim ReqDate As String = ""
             Dim RequestType As String = ""
-            Dim strreqtype As String = ""
+            Dim strClinicalNotes As String = ""
             Dim stranti As String = ""
             If _DtSpecimens IsNot Nothing Then
                 If _DtSpecimens.Rows.Count > 0 Then
@@ -171,7 +171,7 @@ Partial Public Class NS_NSPrintPreview
 
                     End If
                     If Not IsDBNull(dr.Item("PMC_CLINICALNOTES")) Then
-                        strreqtype = dr.Item("PMC_CLINICALNOTES")
+                        strClinicalNotes = dr.Item("PMC_CLINICALNOTES")
 
                     End If
                     If Not IsDBNull(dr.Item("PMC_ANTIBIOTIC")) Then
@@ -197,7 +197,7 @@ Partial Public Class NS_NSPrintPreview
             End If
             strBuildString.AppendLine("<td style='width: 7%;border-bottom: 1px solid;'>ANTIBIOTICS USED:</td>")
             strBuildString.AppendLine("<td style='width: 20%;border-bottom: 1px solid;'>" & Server.HtmlEncode(stranti) & "</td></tr>")
-            strBuildString.AppendLine("<tr style='height: 30px;'><td>CLINICAL NOTES:</td><td colspan='5'>" & Server.HtmlEncode(strreqtype) & "</td></tr>")
+            strBuildString.AppendLine("<tr style='height: 30px;'><td>CLINICAL NOTES:</td><td colspan='5'>" & Server.HtmlEncode(strClinicalNotes) & "</td></tr>")
             strBuildString.AppendLine("</table>")
             _Datatable = _MicroBiologyBLL.GetMicroBiologySpecimens()
             _DtSpecimens = _MicroBiologyBLL.GetSpecimens(Request.QueryString("pdcode"), Request.QueryString("ptno"), Request.QueryString("ipno"), Request.QueryString("Prslno"), "")
