@@ -56,9 +56,9 @@ Partial Class NS_NSPrintPreview
             tableIPPatientInfo = GenarateIpPatientInfo("")
             strGetPage = strGetPage.Replace("[tableIPPatientInfo]", tableIPPatientInfo)
 
-            Dim historepostory As New MicroBiologyBLL
+            Dim histoRepository As New MicroBiologyBLL
             Dim dtHistoRequest As DataTable
-            dtHistoRequest = historepostory.GetPathologyRequest(Request("ptno"), Request("ipno"), Request("pdcode"), Request("docode"), Request("Prslno"), Request("NpdCode"))
+            dtHistoRequest = histoRepository.GetPathologyRequest(Request("ptno"), Request("ipno"), Request("pdcode"), Request("docode"), Request("Prslno"), Request("NpdCode"))
             ' Only the first row is used. With no rows Body stays empty, and [DETAILS] is replaced
             ' with nothing.
             If dtHistoRequest IsNot Nothing AndAlso dtHistoRequest.Rows.Count > 0 Then
