@@ -25,7 +25,7 @@ Partial Class NS_NSPrintPreview
         Dim objGen As GenFunction = New GenFunction()
         Dim strBuild As StringBuilder = New StringBuilder
         Dim fileInput As FileInfo
-        Dim strLine As StreamReader
+        Dim templateReader As StreamReader
         Dim ohospital As HospitalBLL = New HospitalBLL()
         Dim dtHospital As DataTable = New DataTable
         Dim oInciDetail As DataTable = New DataTable
@@ -54,11 +54,11 @@ Partial Class NS_NSPrintPreview
             strpath = Server.MapPath("~") & "\html\"
             fileInput = New FileInfo(strpath + "IncidentReport.html")
 
-            strLine = fileInput.OpenText()
+            templateReader = fileInput.OpenText()
             ' The template is decoded once here. Field values are HTML encoded separately through
             ' HtmlText, so the two never mix.
-            strHtml = Server.HtmlDecode(strLine.ReadToEnd())
-            strLine.Close()
+            strHtml = Server.HtmlDecode(templateReader.ReadToEnd())
+            templateReader.Close()
             objGen.HospitalInformation(strHtml)
 
             ' Only the first returned row feeds the header fields.
