@@ -207,7 +207,7 @@ Partial Class NS_NSPrintPreview
                                             ' This loop takes every row of the code, including
                                             ' those skipped by the null check above. A row with a
                                             ' null description adds an empty entry, because
-                                            ' Convert.ToString turns DBNull into an empty string.
+                                            ' HtmlText turns DBNull into an empty string.
                                             sTotfields = sTotfields & HtmlText(rwChk("IDC_DESC")) & ","
 
                                         Next
