@@ -459,16 +459,15 @@ Partial Public Class NS_NSPrintPreview
                         sbAttachmentDtls.AppendLine("        <div id='DivFileList' style='width:100%;padding-left:4px;'>")
                         sbAttachmentDtls.AppendLine("<table style='width:100%;' class='tableimg'>")
                         For Each sLine As String In lstFiles
-                            Dim sFilesInfo As String = sLine
                             ' Only the fourth space-separated token is used as the file name. The
                             ' listing must therefore put the name there with no spaces in it, as
                             ' DOS-style listings of date, time, size or <DIR>, and name do.
-                            Dim sFilesArr As String() = sFilesInfo.Split(New String() {" "}, StringSplitOptions.RemoveEmptyEntries)
+                            Dim sFilesArr As String() = sLine.Split(New String() {" "}, StringSplitOptions.RemoveEmptyEntries)
                             sbAttachmentDtls.AppendLine("<tr>")
                             sbAttachmentDtls.AppendLine("<td class='TableData'>")
                             ' The source URL is the web image path plus the file name from the
                             ' listing, HTML-encoded because it goes inside an attribute.
-                            sbAttachmentDtls.AppendLine(" <input  style='margin-left:10px;max-width:595px;max-height:542px;' class='imgupload' type='image' src='" & Server.HtmlEncode(sImgPath & sFilesArr(3).ToString) & "' id='' />")
+                            sbAttachmentDtls.AppendLine(" <input  style='margin-left:10px;max-width:595px;max-height:542px;' class='imgupload' type='image' src='" & Server.HtmlEncode(sImgPath & sFilesArr(3)) & "' id='' />")
                             sbAttachmentDtls.AppendLine("</td>")
                             sbAttachmentDtls.AppendLine("</tr>")
                         Next
