@@ -37,12 +37,12 @@ Partial Public Class NS_NSPrintPreview
             ' The template is read from the html folder under the application root.
             Dim sFilePath As String = String.Format("{0}\html\", Server.MapPath("~"))
             Dim fin As FileInfo = New FileInfo(String.Format("{0}RootCauseAnalysisSlip.html", sFilePath))
-            Dim Vout As StreamReader = fin.OpenText()
+            Dim templateReader As StreamReader = fin.OpenText()
             ' The template is entity-decoded once, before any value is inserted. Values inserted
             ' later are not decoded again, so the encoding applied at each Replace is what reaches
             ' the page.
-            sHTMLCode = Server.HtmlDecode(Vout.ReadToEnd())
-            Vout.Close()
+            sHTMLCode = Server.HtmlDecode(templateReader.ReadToEnd())
+            templateReader.Close()
             gen.HospitalInformation(sHTMLCode, "")
             hosSettingInfo = objSettingBLL.GetHospitalSettings()
             Dim dv As DataView
