@@ -322,35 +322,35 @@ Partial Public Class NS_NSPrintPreview
                 ' Only the adverse-event label goes in without a leading comma; every later label
                 ' is prefixed with one. Adverse event plus near miss gives "Adverse Event,Near
                 ' Miss".
-                Dim strClassifcation As String = ""
+                Dim strClassification As String = ""
                 If Not IsDBNull(drHos("IRC_ADVERSEEVENT")) Then
-                    If drHos("IRC_ADVERSEEVENT") = "Y" Then strClassifcation = "Adverse Event"
+                    If drHos("IRC_ADVERSEEVENT") = "Y" Then strClassification = "Adverse Event"
                 End If
                 If Not IsDBNull(drHos("IRC_NEARMISS")) Then
-                    If drHos("IRC_NEARMISS") = "Y" Then strClassifcation &= ",Near Miss"
+                    If drHos("IRC_NEARMISS") = "Y" Then strClassification &= ",Near Miss"
                 End If
                 If Not IsDBNull(drHos("IRC_SENTIENIELEVENT")) Then
-                    If drHos("IRC_SENTIENIELEVENT") = "Y" Then strClassifcation &= ",Senteinel Event"
+                    If drHos("IRC_SENTIENIELEVENT") = "Y" Then strClassification &= ",Senteinel Event"
                 End If
                 If Not IsDBNull(drHos("IRC_NOHARMERROR")) Then
-                    If drHos("IRC_NOHARMERROR") = "Y" Then strClassifcation &= ",No Harm Errors"
+                    If drHos("IRC_NOHARMERROR") = "Y" Then strClassification &= ",No Harm Errors"
                 End If
                 If Not IsDBNull(drHos("IRC_MEDICATIONERROR")) Then
-                    If drHos("IRC_MEDICATIONERROR") = "Y" Then strClassifcation &= ",Medication Errors"
+                    If drHos("IRC_MEDICATIONERROR") = "Y" Then strClassification &= ",Medication Errors"
                 End If
                 If Not IsDBNull(drHos("IRC_INCCLASSIFOTHER")) Then
-                    If drHos("IRC_INCCLASSIFOTHER") = "Y" Then strClassifcation &= ",Others"
+                    If drHos("IRC_INCCLASSIFOTHER") = "Y" Then strClassification &= ",Others"
                 End If
                 If Not IsDBNull(drHos("IRC_INCIDENTCLASSFOTHERS")) Then
-                    If drHos("IRC_INCCLASSIFOTHER") = "Y" Then strClassifcation &= "," & Server.HtmlEncode(drHos("IRC_INCIDENTCLASSFOTHERS"))
+                    If drHos("IRC_INCCLASSIFOTHER") = "Y" Then strClassification &= "," & Server.HtmlEncode(drHos("IRC_INCIDENTCLASSFOTHERS"))
                 End If
 
                 ' This string is not encoded here: it holds fixed labels plus a value that was
                 ' encoded when it was appended.
-                strClassifcation = strClassifcation.TrimStart(","c)
-                If strClassifcation <> "" Then
+                strClassification = strClassification.TrimStart(","c)
+                If strClassification <> "" Then
                     sHTMLCode = sHTMLCode.Replace("[capClassification]", "Classification of Incidents")
-                    sHTMLCode = sHTMLCode.Replace("[classification]", strClassifcation)
+                    sHTMLCode = sHTMLCode.Replace("[classification]", strClassification)
                 Else
                     sHTMLCode = sHTMLCode.Replace("[capClassification]", String.Empty)
                     sHTMLCode = sHTMLCode.Replace("[classification]", String.Empty)
