@@ -32,9 +32,9 @@ Partial Class NS_NSPrintPreview
                     LoadBloodSugarChart()
                 Case "INCIDENTREPORT"
                     Dim SLNO As String = Request("slno")
-                    LoadIncdentreport(Request("slno"))
+                    LoadUnusualIncidentReport(Request("slno"))
                 Case "MICROBIOLOGY"
-                    LoadMicrobilogyRequests()
+                    LoadMicrobiologyRequests()
                 Case "HISTOPATHOLOGY"
                     LoadHistopathologyRequests()
                 Case "IVPARTICULATEREPORT"
@@ -57,7 +57,7 @@ Partial Class NS_NSPrintPreview
                 Case "INCIDENTREPORTPRINT"
                     LoadIncidentReport(Request("slno"))
                 Case "ROUTECAUSE"
-                    LoadrouteCauseAnalysisReport(Request("slno"))
+                    LoadRootCauseAnalysisReport(Request("slno"))
                 Case "MEWSCHART"
                     Dim oBLLMewsChart As New MewsChartBLL
                     Dim MewsChartConfig As String

@@ -12,7 +12,7 @@ Partial Public Class NS_NSPrintPreview
     ''' template, replaces its bracketed placeholders section by section, and assigns the result to
     ''' PrintAreaDiv. Sections with no data are blanked and hidden.
     ''' </summary>
-    Private Sub LoadrouteCauseAnalysisReport(SerialNo As String)
+    Private Sub LoadRootCauseAnalysisReport(SerialNo As String)
         Dim sHTMLCode As String = ""
         Dim gfunc As New GenFunction
         Dim dt As New DataTable
@@ -37,12 +37,12 @@ Partial Public Class NS_NSPrintPreview
             ' The template is read from the html folder under the application root.
             Dim sFilePath As String = String.Format("{0}\html\", Server.MapPath("~"))
             Dim fin As FileInfo = New FileInfo(String.Format("{0}RootCauseAnalysisSlip.html", sFilePath))
-            Dim Vout As StreamReader = fin.OpenText()
+            Dim templateReader As StreamReader = fin.OpenText()
             ' The template is entity-decoded once, before any value is inserted. Values inserted
             ' later are not decoded again, so the encoding applied at each Replace is what reaches
             ' the page.
-            sHTMLCode = Server.HtmlDecode(Vout.ReadToEnd())
-            Vout.Close()
+            sHTMLCode = Server.HtmlDecode(templateReader.ReadToEnd())
+            templateReader.Close()
             gen.HospitalInformation(sHTMLCode, "")
             hosSettingInfo = objSettingBLL.GetHospitalSettings()
             Dim dv As DataView
@@ -322,35 +322,35 @@ Partial Public Class NS_NSPrintPreview
                 ' Only the adverse-event label goes in without a leading comma; every later label
                 ' is prefixed with one. Adverse event plus near miss gives "Adverse Event,Near
                 ' Miss".
-                Dim strClassifcation As String = ""
+                Dim strClassification As String = ""
                 If Not IsDBNull(drHos("IRC_ADVERSEEVENT")) Then
-                    If drHos("IRC_ADVERSEEVENT") = "Y" Then strClassifcation = "Adverse Event"
+                    If drHos("IRC_ADVERSEEVENT") = "Y" Then strClassification = "Adverse Event"
                 End If
                 If Not IsDBNull(drHos("IRC_NEARMISS")) Then
-                    If drHos("IRC_NEARMISS") = "Y" Then strClassifcation &= ",Near Miss"
+                    If drHos("IRC_NEARMISS") = "Y" Then strClassification &= ",Near Miss"
                 End If
                 If Not IsDBNull(drHos("IRC_SENTIENIELEVENT")) Then
-                    If drHos("IRC_SENTIENIELEVENT") = "Y" Then strClassifcation &= ",Senteinel Event"
+                    If drHos("IRC_SENTIENIELEVENT") = "Y" Then strClassification &= ",Senteinel Event"
                 End If
                 If Not IsDBNull(drHos("IRC_NOHARMERROR")) Then
-                    If drHos("IRC_NOHARMERROR") = "Y" Then strClassifcation &= ",No Harm Errors"
+                    If drHos("IRC_NOHARMERROR") = "Y" Then strClassification &= ",No Harm Errors"
                 End If
                 If Not IsDBNull(drHos("IRC_MEDICATIONERROR")) Then
-                    If drHos("IRC_MEDICATIONERROR") = "Y" Then strClassifcation &= ",Medication Errors"
+                    If drHos("IRC_MEDICATIONERROR") = "Y" Then strClassification &= ",Medication Errors"
                 End If
                 If Not IsDBNull(drHos("IRC_INCCLASSIFOTHER")) Then
-                    If drHos("IRC_INCCLASSIFOTHER") = "Y" Then strClassifcation &= ",Others"
+                    If drHos("IRC_INCCLASSIFOTHER") = "Y" Then strClassification &= ",Others"
                 End If
                 If Not IsDBNull(drHos("IRC_INCIDENTCLASSFOTHERS")) Then
-                    If drHos("IRC_INCCLASSIFOTHER") = "Y" Then strClassifcation &= "," & Server.HtmlEncode(drHos("IRC_INCIDENTCLASSFOTHERS"))
+                    If drHos("IRC_INCCLASSIFOTHER") = "Y" Then strClassification &= "," & Server.HtmlEncode(drHos("IRC_INCIDENTCLASSFOTHERS"))
                 End If
 
                 ' This string is not encoded here: it holds fixed labels plus a value that was
                 ' encoded when it was appended.
-                strClassifcation = strClassifcation.TrimStart(","c)
-                If strClassifcation <> "" Then
+                strClassification = strClassification.TrimStart(","c)
+                If strClassification <> "" Then
                     sHTMLCode = sHTMLCode.Replace("[capClassification]", "Classification of Incidents")
-                    sHTMLCode = sHTMLCode.Replace("[classification]", strClassifcation)
+                    sHTMLCode = sHTMLCode.Replace("[classification]", strClassification)
                 Else
                     sHTMLCode = sHTMLCode.Replace("[capClassification]", String.Empty)
                     sHTMLCode = sHTMLCode.Replace("[classification]", String.Empty)
@@ -459,16 +459,15 @@ Partial Public Class NS_NSPrintPreview
                         sbAttachmentDtls.AppendLine("        <div id='DivFileList' style='width:100%;padding-left:4px;'>")
                         sbAttachmentDtls.AppendLine("<table style='width:100%;' class='tableimg'>")
                         For Each sLine As String In lstFiles
-                            Dim sFilesInfo As String = sLine
                             ' Only the fourth space-separated token is used as the file name. The
                             ' listing must therefore put the name there with no spaces in it, as
                             ' DOS-style listings of date, time, size or <DIR>, and name do.
-                            Dim sFilesArr As String() = sFilesInfo.Split(New String() {" "}, StringSplitOptions.RemoveEmptyEntries)
+                            Dim sFilesArr As String() = sLine.Split(New String() {" "}, StringSplitOptions.RemoveEmptyEntries)
                             sbAttachmentDtls.AppendLine("<tr>")
                             sbAttachmentDtls.AppendLine("<td class='TableData'>")
                             ' The source URL is the web image path plus the file name from the
                             ' listing, HTML-encoded because it goes inside an attribute.
-                            sbAttachmentDtls.AppendLine(" <input  style='margin-left:10px;max-width:595px;max-height:542px;' class='imgupload' type='image' src='" & Server.HtmlEncode(sImgPath & sFilesArr(3).ToString) & "' id='' />")
+                            sbAttachmentDtls.AppendLine(" <input  style='margin-left:10px;max-width:595px;max-height:542px;' class='imgupload' type='image' src='" & Server.HtmlEncode(sImgPath & sFilesArr(3)) & "' id='' />")
                             sbAttachmentDtls.AppendLine("</td>")
                             sbAttachmentDtls.AppendLine("</tr>")
                         Next
