@@ -28,10 +28,10 @@ Partial Class NS_NSPrintPreview
         Dim oHospst As SettingsBLL
         Dim oHospstDto As HospitalSettingsDto
         Dim oUTIEntryBLL As UTIEntryBLL
-        Dim RespAcidoesBln As Integer
-        Dim RespAlkalosisBln As Integer
-        Dim MetAcidoesBln As Integer
-        Dim MetAlkloseBln As Integer
+        Dim FirstProcShown As Integer
+        Dim SecondProcShown As Integer
+        Dim ThirdProcShown As Integer
+        Dim FourthProcShown As Integer
         Dim GeneralFunction As GenFunction
 
         Dim strData As String = String.Empty
@@ -48,10 +48,10 @@ Partial Class NS_NSPrintPreview
         oPatAblfec = New DataTable
         oGeneralFunction = New GenFunction
         oUTIEntryBLL = New UTIEntryBLL
-        RespAcidoesBln = 0
-        RespAlkalosisBln = 0
-        MetAcidoesBln = 0
-        MetAlkloseBln = 0
+        FirstProcShown = 0
+        SecondProcShown = 0
+        ThirdProcShown = 0
+        FourthProcShown = 0
         Dim UTIIndex As Integer = 0
         iLab = 0
         Try
@@ -249,27 +249,27 @@ Partial Class NS_NSPrintPreview
                                             If i = 0 Then
                                                 strProID1 = oPro.Rows(i)("ProCode").ToString
                                                 strCurrentRequest.AppendLine("<td style='width:20%;' class='TableHead'><label id='lblFirstProc' style='font-weight:bold;' runat='server'>" & HttpUtility.HtmlEncode(oPro.Rows(i)("ProDesc").ToString) & "</label></td>")
-                                                RespAcidoesBln = 1
+                                                FirstProcShown = 1
                                             End If
                                             If i = 1 Then
                                                 strProID2 = oPro.Rows(i)("ProCode").ToString
                                                 If strProID2 <> strProID1 Then
                                                     strCurrentRequest.AppendLine("<td style='width:20%;' class='TableHead'><label id='lblSecondProc' style='font-weight:bold;' runat='server'>" & HttpUtility.HtmlEncode(oPro.Rows(i)("ProDesc").ToString) & "</label></td>")
-                                                    RespAlkalosisBln = 1
+                                                    SecondProcShown = 1
                                                 End If
                                             End If
                                             If i = 2 Then
                                                 strProID3 = oPro.Rows(i)("ProCode").ToString
                                                 If strProID3 <> strProID2 And strProID3 <> strProID1 Then
                                                     strCurrentRequest.AppendLine("<td style='width:20%;' class='TableHead'><label id='lblThirdProc' style='font-weight:bold;' runat='server'>" & HttpUtility.HtmlEncode(oPro.Rows(i)("ProDesc").ToString) & "</label></td>")
-                                                    MetAcidoesBln = 1
+                                                    ThirdProcShown = 1
                                                 End If
                                             End If
                                             If i = 3 Then
                                                 strProID4 = oPro.Rows(i)("ProCode").ToString
                                                 If strProID4 <> strProID3 And strProID4 <> strProID2 And strProID4 <> strProID1 Then
                                                     strCurrentRequest.AppendLine("<td style='width:20%;' class='TableHead'><label id='lblThirdProc' style='font-weight:bold;' runat='server'>" & HttpUtility.HtmlEncode(oPro.Rows(i)("ProDesc").ToString) & "</label></td>")
-                                                    MetAlkloseBln = 1
+                                                    FourthProcShown = 1
                                                 End If
                                             End If
                                         End If
@@ -382,7 +382,7 @@ Partial Class NS_NSPrintPreview
                                     End If
 
 
-                                    If RespAlkalosisBln = 1 Then
+                                    If SecondProcShown = 1 Then
                                         strCurrentRequest.AppendLine("<td style='width:15%;padding-left:3px;' class='TableData'>")
                                         If strProID2 = oLab.Rows(j)("PD_CODE").ToString() AndAlso ((Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Or (Not IsDBNull(oLab.Rows(j)("TSN_RESULT")))) Then
 
@@ -452,7 +452,7 @@ Partial Class NS_NSPrintPreview
                                     End If
 
 
-                                    If MetAcidoesBln = 1 Then
+                                    If ThirdProcShown = 1 Then
                                         strCurrentRequest.AppendLine("<td style='width:15%;padding-left:3px;' class='TableData'>")
                                         If strProID3 = oLab.Rows(j)("PD_CODE").ToString() AndAlso ((Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Or (Not IsDBNull(oLab.Rows(j)("TSN_RESULT")))) Then
 
@@ -522,7 +522,7 @@ Partial Class NS_NSPrintPreview
                                     End If
 
 
-                                    If MetAlkloseBln = 1 Then
+                                    If FourthProcShown = 1 Then
                                         strCurrentRequest.AppendLine("<td style='width:15%;padding-left:3px;' class='TableData'>")
                                         If strProID4 = oLab.Rows(j)("PD_CODE").ToString() AndAlso ((Not IsDBNull(oLab.Rows(j)("TSC_RESULT"))) Or (Not IsDBNull(oLab.Rows(j)("TSN_RESULT")))) Then
 
