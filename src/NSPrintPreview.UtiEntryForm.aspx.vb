@@ -14,7 +14,7 @@ Partial Class NS_NSPrintPreview
 
     Private Sub LoadUTIEntry(_ptno As String, Ipno As String, _docode As String, ReqNo As String)
         Dim oUTIEntry As New DataTable
-        Dim oPatAblfec As DataTable
+        Dim oPatientInfo As DataTable
         Dim oPro As DataTable
         Dim oLab As New DataTable
         Dim oAnti As New DataTable
@@ -45,7 +45,7 @@ Partial Class NS_NSPrintPreview
         Dim oCriteria As New Cylaza.Mediware.CAS.Core.Criteria
         Dim strSQL As String = ""
         oPatientBLL = New PatientBLL
-        oPatAblfec = New DataTable
+        oPatientInfo = New DataTable
         oGeneralFunction = New GenFunction
         oUTIEntryBLL = New UTIEntryBLL
         FirstProcShown = 0
@@ -57,7 +57,7 @@ Partial Class NS_NSPrintPreview
         Try
 
 
-            oPatAblfec = oPatientBLL.GetPatientById(Request("PT_NO"), "", "", "", "")
+            oPatientInfo = oPatientBLL.GetPatientById(Request("PT_NO"), "", "", "", "")
 
             oUTIEntry = oUTIEntryBLL.LoadPrevUTIEntryView(_ptno, Ipno, _docode, ReqNo)
             oLab = oUTIEntryBLL.LoadMappedProcedureResults(Request("PT_NO"), Request("IP_NO"))
@@ -78,7 +78,7 @@ Partial Class NS_NSPrintPreview
 
             PatientDetails(stData)
 
-            If oPatAblfec.Rows.Count > 0 Then
+            If oPatientInfo.Rows.Count > 0 Then
                 oGeneralFunction.HospitalInformation(stData, Request("Mhcode"))
 
             End If
