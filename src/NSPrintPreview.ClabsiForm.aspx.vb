@@ -152,8 +152,8 @@ Partial Public Class NS_NSPrintPreview
             End If
 
             strHtmlString = strHtmlString.Replace("[tableIPPatientInfo]", StrIPPatientInfo)
-            Dim objClabseBLL As New NSClabseFormBLL()
-            Dim objClabseDto As New NSClabseFormDto()
+            Dim objClabsiBLL As New NSClabsiFormBLL()
+            Dim objClabsiDto As New NSClabsiFormDto()
             Dim claimCount As Integer = 0
             Dim slcount As Integer = 0
             Dim CFN_SLNO As String = ""
@@ -161,7 +161,7 @@ Partial Public Class NS_NSPrintPreview
             Dim dttable As New DataTable()
             ' Only the first returned row is used for the form fields. If no row comes back,
             ' CFN_SLNO stays empty and the lab and antibiotic lookups below still run with it.
-            dtable = objClabseBLL.LoadCLABSEFormDetailsPrint(_ptno, Ipno, slno)
+            dtable = objClabsiBLL.LoadClabsiFormDetailsPrint(_ptno, Ipno, slno)
             If dtable.Rows.Count > 0 Then
                 DynamicStr.AppendLine("<div class=''>  <br />")
                 DynamicStr.AppendLine("<table id='tblAbhistory' class='TableData FS11 TableDataHover' style='width: 100%;'>")
@@ -232,7 +232,7 @@ Partial Public Class NS_NSPrintPreview
             End If
 
             ' A null result and an empty table both leave the lab section out entirely.
-            dttable = objClabseBLL.LoadClabsiDetails(CFN_SLNO)
+            dttable = objClabsiBLL.LoadClabsiDetails(CFN_SLNO)
             If dttable IsNot Nothing Then
                 If dttable.Rows.Count > 0 Then
 
@@ -299,7 +299,7 @@ Partial Public Class NS_NSPrintPreview
             Dim ABhistorydet As New DataTable()
             ' The antibiotic section, including its heading, appears only when at least one row is
             ' returned.
-            ABhistorydet = objClabseBLL.LoadAntibioticDetails(CFN_SLNO)
+            ABhistorydet = objClabsiBLL.LoadAntibioticDetails(CFN_SLNO)
             If ABhistorydet IsNot Nothing Then
                 If ABhistorydet.Rows.Count > 0 Then
                     DynamicStr.AppendLine("<div style='padding-top:13px;' ><span style='color:black;font-size:16px;font-weight:bold;'>Antibiotic History </span> <br />")

@@ -1,5 +1,5 @@
 Namespace Cylaza.Mediware.CAS.Core
     ''' <summary>The CLABSI form; the page only creates it.</summary>
-    Public Class NSClabseFormDto
+    Public Class NSClabsiFormDto
     End Class
 End Namespace

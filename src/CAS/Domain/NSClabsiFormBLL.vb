@@ -1,9 +1,9 @@
 Imports Cylaza.Mediware.CAS.DAL
 
 Namespace Cylaza.Mediware.CAS.Domain
-    Public Class NSClabseFormBLL
+    Public Class NSClabsiFormBLL
         ''' <summary>The CLABSI forms of an admission (only the given one when a serial number is passed), dates as dd/mm/yyyy text.</summary>
-        Public Function LoadCLABSEFormDetailsPrint(ByVal ptNo As String, ByVal ipNo As String, ByVal slNo As String) As DataTable
+        Public Function LoadClabsiFormDetailsPrint(ByVal ptNo As String, ByVal ipNo As String, ByVal slNo As String) As DataTable
             Return DataAccess.GetDataTable("SELECT CFN_SLNO, CFC_DIAGNOSIS, TO_CHAR(CFD_DEVICEDATE, 'DD/MM/YYYY') AS CFD_DEVICEDATE, CFC_DEVICEPLACE, CFN_CENTRALLINEDAYS," &
                 " TO_CHAR(CFD_EVENTDATE, 'DD/MM/YYYY') AS CFD_EVENTDATE, CFC_PATIENTHISTORY FROM NS_CLABSI_FORM" &
                 " WHERE PT_NO = @p0 AND IP_NO = @p1 AND (COALESCE(CAST(@p2 AS text), '') = '' OR CFN_SLNO = CAST(@p2 AS text)) ORDER BY CFN_SLNO DESC", ptNo, ipNo, slNo)
