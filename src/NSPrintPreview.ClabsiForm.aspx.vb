@@ -154,7 +154,7 @@ Partial Public Class NS_NSPrintPreview
             strHtmlString = strHtmlString.Replace("[tableIPPatientInfo]", StrIPPatientInfo)
             Dim objClabsiBLL As New NSClabsiFormBLL()
             Dim objClabsiDto As New NSClabsiFormDto()
-            Dim claimCount As Integer = 0
+            Dim antibioticCount As Integer = 0
             Dim slcount As Integer = 0
             Dim CFN_SLNO As String = ""
             Dim dtable As New DataTable()
@@ -319,11 +319,11 @@ Partial Public Class NS_NSPrintPreview
 
                     If ABhistorydet IsNot Nothing AndAlso ABhistorydet.Rows.Count > 0 Then
                         For Each dr As DataRow In ABhistorydet.Rows
-                            ' claimCount numbers the antibiotic rows on its own, starting at 1,
+                            ' antibioticCount numbers the antibiotic rows on its own, starting at 1,
                             ' separately from the lab table's counter.
-                            claimCount = claimCount + 1
+                            antibioticCount = antibioticCount + 1
                             DynamicStr.AppendLine("<tr>")
-                            DynamicStr.AppendLine("<td class='TableData'>" & claimCount & "</td>")
+                            DynamicStr.AppendLine("<td class='TableData'>" & antibioticCount & "</td>")
                             DynamicStr.AppendLine("<td class='TableData'>")
                             If Not IsDBNull(dr("ABDate")) Then
                                 DynamicStr.AppendLine(HtmlText(dr("ABDate")))
