@@ -146,11 +146,11 @@ Partial Public Class NS_NSPrintPreview
             ' reaches the printed page.
             strHmtl = strHmtl.Replace("[tableIPPatientInfo]", str)
             ''Bed sorebed
-            Dim NSBedsaubll As New Cylaza.Mediware.CAS.Domain.NSBedSoresentryformBLL
-            Dim NSBedsaudto As New Cylaza.Mediware.CAS.Core.NSBedSoresentryformDto
+            Dim NSBedSoreBll As New Cylaza.Mediware.CAS.Domain.NSBedSoresentryformBLL
+            Dim NSBedSoreDto As New Cylaza.Mediware.CAS.Core.NSBedSoresentryformDto
             Dim dtJ As New DataTable
             ' Only row 0 of the result is read. Every section below depends on that one row.
-            dtJ = NSBedsaubll.LoadBedSoresDetailsforPrint(_ptno, Ipno, slno)
+            dtJ = NSBedSoreBll.LoadBedSoresDetailsforPrint(_ptno, Ipno, slno)
             If dtJ.Rows.Count > 0 Then
                 ' Each section is built in the shared builder sb and then cleared, so one
                 ' section's fragment cannot leak into the next placeholder.
