@@ -148,16 +148,16 @@ Partial Public Class NS_NSPrintPreview
             ''Bed sorebed
             Dim NSBedSoreBll As New Cylaza.Mediware.CAS.Domain.NSBedSoresentryformBLL
             Dim NSBedSoreDto As New Cylaza.Mediware.CAS.Core.NSBedSoresentryformDto
-            Dim dtJ As New DataTable
+            Dim dtBedSore As New DataTable
             ' Only row 0 of the result is read. Every section below depends on that one row.
-            dtJ = NSBedSoreBll.LoadBedSoresDetailsforPrint(_ptno, Ipno, slno)
-            If dtJ.Rows.Count > 0 Then
+            dtBedSore = NSBedSoreBll.LoadBedSoresDetailsforPrint(_ptno, Ipno, slno)
+            If dtBedSore.Rows.Count > 0 Then
                 ' Each section is built in the shared builder sb and then cleared, so one
                 ' section's fragment cannot leak into the next placeholder.
-                If Not IsDBNull(dtJ.Rows(0)("BSC_DIAGNOSIS")) Then
+                If Not IsDBNull(dtBedSore.Rows(0)("BSC_DIAGNOSIS")) Then
                     sb.AppendLine("<td class='HeadText' style='width:20%;' ><h1 class='HeadText'> Diagnosis</h1>   </td>")
                     sb.AppendLine("<td class='HeadText' > :  </td>")
-                    sb.AppendLine("<td class='SubTextStyle'style='width:100% !important;' >  " & Server.HtmlEncode(dtJ.Rows(0)("BSC_DIAGNOSIS").ToString) & " </td>")
+                    sb.AppendLine("<td class='SubTextStyle'style='width:100% !important;' >  " & Server.HtmlEncode(dtBedSore.Rows(0)("BSC_DIAGNOSIS").ToString) & " </td>")
                     ' The search keys here include leading spaces ("  [Diagnosis]", "
                     ' [BradenScaleScore]", and so on). Replace matches only when the template has
                     ' exactly that whitespace before the token, so keep the two in step.
@@ -167,10 +167,10 @@ Partial Public Class NS_NSPrintPreview
                 End If
                 sb.Clear()
 
-                If Not IsDBNull(dtJ.Rows(0)("BSC_HISTORYOFPATIENT")) Then
+                If Not IsDBNull(dtBedSore.Rows(0)("BSC_HISTORYOFPATIENT")) Then
                     sb.AppendLine("<td class='HeadText' >  <h1 class='HeadText'> History  of the patient</h1>  </td>")
                     sb.AppendLine("<td class='HeadText' > :  </td>")
-                    sb.AppendLine("<td class='SubTextStyle' >  " & Server.HtmlEncode(dtJ.Rows(0)("BSC_HISTORYOFPATIENT").ToString) & " </td>")
+                    sb.AppendLine("<td class='SubTextStyle' >  " & Server.HtmlEncode(dtBedSore.Rows(0)("BSC_HISTORYOFPATIENT").ToString) & " </td>")
                     strHmtl = strHmtl.Replace("  [Historyofthepatient]", sb.ToString)
                 Else
                     strHmtl = strHmtl.Replace("  [Historyofthepatient]", "")
@@ -179,27 +179,27 @@ Partial Public Class NS_NSPrintPreview
 
                 ' The "Assessment" sub-heading row is emitted only together with the Braden score,
                 ' so it disappears when the score is null.
-                If Not IsDBNull(dtJ.Rows(0)("BSN_BRADENSCALESCORE")) Then
+                If Not IsDBNull(dtBedSore.Rows(0)("BSN_BRADENSCALESCORE")) Then
                     sb.AppendLine("<tr> ")
                     sb.AppendLine("<td  style='height:12px;' colspan='2'>  <h1 class='SubText'> Assessment</h1>  </td>")
                     sb.AppendLine("</tr> ")
                     sb.AppendLine("<td class='HeadText' style='width:40%;' >  <h1 class='HeadText'> Braden Scale Score</h1>  </td>")
                     sb.AppendLine("<td class='HeadText' > :  </td>")
-                    sb.AppendLine("<td class='SubTextStyle' >  " & Server.HtmlEncode(dtJ.Rows(0)("BSN_BRADENSCALESCORE").ToString) & " </td>")
+                    sb.AppendLine("<td class='SubTextStyle' >  " & Server.HtmlEncode(dtBedSore.Rows(0)("BSN_BRADENSCALESCORE").ToString) & " </td>")
                     strHmtl = strHmtl.Replace(" [BradenScaleScore]", sb.ToString)
                 Else
                     strHmtl = strHmtl.Replace(" [BradenScaleScore]", "")
                 End If
                 sb.Clear()
 
-                If Not IsDBNull(dtJ.Rows(0)("BSC_DAILYSKININSPECTION")) Then
+                If Not IsDBNull(dtBedSore.Rows(0)("BSC_DAILYSKININSPECTION")) Then
                     ' A stored False prints "Yes" and a stored True prints "No". Keep this mapping
                     ' in step with whatever saves BSC_DAILYSKININSPECTION.
-                    If dtJ.Rows(0)("BSC_DAILYSKININSPECTION") = False Then
+                    If dtBedSore.Rows(0)("BSC_DAILYSKININSPECTION") = False Then
                         sb.AppendLine("<td class='HeadText' >  <h1 class='HeadText'> Daily Skin Inspection</h1>  </td>")
                         sb.AppendLine("<td class='HeadText' > :  </td>")
                         sb.AppendLine("<td class='SubTextStyle'>  Yes </td>")
-                    ElseIf dtJ.Rows(0)("BSC_DAILYSKININSPECTION") = True Then
+                    ElseIf dtBedSore.Rows(0)("BSC_DAILYSKININSPECTION") = True Then
                         sb.AppendLine("<td class='HeadText' >  <h1 class='HeadText'> Daily Skin Inspection</h1>  </td>")
                         sb.AppendLine("<td class='HeadText' > :  </td>")
                         sb.AppendLine("<td class='SubTextStyle'> No </td>")
@@ -216,24 +216,24 @@ Partial Public Class NS_NSPrintPreview
                 sb.Clear()
                 ' The location table appears only when at least one of the ten RT/LT flags is set.
                 ' Each body site gets a row only when either of its sides is set.
-                If (dtJ.Rows(0)("BSC_SACRUMRT") = True) Or (dtJ.Rows(0)("BSC_SACRUMLT") = True) Or (dtJ.Rows(0)("BSC_TROCHANTERRT") = True) Or (dtJ.Rows(0)("BSC_TROCHANTERLT") = True) Or (dtJ.Rows(0)("BSC_LATERALMALLEOLUSRT") = True) Or (dtJ.Rows(0)("BSC_LATERALMALLEOLUSLT") = True) Or (dtJ.Rows(0)("BSC_ISCHIUMRT") = True) Or (dtJ.Rows(0)("BSC_ISCHIUMLT") = True) Or (dtJ.Rows(0)("BSC_ELBOWRT") = True) Or (dtJ.Rows(0)("BSC_ELBOWLT") = True) Then
+                If (dtBedSore.Rows(0)("BSC_SACRUMRT") = True) Or (dtBedSore.Rows(0)("BSC_SACRUMLT") = True) Or (dtBedSore.Rows(0)("BSC_TROCHANTERRT") = True) Or (dtBedSore.Rows(0)("BSC_TROCHANTERLT") = True) Or (dtBedSore.Rows(0)("BSC_LATERALMALLEOLUSRT") = True) Or (dtBedSore.Rows(0)("BSC_LATERALMALLEOLUSLT") = True) Or (dtBedSore.Rows(0)("BSC_ISCHIUMRT") = True) Or (dtBedSore.Rows(0)("BSC_ISCHIUMLT") = True) Or (dtBedSore.Rows(0)("BSC_ELBOWRT") = True) Or (dtBedSore.Rows(0)("BSC_ELBOWLT") = True) Then
                     sb.AppendLine("<table id='TblLocationofwound' class='TableData' style='width:50%;margin-left:0%;'>")
                     sb.AppendLine("<tr>")
                     sb.AppendLine("<td class='SubTextStyle' align='left' style='width:40%;' colspan='2' ><h1 class='SubText'>Location of Wound </h1></td>")
                     sb.AppendLine("<td></td>")
                     sb.AppendLine("<td></td>")
                     sb.AppendLine("</tr>")
-                    If (dtJ.Rows(0)("BSC_SACRUMRT") = True) Or (dtJ.Rows(0)("BSC_SACRUMLT") = True) Then
+                    If (dtBedSore.Rows(0)("BSC_SACRUMRT") = True) Or (dtBedSore.Rows(0)("BSC_SACRUMLT") = True) Then
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td class='SubTextStyle' align='left' style='width:40%;'>Sacrum</td>")
                         ' An unset side still gets an empty cell, so every site row keeps the same
                         ' three columns and RT and LT stay aligned.
-                        If dtJ.Rows(0)("BSC_SACRUMRT") = True Then
+                        If dtBedSore.Rows(0)("BSC_SACRUMRT") = True Then
                             sb.AppendLine("<td class='SubTextStyle'>RT</td>")
                         Else
                             sb.AppendLine("<td></td>")
                         End If
-                        If dtJ.Rows(0)("BSC_SACRUMLT") = True Then
+                        If dtBedSore.Rows(0)("BSC_SACRUMLT") = True Then
                             sb.AppendLine("<td class='SubTextStyle'>LT</td>")
                         Else
                             sb.AppendLine("<td></td>")
@@ -241,15 +241,15 @@ Partial Public Class NS_NSPrintPreview
                         sb.AppendLine("</tr>")
 
                     End If
-                    If (dtJ.Rows(0)("BSC_TROCHANTERRT") = True) Or (dtJ.Rows(0)("BSC_TROCHANTERLT") = True) Then
+                    If (dtBedSore.Rows(0)("BSC_TROCHANTERRT") = True) Or (dtBedSore.Rows(0)("BSC_TROCHANTERLT") = True) Then
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td class='SubTextStyle' align='left' style='width:40%;'>Trochanter</td>")
-                        If dtJ.Rows(0)("BSC_TROCHANTERRT") = True Then
+                        If dtBedSore.Rows(0)("BSC_TROCHANTERRT") = True Then
                             sb.AppendLine("<td class='SubTextStyle'>RT</td>")
                         Else
                             sb.AppendLine("<td></td>")
                         End If
-                        If dtJ.Rows(0)("BSC_TROCHANTERLT") = True Then
+                        If dtBedSore.Rows(0)("BSC_TROCHANTERLT") = True Then
                             sb.AppendLine("<td class='SubTextStyle'>LT</td>")
                         Else
                             sb.AppendLine("<td></td>")
@@ -257,15 +257,15 @@ Partial Public Class NS_NSPrintPreview
                         sb.AppendLine("</tr>")
 
                     End If
-                    If (dtJ.Rows(0)("BSC_LATERALMALLEOLUSRT") = True) Or (dtJ.Rows(0)("BSC_LATERALMALLEOLUSLT") = True) Then
+                    If (dtBedSore.Rows(0)("BSC_LATERALMALLEOLUSRT") = True) Or (dtBedSore.Rows(0)("BSC_LATERALMALLEOLUSLT") = True) Then
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td class='SubTextStyle' align='left' style='width:40%;'>Lateral malleolus</td>")
-                        If dtJ.Rows(0)("BSC_LATERALMALLEOLUSRT") = True Then
+                        If dtBedSore.Rows(0)("BSC_LATERALMALLEOLUSRT") = True Then
                             sb.AppendLine("<td class='SubTextStyle'>RT</td>")
                         Else
                             sb.AppendLine("<td></td>")
                         End If
-                        If dtJ.Rows(0)("BSC_LATERALMALLEOLUSLT") = True Then
+                        If dtBedSore.Rows(0)("BSC_LATERALMALLEOLUSLT") = True Then
                             sb.AppendLine("<td class='SubTextStyle'>LT</td>")
                         Else
                             sb.AppendLine("<td></td>")
@@ -273,15 +273,15 @@ Partial Public Class NS_NSPrintPreview
                         sb.AppendLine("</tr>")
 
                     End If
-                    If (dtJ.Rows(0)("BSC_ISCHIUMRT") = True) Or (dtJ.Rows(0)("BSC_ISCHIUMLT") = True) Then
+                    If (dtBedSore.Rows(0)("BSC_ISCHIUMRT") = True) Or (dtBedSore.Rows(0)("BSC_ISCHIUMLT") = True) Then
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td class='SubTextStyle' align='left' style='width:40%;'>Ischium</td>")
-                        If dtJ.Rows(0)("BSC_ISCHIUMRT") = True Then
+                        If dtBedSore.Rows(0)("BSC_ISCHIUMRT") = True Then
                             sb.AppendLine("<td class='SubTextStyle'>RT</td>")
                         Else
                             sb.AppendLine("<td></td>")
                         End If
-                        If dtJ.Rows(0)("BSC_ISCHIUMLT") = True Then
+                        If dtBedSore.Rows(0)("BSC_ISCHIUMLT") = True Then
                             sb.AppendLine("<td class='SubTextStyle'>LT</td>")
                         Else
                             sb.AppendLine("<td></td>")
@@ -289,15 +289,15 @@ Partial Public Class NS_NSPrintPreview
                         sb.AppendLine("</tr>")
 
                     End If
-                    If (dtJ.Rows(0)("BSC_ELBOWRT") = True) Or (dtJ.Rows(0)("BSC_ELBOWLT") = True) Then
+                    If (dtBedSore.Rows(0)("BSC_ELBOWRT") = True) Or (dtBedSore.Rows(0)("BSC_ELBOWLT") = True) Then
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td class='SubTextStyle' align='left' style='width:40%;'>Elbow</td>")
-                        If dtJ.Rows(0)("BSC_ELBOWRT") = True Then
+                        If dtBedSore.Rows(0)("BSC_ELBOWRT") = True Then
                             sb.AppendLine("<td class='SubTextStyle'>RT</td>")
                         Else
                             sb.AppendLine("<td></td>")
                         End If
-                        If dtJ.Rows(0)("BSC_ELBOWLT") = True Then
+                        If dtBedSore.Rows(0)("BSC_ELBOWLT") = True Then
                             sb.AppendLine("<td class='SubTextStyle'>LT</td>")
                         Else
                             sb.AppendLine("<td></td>")
@@ -312,10 +312,10 @@ Partial Public Class NS_NSPrintPreview
                 sb.Clear()
 
                 ''Patient Developed pressure ulcer
-                If Not IsDBNull(dtJ.Rows(0)("BSN_PRESSUREULCER")) Then
+                If Not IsDBNull(dtBedSore.Rows(0)("BSN_PRESSUREULCER")) Then
                     ' BSN_PRESSUREULCER is printed as the number of days between admission and the
                     ' ulcer appearing, inside the fixed sentence.
-                    sb.AppendLine("<td class='HeadText' colspan='6'> Patient developed pressure ulcer &nbsp; " & Server.HtmlEncode(dtJ.Rows(0)("BSN_PRESSUREULCER").ToString) & " &nbsp; days after admission. </td>")
+                    sb.AppendLine("<td class='HeadText' colspan='6'> Patient developed pressure ulcer &nbsp; " & Server.HtmlEncode(dtBedSore.Rows(0)("BSN_PRESSUREULCER").ToString) & " &nbsp; days after admission. </td>")
                     strHmtl = strHmtl.Replace(" [Pressureulcer]", sb.ToString)
                 Else
                     strHmtl = strHmtl.Replace(" [Pressureulcer]", "")
@@ -323,21 +323,21 @@ Partial Public Class NS_NSPrintPreview
                 sb.Clear()
                 ' The size block is shown when either length or width is present. A missing side
                 ' is padded with two empty cells, and both values are labelled in cm.
-                If Not IsDBNull(dtJ.Rows(0)("BSN_LENGTH")) Or Not IsDBNull(dtJ.Rows(0)("BSN_WIDTH")) Then
-                    If Not IsDBNull(dtJ.Rows(0)("BSN_LENGTH")) Then
+                If Not IsDBNull(dtBedSore.Rows(0)("BSN_LENGTH")) Or Not IsDBNull(dtBedSore.Rows(0)("BSN_WIDTH")) Then
+                    If Not IsDBNull(dtBedSore.Rows(0)("BSN_LENGTH")) Then
                         ' The "Size" heading cell is emitted only in the length branch.
                         sb.AppendLine("<td class='' style='height:15px;'> <h1 class='SubText' style='width:30;'>Size </h1></td>")
                         sb.AppendLine("<td class='HeadText'>Length</td>")
                         sb.AppendLine("<td class='SubTextStyle'>:</td>")
-                        sb.AppendLine("<td class='SubTextStyle'> " & Server.HtmlEncode(dtJ.Rows(0)("BSN_LENGTH").ToString) & " cm </td>")
+                        sb.AppendLine("<td class='SubTextStyle'> " & Server.HtmlEncode(dtBedSore.Rows(0)("BSN_LENGTH").ToString) & " cm </td>")
                     Else
                         sb.AppendLine("<td ></td>")
                         sb.AppendLine("<td> </td>")
                     End If
-                    If Not IsDBNull(dtJ.Rows(0)("BSN_WIDTH")) Then
+                    If Not IsDBNull(dtBedSore.Rows(0)("BSN_WIDTH")) Then
                         sb.AppendLine("<td class='HeadText'>Width</td>")
                         sb.AppendLine("<td class='SubTextStyle'>:</td>")
-                        sb.AppendLine("<td class='SubTextStyle'> " & Server.HtmlEncode(dtJ.Rows(0)("BSN_WIDTH").ToString) & " cm </td>")
+                        sb.AppendLine("<td class='SubTextStyle'> " & Server.HtmlEncode(dtBedSore.Rows(0)("BSN_WIDTH").ToString) & " cm </td>")
                     Else
                         sb.AppendLine("<td ></td>")
                         sb.AppendLine("<td> </td>")
@@ -350,28 +350,28 @@ Partial Public Class NS_NSPrintPreview
                 sb.Clear()
                 ' The stage flags are independent, so more than one stage can be listed. Each set
                 ' stage gets its own row, in order 1 to 4.
-                If (dtJ.Rows(0)("BSC_STAGE1") = True) Or (dtJ.Rows(0)("BSC_STAGE2") = True) Or (dtJ.Rows(0)("BSC_STAGE3") = True) Or (dtJ.Rows(0)("BSC_STAGE4") = True) Then
+                If (dtBedSore.Rows(0)("BSC_STAGE1") = True) Or (dtBedSore.Rows(0)("BSC_STAGE2") = True) Or (dtBedSore.Rows(0)("BSC_STAGE3") = True) Or (dtBedSore.Rows(0)("BSC_STAGE4") = True) Then
                     sb.AppendLine("<table id='TblStage' class='' style='width:98%;margin-left:0%;'>")
                     sb.AppendLine("<tr>")
                     sb.AppendLine("<td class='' align='left' style='width:30%;' colspan='2' ><h1 class='SubText' style='width:30;'>Stage </h1></td>")
                     sb.AppendLine("</tr>")
-                    If dtJ.Rows(0)("BSC_STAGE1") = True Then
+                    If dtBedSore.Rows(0)("BSC_STAGE1") = True Then
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td class='TableData' align='left' style='width:40%;font-weight:bold;color:black;'> Stage1</td>")
                         sb.AppendLine("</tr>")
                     End If
-                    If dtJ.Rows(0)("BSC_STAGE2") = True Then
+                    If dtBedSore.Rows(0)("BSC_STAGE2") = True Then
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td class='TableData' align='left' style='width:40%;font-weight:bold;color:black;'> Stage2</td>")
                         sb.AppendLine("</tr>")
                     End If
-                    If dtJ.Rows(0)("BSC_STAGE3") = True Then
+                    If dtBedSore.Rows(0)("BSC_STAGE3") = True Then
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td class='TableData' align='left' style='width:40%;font-weight:bold;color:black;'>  Stage3</td>")
                         sb.AppendLine("</tr>")
 
                     End If
-                    If dtJ.Rows(0)("BSC_STAGE4") = True Then
+                    If dtBedSore.Rows(0)("BSC_STAGE4") = True Then
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td class='TableData' align='left' style='width:40%;font-weight:bold;color:black;'> Stage4</td>")
                         sb.AppendLine("</tr>")
@@ -384,42 +384,42 @@ Partial Public Class NS_NSPrintPreview
                 sb.Clear()
                 ' The surrounding-skin table appears when any skin flag is set. Each set flag adds
                 ' one row, in the order written below.
-                If (dtJ.Rows(0)("BSC_DARK") = True) Or (dtJ.Rows(0)("BSC_DISCOLORED") = True) Or (dtJ.Rows(0)("BSC_ERYTHEMATOUS") = True) Or (dtJ.Rows(0)("BSC_INTACT") = True) Or (dtJ.Rows(0)("BSC_SWOLLEN") = True) Or (dtJ.Rows(0)("BSC_CHKSKINOTHER") = True) Or (dtJ.Rows(0)("BSC_CHKSKINOTHER") = True) Then
+                If (dtBedSore.Rows(0)("BSC_DARK") = True) Or (dtBedSore.Rows(0)("BSC_DISCOLORED") = True) Or (dtBedSore.Rows(0)("BSC_ERYTHEMATOUS") = True) Or (dtBedSore.Rows(0)("BSC_INTACT") = True) Or (dtBedSore.Rows(0)("BSC_SWOLLEN") = True) Or (dtBedSore.Rows(0)("BSC_CHKSKINOTHER") = True) Or (dtBedSore.Rows(0)("BSC_CHKSKINOTHER") = True) Then
                     sb.AppendLine("<table id='TblSorroundingSkin' class='' style='width:98%;margin-left:0%;'>")
                     sb.AppendLine("<tr>")
                     sb.AppendLine("<td class='' align='left' style='width:40%;' colspan='2' ><h1 class='SubText'>Surrounding Skin </h1></td>")
                     sb.AppendLine("</tr>")
-                    If dtJ.Rows(0)("BSC_DARK") = True Then
+                    If dtBedSore.Rows(0)("BSC_DARK") = True Then
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td class='TableData' align='left' style='width:40%;font-weight:bold;color:black;'>Dark</td>")
                         sb.AppendLine("</tr>")
                     End If
-                    If dtJ.Rows(0)("BSC_DISCOLORED") = True Then
+                    If dtBedSore.Rows(0)("BSC_DISCOLORED") = True Then
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td class='TableData' align='left' style='width:40%;font-weight:bold;color:black;'>Discolored</td>")
                         sb.AppendLine("</tr>")
                     End If
-                    If dtJ.Rows(0)("BSC_ERYTHEMATOUS") = True Then
+                    If dtBedSore.Rows(0)("BSC_ERYTHEMATOUS") = True Then
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td class='TableData' align='left' style='width:40%;font-weight:bold;color:black;'>Erythematous</td>")
                         sb.AppendLine("</tr>")
                     End If
-                    If dtJ.Rows(0)("BSC_INTACT") = True Then
+                    If dtBedSore.Rows(0)("BSC_INTACT") = True Then
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td class='TableData' align='left' style='width:40%;font-weight:bold;color:black;'>Intact</td>")
                         sb.AppendLine("</tr>")
                     End If
-                    If dtJ.Rows(0)("BSC_SWOLLEN") = True Then
+                    If dtBedSore.Rows(0)("BSC_SWOLLEN") = True Then
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td class='TableData' align='left' style='width:40%;font-weight:bold;color:black;'>Swollen</td>")
                         sb.AppendLine("</tr>")
                     End If
                     ' When "other" is ticked, the free text prints as "OTHER : text". If no text
                     ' was saved, the row just reads "Other".
-                    If dtJ.Rows(0)("BSC_CHKSKINOTHER") = True Then
-                        If Not IsDBNull(dtJ.Rows(0)("BSC_SKINOTHER")) Then
+                    If dtBedSore.Rows(0)("BSC_CHKSKINOTHER") = True Then
+                        If Not IsDBNull(dtBedSore.Rows(0)("BSC_SKINOTHER")) Then
                             sb.AppendLine("<tr>")
-                            sb.AppendLine("<td class='TableData' align='left' style='width:40%;font-weight:bold;color:black;'>OTHER : " & Server.HtmlEncode(dtJ.Rows(0)("BSC_SKINOTHER").ToString) & "</td>")
+                            sb.AppendLine("<td class='TableData' align='left' style='width:40%;font-weight:bold;color:black;'>OTHER : " & Server.HtmlEncode(dtBedSore.Rows(0)("BSC_SKINOTHER").ToString) & "</td>")
                             sb.AppendLine("</tr>")
                         Else
                             sb.AppendLine("<tr>")
@@ -436,40 +436,40 @@ Partial Public Class NS_NSPrintPreview
                 sb.Clear()
                 ' The contributing-factors table follows the same rule: a heading plus one row per
                 ' set flag. The "other" row prints its saved text when present.
-                If dtJ.Rows(0)("BSC_BEDRIDDEN") = True Or dtJ.Rows(0)("BSC_MOVMENTRESTRICTED") = True Or dtJ.Rows(0)("BSC_URINARYINCONTINENCE") = True Or dtJ.Rows(0)("BSC_NUTRITION") = True Or dtJ.Rows(0)("BSC_PRONOUNCEBONY") = True Or dtJ.Rows(0)("BSC_CHKCONTFACTSOTHER") = True Then
+                If dtBedSore.Rows(0)("BSC_BEDRIDDEN") = True Or dtBedSore.Rows(0)("BSC_MOVMENTRESTRICTED") = True Or dtBedSore.Rows(0)("BSC_URINARYINCONTINENCE") = True Or dtBedSore.Rows(0)("BSC_NUTRITION") = True Or dtBedSore.Rows(0)("BSC_PRONOUNCEBONY") = True Or dtBedSore.Rows(0)("BSC_CHKCONTFACTSOTHER") = True Then
                     sb.AppendLine("<table class='' id='TblContributingfactors' style='width:98%;margin-left:0%;'>")
                     sb.AppendLine("<tr>")
                     sb.AppendLine("<td class='' align='left' style='width:40%;' colspan='2' ><h1 class='SubText'>Contributing Factors </h1></td>")
                     sb.AppendLine("</tr>")
-                    If dtJ.Rows(0)("BSC_BEDRIDDEN") = True Then
+                    If dtBedSore.Rows(0)("BSC_BEDRIDDEN") = True Then
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td class='TableData' align='left' style='width:40%;font-weight:bold;color:black;'>Bedridden</td>")
                         sb.AppendLine("</tr>")
                     End If
-                    If dtJ.Rows(0)("BSC_MOVMENTRESTRICTED") = True Then
+                    If dtBedSore.Rows(0)("BSC_MOVMENTRESTRICTED") = True Then
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td class='TableData' align='left' style='width:40%;font-weight:bold;color:black;'>Movement Restricted</td>")
                         sb.AppendLine("</tr>")
                     End If
-                    If dtJ.Rows(0)("BSC_URINARYINCONTINENCE") = True Then
+                    If dtBedSore.Rows(0)("BSC_URINARYINCONTINENCE") = True Then
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td class='TableData' align='left' style='width:40%;font-weight:bold;color:black;'>Urinary/Incontinence</td>")
                         sb.AppendLine("</tr>")
                     End If
-                    If dtJ.Rows(0)("BSC_NUTRITION") = True Then
+                    If dtBedSore.Rows(0)("BSC_NUTRITION") = True Then
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td class='TableData' align='left' style='width:40%;font-weight:bold;color:black;'>Nutrition</td>")
                         sb.AppendLine("</tr>")
                     End If
-                    If dtJ.Rows(0)("BSC_PRONOUNCEBONY") = True Then
+                    If dtBedSore.Rows(0)("BSC_PRONOUNCEBONY") = True Then
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td class='TableData' align='left' style='width:40%;font-weight:bold;color:black;'>Pronounce Bony Prominences</td>")
                         sb.AppendLine("</tr>")
                     End If
-                    If dtJ.Rows(0)("BSC_CHKCONTFACTSOTHER") = True Then
-                        If Not IsDBNull(dtJ.Rows(0)("BSC_CONTFACTSOTHER")) Then
+                    If dtBedSore.Rows(0)("BSC_CHKCONTFACTSOTHER") = True Then
+                        If Not IsDBNull(dtBedSore.Rows(0)("BSC_CONTFACTSOTHER")) Then
                             sb.AppendLine("<tr>")
-                            sb.AppendLine("<td class='TableData' align='left' style='width:40%;font-weight:bold;color:black;'> OTHER : " & Server.HtmlEncode(dtJ.Rows(0)("BSC_CONTFACTSOTHER").ToString) & "</td>")
+                            sb.AppendLine("<td class='TableData' align='left' style='width:40%;font-weight:bold;color:black;'> OTHER : " & Server.HtmlEncode(dtBedSore.Rows(0)("BSC_CONTFACTSOTHER").ToString) & "</td>")
                             sb.AppendLine("</tr>")
                         Else
                             sb.AppendLine("<tr>")
@@ -486,37 +486,37 @@ Partial Public Class NS_NSPrintPreview
                 ' The treatment table appears when any of the four free-text fields is non-null.
                 ' Each field gets a row only when it has a value, so empty fields leave no blank
                 ' lines.
-                If Not IsDBNull(dtJ.Rows(0)("BSC_POSITIONCHANGING")) Or Not IsDBNull(dtJ.Rows(0)("BSC_PRESSUREREDUCTION")) Or Not IsDBNull(dtJ.Rows(0)("BSC_ANYOTHER")) Or Not IsDBNull(dtJ.Rows(0)("BSC_PATIENTOUTCOME")) Then
+                If Not IsDBNull(dtBedSore.Rows(0)("BSC_POSITIONCHANGING")) Or Not IsDBNull(dtBedSore.Rows(0)("BSC_PRESSUREREDUCTION")) Or Not IsDBNull(dtBedSore.Rows(0)("BSC_ANYOTHER")) Or Not IsDBNull(dtBedSore.Rows(0)("BSC_PATIENTOUTCOME")) Then
                     sb.AppendLine("<table id='TblTreatment' class='' style='width:100%;margin-left:0%;'>")
                     sb.AppendLine("<tr>")
                     sb.AppendLine("<td class='' align='left' style='width:40%;' colspan='2' ><h1 class='SubText'>Treatment and Preventions </h1></td>")
                     sb.AppendLine("</tr>")
-                    If Not IsDBNull(dtJ.Rows(0)("BSC_POSITIONCHANGING")) Then
+                    If Not IsDBNull(dtBedSore.Rows(0)("BSC_POSITIONCHANGING")) Then
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td class='HeadText align='left' style='width:40%;font-weight:bold;'>Position Changing</td>")
                         sb.AppendLine("<td style='font-weight:bold;color:black;' > : </td>")
-                        sb.AppendLine("<td class='TableData' align='left' style='width:100%;font-weight:bold;color:black;'>" & Server.HtmlEncode(dtJ.Rows(0)("BSC_POSITIONCHANGING").ToString) & "</td>")
+                        sb.AppendLine("<td class='TableData' align='left' style='width:100%;font-weight:bold;color:black;'>" & Server.HtmlEncode(dtBedSore.Rows(0)("BSC_POSITIONCHANGING").ToString) & "</td>")
                         sb.AppendLine("</tr>")
                     End If
-                    If Not IsDBNull(dtJ.Rows(0)("BSC_PRESSUREREDUCTION")) Then
+                    If Not IsDBNull(dtBedSore.Rows(0)("BSC_PRESSUREREDUCTION")) Then
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td class='HeadText align='left' style='width:40%;font-weight:bold;'>Pressure Reduction Devices</td>")
                         sb.AppendLine("<td style='font-weight:bold;color:black;'> : </td>")
-                        sb.AppendLine("<td class='TableData' align='left' style='width:100%;font-weight:bold;color:black;'>" & Server.HtmlEncode(dtJ.Rows(0)("BSC_PRESSUREREDUCTION").ToString) & "</td>")
+                        sb.AppendLine("<td class='TableData' align='left' style='width:100%;font-weight:bold;color:black;'>" & Server.HtmlEncode(dtBedSore.Rows(0)("BSC_PRESSUREREDUCTION").ToString) & "</td>")
                         sb.AppendLine("</tr>")
                     End If
-                    If Not IsDBNull(dtJ.Rows(0)("BSC_ANYOTHER")) Then
+                    If Not IsDBNull(dtBedSore.Rows(0)("BSC_ANYOTHER")) Then
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td class='HeadText align='left' style='width:40%;font-weight:bold;'>Any Other</td>")
                         sb.AppendLine("<td style='font-weight:bold;color:black;'> : </td>")
-                        sb.AppendLine("<td class='TableData' align='left' style='width:100%;font-weight:bold;color:black;'>" & Server.HtmlEncode(dtJ.Rows(0)("BSC_ANYOTHER").ToString) & "</td>")
+                        sb.AppendLine("<td class='TableData' align='left' style='width:100%;font-weight:bold;color:black;'>" & Server.HtmlEncode(dtBedSore.Rows(0)("BSC_ANYOTHER").ToString) & "</td>")
                         sb.AppendLine("</tr>")
                     End If
-                    If Not IsDBNull(dtJ.Rows(0)("BSC_PATIENTOUTCOME")) Then
+                    If Not IsDBNull(dtBedSore.Rows(0)("BSC_PATIENTOUTCOME")) Then
                         sb.AppendLine("<tr>")
                         sb.AppendLine("<td class='HeadText' align='left' style='width:40%;'>Patient Outcome</td>")
                         sb.AppendLine("<td style='font-weight:bold;color:black;'> : </td>")
-                        sb.AppendLine("<td class='TableData' align='left' style='width:100%;font-weight:bold;color:black;'>" & Server.HtmlEncode(dtJ.Rows(0)("BSC_PATIENTOUTCOME").ToString) & "</td>")
+                        sb.AppendLine("<td class='TableData' align='left' style='width:100%;font-weight:bold;color:black;'>" & Server.HtmlEncode(dtBedSore.Rows(0)("BSC_PATIENTOUTCOME").ToString) & "</td>")
                         sb.AppendLine("</tr>")
                     End If
                     sb.AppendLine("</table>")
