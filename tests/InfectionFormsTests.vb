@@ -17,12 +17,12 @@ Public Class InfectionFormsTests
 
     <Fact>
     Public Sub BedSoreFormShowsItsRecord()
-        Dim a As String() = NewAdmission()
+        Dim keys As String() = NewAdmission()
         Dim sl As String = Site.NewKey("B")
         Site.Sql("INSERT INTO NS_BEDSORE (BSN_SLNO, PT_NO, IP_NO, BSC_DIAGNOSIS, BSC_HISTORYOFPATIENT, BSN_BRADENSCALESCORE, BSC_DAILYSKININSPECTION, BSC_SACRUMRT, BSC_ELBOWLT," &
                  " BSN_PRESSUREULCER, BSN_LENGTH, BSC_STAGE2, BSC_INTACT, BSC_CHKCONTFACTSOTHER, BSC_CONTFACTSOTHER, BSC_POSITIONCHANGING)" &
-                 " VALUES (@p0, @p1, @p2, 'Sacral ulcer', 'Bedridden 3 weeks', 12, false, true, true, 3, 2.5, true, true, true, 'Sedation', '2 hourly')", sl, a(0), a(1))
-        Dim html As String = Site.GetPage(Site.SignedIn(), "Page=BEDSCORESPREVIEW&PT_NO=" & a(0) & "&IP_NO=" & a(1) & "&DoCode=" & a(2) & "&SlNo=" & sl)
+                 " VALUES (@p0, @p1, @p2, 'Sacral ulcer', 'Bedridden 3 weeks', 12, false, true, true, 3, 2.5, true, true, true, 'Sedation', '2 hourly')", sl, keys(0), keys(1))
+        Dim html As String = Site.GetPage(Site.SignedIn(), "Page=BEDSCORESPREVIEW&PT_NO=" & keys(0) & "&IP_NO=" & keys(1) & "&DoCode=" & keys(2) & "&SlNo=" & sl)
         Assert.Contains("<strong>45 Years, 2 Months /Male</strong>", html)
         Assert.Contains("<strong>15/03/2024 10:05:09 AM</strong>", html)
         Assert.Equal(Count(html, "<table"), Count(html, "</table>"))
@@ -44,8 +44,8 @@ Public Class InfectionFormsTests
 
     <Fact>
     Public Sub BedSoreWithoutRecordBlanksItsTokens()
-        Dim a As String() = NewAdmission()
-        Dim html As String = Site.GetPage(Site.SignedIn(), "Page=BEDSCORESPREVIEW&PT_NO=" & a(0) & "&IP_NO=" & a(1) & "&DoCode=" & a(2) & "&SlNo=" & Site.NewKey("B"))
+        Dim keys As String() = NewAdmission()
+        Dim html As String = Site.GetPage(Site.SignedIn(), "Page=BEDSCORESPREVIEW&PT_NO=" & keys(0) & "&IP_NO=" & keys(1) & "&DoCode=" & keys(2) & "&SlNo=" & Site.NewKey("B"))
         Assert.Contains("<strong>B12</strong>", html)
         For Each token As String In {"[Diagnosis]", "[Historyofthepatient]", "[BradenScaleScore]", "[DailySkinInspection]", "[Locationofwound]",
                                      "[Pressureulcer]", "[LengthWidth]", "[Stage]", "[SorroundingSkin]", "[ContributingFactos]", "[TreatmentandPrevention]"}
@@ -56,14 +56,14 @@ Public Class InfectionFormsTests
 
     <Fact>
     Public Sub SurgicalSiteInfectionShowsOneBlockPerRecord()
-        Dim a As String() = NewAdmission()
+        Dim keys As String() = NewAdmission()
         Dim req As String = Site.NewKey("R"), surgery1 As String = Site.NewKey("S"), surgery2 As String = Site.NewKey("S")
         Site.Sql("INSERT INTO NS_SSI_SURGERY VALUES (@p0, 'Appendectomy'), (@p1, 'Hernia repair')", surgery1, surgery2)
         Site.Sql("INSERT INTO NS_SURGICALSITEINFECTION (SIN_REQNO, SIN_SLNO, PT_NO, IP_NO, SRC_CODE, SIC_EVENT, SIC_DRAINAGE, SIC_FEVER, SIC_POSITIVECULTURE, SIC_DETECT, SIC_SURGERYTYPE, SIC_SURGERYDURATION, SID_PDDATE)" &
-                 " VALUES (@p0, 1, @p1, @p2, @p3, 'S', 'Y', 'Y', 'Y', 'A', 'E', '2 hrs', @p4)", req, a(0), a(1), surgery1, New Date(2026, 11, 14, 9, 30, 0))
-        Site.Sql("INSERT INTO NS_SURGICALSITEINFECTION (SIN_REQNO, SIN_SLNO, PT_NO, IP_NO, SRC_CODE, SIC_EVENT, SIC_DETECT) VALUES (@p0, 2, @p1, @p2, @p3, 'D', 'P')", req, a(0), a(1), surgery2)
-        Dim html As String = Site.GetPage(Site.SignedIn(), "Page=SURGICALSITEINFECTION&PT_NO=" & a(0) & "&IP_NO=" & a(1) & "&DoCode=" & a(2) & "&ReqNo=" & req)
-        Assert.Contains("<td>" & a(0) & "</td><td>Patient Name</td><td>Mr. John Smith</td>", html)
+                 " VALUES (@p0, 1, @p1, @p2, @p3, 'S', 'Y', 'Y', 'Y', 'A', 'E', '2 hrs', @p4)", req, keys(0), keys(1), surgery1, New Date(2026, 11, 14, 9, 30, 0))
+        Site.Sql("INSERT INTO NS_SURGICALSITEINFECTION (SIN_REQNO, SIN_SLNO, PT_NO, IP_NO, SRC_CODE, SIC_EVENT, SIC_DETECT) VALUES (@p0, 2, @p1, @p2, @p3, 'D', 'P')", req, keys(0), keys(1), surgery2)
+        Dim html As String = Site.GetPage(Site.SignedIn(), "Page=SURGICALSITEINFECTION&PT_NO=" & keys(0) & "&IP_NO=" & keys(1) & "&DoCode=" & keys(2) & "&ReqNo=" & req)
+        Assert.Contains("<td>" & keys(0) & "</td><td>Patient Name</td><td>Mr. John Smith</td>", html)
         Dim details As String = html.Substring(html.IndexOf("<div><div class='TSDashBoard"), html.IndexOf("Printed on") - html.IndexOf("<div><div class='TSDashBoard"))
         Assert.Equal(2, Count(details, ">Surgical Procedure<"))
         Assert.Equal(Count(details, "<div"), Count(details, "</div>"))
@@ -71,40 +71,40 @@ Public Class InfectionFormsTests
         Assert.Matches("Date of Procedure</td></tr>\s*<tr><td [^>]*>14/11/2026 09:30:00</td>", details)
         Assert.Matches("(?s)Appendectomy.*<b>Superficial</b>.*>Purulent Drainage,Fever<.*>Positive culture<.*<b>During Admission</b>.*<b>Elective</b>.*>2 hrs<" &
                        ".*Hernia repair.*<b>Deep</b>.*<b>Post-Discharge</b>", details)
-        html = Site.GetPage(Site.SignedIn(), "Page=SURGICALSITEINFECTION&PT_NO=" & a(0) & "&IP_NO=" & a(1) & "&DoCode=" & Site.NewKey("D") & "&ReqNo=" & req)
+        html = Site.GetPage(Site.SignedIn(), "Page=SURGICALSITEINFECTION&PT_NO=" & keys(0) & "&IP_NO=" & keys(1) & "&DoCode=" & Site.NewKey("D") & "&ReqNo=" & req)
         Assert.Equal(2, Count(html, ">Surgical Procedure<"))
     End Sub
 
     <Fact>
     Public Sub SurgicalSiteInfectionWithoutRequestShowsNoData()
-        Dim a As String() = NewAdmission()
-        Dim html As String = Site.GetPage(Site.SignedIn(), "Page=SURGICALSITEINFECTION&PT_NO=" & a(0) & "&IP_NO=" & a(1) & "&DoCode=" & a(2))
+        Dim keys As String() = NewAdmission()
+        Dim html As String = Site.GetPage(Site.SignedIn(), "Page=SURGICALSITEINFECTION&PT_NO=" & keys(0) & "&IP_NO=" & keys(1) & "&DoCode=" & keys(2))
         Assert.Contains("<b>There is no data available.</b>", html)
         Assert.DoesNotContain("[Details]", html)
     End Sub
 
     ''' <summary>A UTI request with two lab rows and an antibiotic; returns the admission keys and the request number.</summary>
     Private Shared Function NewUtiRequest() As String()
-        Dim a As String() = NewAdmission()
+        Dim keys As String() = NewAdmission()
         Dim req As String = Site.NewKey("U")
         Site.Sql("INSERT INTO NS_UTI_ENTRY (UEN_REQNO, PT_NO, IP_NO, UEC_DIAGNOSIS, UED_DEVICEDATE, UEC_ANYAGEFEVER, UEC_URGENCY, UEC_BLOODCULTURE) VALUES (@p0, @p1, @p2, 'UTI', @p3, 'Y', 'Y', 'Y')",
-                 req, a(0), a(1), New Date(2024, 3, 14, 9, 0, 0))
-        Site.Sql("INSERT INTO NS_UTI_LABRESULT VALUES (@p0, @p1, 'TLC1', @p2, NULL, 11000), (@p0, @p1, 'UCS1', @p3, 'E. coli', NULL)", a(0), a(1), New Date(2024, 3, 15, 8, 0, 0), New Date(2024, 3, 16, 21, 30, 0))
+                 req, keys(0), keys(1), New Date(2024, 3, 14, 9, 0, 0))
+        Site.Sql("INSERT INTO NS_UTI_LABRESULT VALUES (@p0, @p1, 'TLC1', @p2, NULL, 11000), (@p0, @p1, 'UCS1', @p3, 'E. coli', NULL)", keys(0), keys(1), New Date(2024, 3, 15, 8, 0, 0), New Date(2024, 3, 16, 21, 30, 0))
         Site.Sql("INSERT INTO NS_UTI_ANTIBIOTIC VALUES (@p0, 1, 'Ceftriaxone', @p1, NULL, 3)", req, New Date(2024, 3, 16, 10, 0, 0))
-        Return {a(0), a(1), a(2), req}
+        Return {keys(0), keys(1), keys(2), req}
     End Function
 
     <Fact>
     Public Sub UtiFormShowsLabResultsByMappedProcedure()
-        Dim a As String() = NewUtiRequest()
+        Dim keys As String() = NewUtiRequest()
         For d As Integer = 17 To 25
-            Site.Sql("INSERT INTO NS_UTI_LABRESULT VALUES (@p0, @p1, 'TLC1', @p2, NULL, @p3)", a(0), a(1), New Date(2024, 3, d, 8, 0, 0), 9000 + d)
+            Site.Sql("INSERT INTO NS_UTI_LABRESULT VALUES (@p0, @p1, 'TLC1', @p2, NULL, @p3)", keys(0), keys(1), New Date(2024, 3, d, 8, 0, 0), 9000 + d)
         Next
-        Site.Sql("INSERT INTO NS_UTI_LABRESULT VALUES (@p0, @p1, 'UCS1', @p2, 'Pus cells < 5/hpf & no casts', NULL)", a(0), a(1), New Date(2024, 3, 26, 8, 0, 0))
+        Site.Sql("INSERT INTO NS_UTI_LABRESULT VALUES (@p0, @p1, 'UCS1', @p2, 'Pus cells < 5/hpf & no casts', NULL)", keys(0), keys(1), New Date(2024, 3, 26, 8, 0, 0))
         Site.Sql("DELETE FROM NS_UTI_PROCEDURE")
         Site.Sql("INSERT INTO NS_UTI_PROCEDURE VALUES (1, 'TLC1', 'Total count'), (2, 'UCS1', 'Urine culture & sensitivity'), (3, 'TLC1', 'Total count')")
         Try
-            Dim html As String = Site.GetPage(Site.SignedIn(), "Page=UTIFORMENTRY&PT_NO=" & a(0) & "&IP_NO=" & a(1) & "&DoCode=" & a(2) & "&ReqNo=" & a(3))
+            Dim html As String = Site.GetPage(Site.SignedIn(), "Page=UTIFORMENTRY&PT_NO=" & keys(0) & "&IP_NO=" & keys(1) & "&DoCode=" & keys(2) & "&ReqNo=" & keys(3))
             Assert.Matches("Diagnosis</td></tr>\s*<tr><td[^>]*>UTI</td>", html)
             Assert.Contains(">14/03/2024 09:00:00 AM</td>", html)
             Assert.Contains(">Fever ( > 38° C),Urgency</td>", html)
@@ -122,9 +122,9 @@ Public Class InfectionFormsTests
 
     <Fact>
     Public Sub UtiWithoutMappedProceduresShowsFixedLabHeaders()
-        Dim a As String() = NewUtiRequest()
+        Dim keys As String() = NewUtiRequest()
         Site.Sql("DELETE FROM NS_UTI_PROCEDURE")
-        Dim html As String = Site.GetPage(Site.SignedIn(), "Page=UTIFORMENTRY&PT_NO=" & a(0) & "&IP_NO=" & a(1) & "&DoCode=" & a(2) & "&ReqNo=" & a(3))
+        Dim html As String = Site.GetPage(Site.SignedIn(), "Page=UTIFORMENTRY&PT_NO=" & keys(0) & "&IP_NO=" & keys(1) & "&DoCode=" & keys(2) & "&ReqNo=" & keys(3))
         Assert.Matches("<b>Date</b></td>\s*<td[^>]*><b>TLC</b></td>\s*<td[^>]*><b>Urine < RE ME</b></td>\s*<td[^>]*><b>Urine C/s</b></td>\s*<td[^>]*><b>Blood C/s</b></td>", html)
         Assert.Matches("15/03/2024 08:00:00 AM\s*</td>\s*</tr>", html)
         Assert.DoesNotContain("11000", html)
@@ -132,13 +132,13 @@ Public Class InfectionFormsTests
 
     <Fact>
     Public Sub ClabsiFormShowsLabRowsAndAntibiotics()
-        Dim a As String() = NewAdmission()
+        Dim keys As String() = NewAdmission()
         Dim sl As String = Site.NewKey("C")
         Site.Sql("INSERT INTO NS_CLABSI_FORM (CFN_SLNO, PT_NO, IP_NO, CFC_DIAGNOSIS, CFD_DEVICEDATE, CFC_DEVICEPLACE, CFN_CENTRALLINEDAYS) VALUES (@p0, @p1, @p2, 'Sepsis', @p3, 'R IJV', 4)",
-                 sl, a(0), a(1), New Date(2024, 3, 14))
+                 sl, keys(0), keys(1), New Date(2024, 3, 14))
         Site.Sql("INSERT INTO NS_CLABSI_DETAIL VALUES (@p0, 1, @p1, '12000', 'Y', 'Blood', 'S. aureus'), (@p0, 2, @p2, '9000', 'N', 'Blood', 'No growth')", sl, New Date(2024, 3, 15), New Date(2024, 3, 16))
         Site.Sql("INSERT INTO NS_CLABSI_ANTIBIOTIC VALUES (@p0, 1, @p1, @p1, @p2, 5)", sl, New Date(2024, 3, 15), New Date(2024, 3, 20))
-        Dim html As String = Site.GetPage(Site.SignedIn(), "Page=CLABSIFORMPREVIEW&PT_NO=" & a(0) & "&IP_NO=" & a(1) & "&DoCode=" & a(2) & "&SlNo=" & sl)
+        Dim html As String = Site.GetPage(Site.SignedIn(), "Page=CLABSIFORMPREVIEW&PT_NO=" & keys(0) & "&IP_NO=" & keys(1) & "&DoCode=" & keys(2) & "&SlNo=" & sl)
         Assert.Contains("<strong>15/03/2024 10:05:09 AM</strong>", html)
         Assert.Equal(Count(html, "<table"), Count(html, "</table>"))
         Assert.Contains("<td style='font-weight:bold;'>Sepsis</td>", html)
