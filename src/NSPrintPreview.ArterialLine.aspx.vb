@@ -215,44 +215,44 @@ Partial Class NS_NSPrintPreview
                                     End If
 
                                 ElseIf drHeadline("LTC_SUBDESC").ToString() = "Site/Line Care" Then
-                                    Dim strSitecase As String = ""
+                                    Dim strSiteCare As String = ""
                                     If dr("LAC_SITECARELINESECURED").ToString() = "Y" Then
-                                        strSitecase = "Line Secured,"
+                                        strSiteCare = "Line Secured,"
                                     End If
                                     If dr("LAC_SITECARESITECLEANED").ToString() = "Y" Then
-                                        strSitecase = strSitecase & "Site Cleaned,"
+                                        strSiteCare = strSiteCare & "Site Cleaned,"
                                     End If
                                     If dr("LAC_SITECARETRANSPDRESSAPPLIED").ToString() = "Y" Then
-                                        strSitecase = strSitecase & "Transparent Dressing Applied,"
+                                        strSiteCare = strSiteCare & "Transparent Dressing Applied,"
                                     End If
                                     If dr("LAC_SITECAREINTERMITTENTFLUSH").ToString() = "Y" Then
-                                        strSitecase = strSitecase & "Intermittent Flushing,"
+                                        strSiteCare = strSiteCare & "Intermittent Flushing,"
                                     End If
                                     If dr("LAC_SITECAREPRESSUREBAGIVFLUID").ToString() = "Y" Then
-                                        strSitecase = strSitecase & "Pressure bag & IV fluid connected,"
+                                        strSiteCare = strSiteCare & "Pressure bag & IV fluid connected,"
                                     End If
                                     If dr("LAC_SITECAREDRESSINGCHANGED").ToString() = "Y" Then
-                                        strSitecase = strSitecase & "Dressing changed,"
+                                        strSiteCare = strSiteCare & "Dressing changed,"
                                     End If
                                     If dr("LAC_SITECARELINEREMOVED").ToString() = "Y" Then
-                                        strSitecase = strSitecase & "Line removed,"
+                                        strSiteCare = strSiteCare & "Line removed,"
                                     End If
                                     If dr("LAC_SITECAREHEMOSTASISACHIEVED").ToString() = "Y" Then
-                                        strSitecase = strSitecase & "Hemostasis achieved,"
+                                        strSiteCare = strSiteCare & "Hemostasis achieved,"
                                     End If
                                     If dr("LAC_SITECAREDRESSINGAPPLIED").ToString() = "Y" Then
-                                        strSitecase = strSitecase & "Dressing applied"
+                                        strSiteCare = strSiteCare & "Dressing applied"
                                     End If
                                     ' This is the same trailing-comma trim as the other checkbox
                                     ' lists. The last item, "Dressing applied", never carries a
                                     ' comma, so nothing is trimmed when it is the only flag set.
-                                    strSitecase = strSitecase.TrimEnd(",")
-                                    strSitecase = strSitecase.Replace(",", ", ")
-                                    If strSitecase <> "" Then
+                                    strSiteCare = strSiteCare.TrimEnd(",")
+                                    strSiteCare = strSiteCare.Replace(",", ", ")
+                                    If strSiteCare <> "" Then
                                         sbPrint.AppendLine("<tr style='page-break-inside: avoid;' ><td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; ")
                                         sbPrint.AppendLine("padding-left:10px; width:20%;'>" & drHeadline("LTC_SUBDESC").ToString() & "</td>")
                                         sbPrint.AppendLine("<td>:</td>")
-                                        sbPrint.AppendLine("<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; padding-left:10px;' >" & strSitecase & "")
+                                        sbPrint.AppendLine("<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; padding-left:10px;' >" & strSiteCare & "")
                                         sbPrint.AppendLine("</td>")
                                     End If
 

@@ -283,55 +283,55 @@ Partial Class NS_NSPrintPreview
                                     ' VAP bundle items print in this fixed order. Not Applicable
                                     ' is appended after any items already set, not instead of
                                     ' them.
-                                    Dim Complacne As String = ""
+                                    Dim Compliance As String = ""
                                     If (DataRowItem("LEC_VAPBUNDLEBEDELEVATION").ToString() = "Y") Then
-                                        Complacne = "30-degree Head of Bed Elevation,"
+                                        Compliance = "30-degree Head of Bed Elevation,"
                                     End If
                                     If (DataRowItem("LEC_VAPBUNDLEMOUTHWASH").ToString() = "Y") Then
-                                        Complacne = Complacne + "Chlorhexidine mouth wash,"
+                                        Compliance = Compliance + "Chlorhexidine mouth wash,"
                                     End If
                                     If (DataRowItem("LEC_VAPBUNDLEDAILYSEDATION").ToString() = "Y") Then
-                                        Complacne = Complacne + "Daily Sedation Vacation & assessment of readiness to extubate,"
+                                        Compliance = Compliance + "Daily Sedation Vacation & assessment of readiness to extubate,"
                                     End If
                                     If (DataRowItem("LEC_VAPBUNDLEPROTONPUMP").ToString() = "Y") Then
-                                        Complacne = Complacne + "Proton pump inhibitors,"
+                                        Compliance = Compliance + "Proton pump inhibitors,"
                                     End If
                                     If (DataRowItem("LEC_VAPBUNDLH2RECEPTORE").ToString() = "Y") Then
-                                        Complacne = Complacne + "H2 receptor Antagonist,"
+                                        Compliance = Compliance + "H2 receptor Antagonist,"
                                     End If
                                     If (DataRowItem("LEC_VAPBUNDLEANTACID").ToString() = "Y") Then
-                                        Complacne = Complacne + "Antacid,"
+                                        Compliance = Compliance + "Antacid,"
                                     End If
                                     If (DataRowItem("LEC_VAPBUNDLELOWMOLECULARWT").ToString() = "Y") Then
-                                        Complacne = Complacne + "Low Molecular Weight Peparin Prophylaxis,"
+                                        Compliance = Compliance + "Low Molecular Weight Peparin Prophylaxis,"
                                     End If
                                     If (DataRowItem("LEC_VAPBUNDLEUNFRACTIONHEPARIN").ToString() = "Y") Then
-                                        Complacne = Complacne + "Unfractionated Heparin,"
+                                        Compliance = Compliance + "Unfractionated Heparin,"
                                     End If
                                     If (DataRowItem("LEC_VAPBUNDLEOTHRBLOODTHINNERS").ToString() = "Y") Then
-                                        Complacne = Complacne + "Other blood thinners,"
+                                        Compliance = Compliance + "Other blood thinners,"
                                     End If
                                     If (DataRowItem("LEC_VAPBUNDLETEDAPPLIED").ToString() = "Y") Then
-                                        Complacne = Complacne + "TED applied,"
+                                        Compliance = Compliance + "TED applied,"
                                     End If
                                     If (DataRowItem("LEC_VAPBUNDLEDVTPUMP").ToString() = "Y") Then
-                                        Complacne = Complacne + "DVT pump,"
+                                        Compliance = Compliance + "DVT pump,"
                                     End If
                                     If (DataRowItem("LEC_VAPBUNDLEFREQUENTPOSCHANGE").ToString() = "Y") Then
-                                        Complacne = Complacne + "Frequent Position change,"
+                                        Compliance = Compliance + "Frequent Position change,"
                                     End If
                                     ' Not Applicable is the last possible item, so it has no
                                     ' trailing comma.
                                     If (DataRowItem("LEC_VAPBUNDLENA").ToString() = "Y") Then
-                                        Complacne = Complacne + "Not Applicable"
+                                        Compliance = Compliance + "Not Applicable"
                                     End If
-                                    Complacne = Complacne.TrimEnd(",")
-                                    Complacne = Complacne.Replace(",", ", ")
-                                    If Complacne <> "" Then
+                                    Compliance = Compliance.TrimEnd(",")
+                                    Compliance = Compliance.Replace(",", ", ")
+                                    If Compliance <> "" Then
                                         strFormdetals.AppendLine("<tr style='page-break-inside: avoid;' ><td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; ")
                                         strFormdetals.AppendLine("padding-left:10px; width:20%;' >" + DataRowItem1("LTC_SUBDESC").ToString() + "</td>")
                                         strFormdetals.AppendLine("<td>:</td>")
-                                        strFormdetals.AppendLine("<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; padding-left:10px;'>" + Complacne + "")
+                                        strFormdetals.AppendLine("<td style='white-space: pre-wrap;word-wrap: break-word;padding-top:5px; padding-left:10px;'>" + Compliance + "")
                                         strFormdetals.AppendLine("</td>")
                                     End If
                                 ElseIf DataRowItem1("LTC_SUBDESC").ToString() = "Details" Then

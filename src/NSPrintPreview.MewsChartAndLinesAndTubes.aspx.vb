@@ -10,7 +10,7 @@ Partial Public Class NS_NSPrintPreview
     ''' method returns False, leaving PrintAreaDiv unchanged.
     ''' </summary>
     Public Function MewsChart() As Boolean
-        Dim htmlTamp As String = ""
+        Dim htmlTemplate As String = ""
         Dim gen As New GenFunction
         Dim sb As New Text.StringBuilder
         Dim Header1 As New Text.StringBuilder
@@ -59,7 +59,7 @@ Partial Public Class NS_NSPrintPreview
             reader = FI.OpenText
             ' Decoding turns any HTML entities in the template file into literal characters before
             ' the placeholders are replaced.
-            htmlTamp = Server.HtmlDecode(reader.ReadToEnd)
+            htmlTemplate = Server.HtmlDecode(reader.ReadToEnd)
             reader.Close()
             Dim dt As DataTable = ipbl.Get_IPAdmissDetails(Request("IPNo"))
             If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
@@ -176,8 +176,8 @@ Partial Public Class NS_NSPrintPreview
             ' This must come before the placeholder replacements below. The header inside the
             ' content holds the hospital, patient, admission and doctor placeholders, and
             ' String.Replace fills every copy on every page.
-            htmlTamp = htmlTamp.Replace("[Content]", sb.ToString)
-            gen.HospitalInformation(htmlTamp, "")
+            htmlTemplate = htmlTemplate.Replace("[Content]", sb.ToString)
+            gen.HospitalInformation(htmlTemplate, "")
             Dim HosCode As String = ""
 
             If Not IsNothing(Request("MhCode")) AndAlso Request("MhCode") <> "" Then
@@ -185,16 +185,16 @@ Partial Public Class NS_NSPrintPreview
             Else
                 HosCode = CStr(Session("hoCode"))
             End If
-            PatientDetails(htmlTamp)
+            PatientDetails(htmlTemplate)
 
-            htmlTamp = htmlTamp.Replace("[AdmitDate]", AdmitDate)
+            htmlTemplate = htmlTemplate.Replace("[AdmitDate]", AdmitDate)
 
             docCriteria.Add("DoCode", "=", Request("DoCode"), "")
             ' The first doctor matching DoCode is used; with none, the doctor name is blank.
             doctorInfo = If(doctorBusiness.Retrieve(docCriteria).ElementAtOrDefault(0), New DoctorDto)
-            htmlTamp = htmlTamp.Replace("[DoctorName]", Server.HtmlEncode(doctorInfo.DocName.ToString()))
+            htmlTemplate = htmlTemplate.Replace("[DoctorName]", Server.HtmlEncode(doctorInfo.DocName.ToString()))
 
-            PrintAreaDiv.InnerHtml = htmlTamp
+            PrintAreaDiv.InnerHtml = htmlTemplate
             MewsChart = True
         Catch ex As Exception
             gen.AddToLogFile("Method Name : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception Name: " & ex.Message & " Exception Path : " & Request.RawUrl & " Exception Source : " & ex.Source, ex, "", "")
@@ -210,7 +210,7 @@ Partial Public Class NS_NSPrintPreview
     Private Function LoadLinesAndTubesCare() As String
         Dim objLinesAndTubesCareBLL As New LinesAndTubesCareBLL
         Dim objLinesAndTubesCareDto As New LinesAndTubesCareDto()
-        Dim htmlTamp As String = ""
+        Dim htmlTemplate As String = ""
         Dim tblAssessment As New DataTable()
         Dim objIpconsultBll As New IPConsultBLL
         Dim gen As New GenFunction
@@ -236,12 +236,12 @@ Partial Public Class NS_NSPrintPreview
             'Load template
             Dim FI As New FileInfo(Server.MapPath("~") + "\html\" + "LinesAndTubesCare.htm")
             reader = FI.OpenText
-            htmlTamp = Server.HtmlDecode(reader.ReadToEnd)
+            htmlTemplate = Server.HtmlDecode(reader.ReadToEnd)
             reader.Close()
             ' Hospital and patient placeholders are filled before [Details] is inserted, so
             ' placeholders inside the details HTML are not replaced.
-            gen.HospitalInformation(htmlTamp, "")
-            PatientDetails(htmlTamp)
+            gen.HospitalInformation(htmlTemplate, "")
+            PatientDetails(htmlTemplate)
             Dim HosCode As String = ""
 
             If Not IsNothing(Request("MhCode")) AndAlso Request("MhCode") <> "" Then
@@ -255,34 +255,34 @@ Partial Public Class NS_NSPrintPreview
                 ' Without an admission row, the [AdmitDate] placeholder is left in the output as
                 ' literal text.
                 Dim AdmitDate As String = CDate(dt.Rows(0).Item("IPD_DATE")).ToString("dd/MM/yyyy hh:mm:ss tt")
-                htmlTamp = htmlTamp.Replace("[AdmitDate]", AdmitDate)
+                htmlTemplate = htmlTemplate.Replace("[AdmitDate]", AdmitDate)
             End If
             gen.RunScript(Me, "$('#divsecClose').hide();", True)
             ' The form name comes from the request, so it is encoded before going into the page.
-            htmlTamp = htmlTamp.Replace("[FormName]", Server.HtmlEncode(Request("Form")))
+            htmlTemplate = htmlTemplate.Replace("[FormName]", Server.HtmlEncode(Request("Form")))
 
             ' The match ignores case but must otherwise equal these names exactly, including
             ' spacing and slashes. An unmatched name leaves [Details] unreplaced, and a missing
             ' Form parameter makes ToUpper throw into the catch block.
             If Request("Form").ToUpper = "PERIPHERAL LINE" Then
-                htmlTamp = htmlTamp.Replace("[Details]", LoadPeripheralLines(Request("Form"), patientid, ipCode, DoctorCode, formSlno))
+                htmlTemplate = htmlTemplate.Replace("[Details]", LoadPeripheralLines(Request("Form"), patientid, ipCode, DoctorCode, formSlno))
 
             ElseIf Request("Form").ToUpper = "CENTRAL VENOUS LINES" Then
-                htmlTamp = htmlTamp.Replace("[Details]", LoadCentralVenousLines(Request("Form"), patientid, ipCode, DoctorCode, formSlno))
+                htmlTemplate = htmlTemplate.Replace("[Details]", LoadCentralVenousLines(Request("Form"), patientid, ipCode, DoctorCode, formSlno))
             ElseIf Request("Form").ToUpper = "ARTERIAL LINE" Then
-                htmlTamp = htmlTamp.Replace("[Details]", LoadArterialLine(Request("Form"), patientid, ipCode, DoctorCode, formSlno))
+                htmlTemplate = htmlTemplate.Replace("[Details]", LoadArterialLine(Request("Form"), patientid, ipCode, DoctorCode, formSlno))
             ElseIf Request("Form").ToUpper = "NASO/OROGASTRIC TUBE" Then
-                htmlTamp = htmlTamp.Replace("[Details]", LoadNasoOrogastricTube(Request("Form"), patientid, ipCode, DoctorCode, formSlno))
+                htmlTemplate = htmlTemplate.Replace("[Details]", LoadNasoOrogastricTube(Request("Form"), patientid, ipCode, DoctorCode, formSlno))
             ElseIf Request("Form").ToUpper = "URINARY CATHETRAL" Then
-                htmlTamp = htmlTamp.Replace("[Details]", LoadUrinaryCatheter(Request("Form"), patientid, ipCode, DoctorCode, formSlno))
+                htmlTemplate = htmlTemplate.Replace("[Details]", LoadUrinaryCatheter(Request("Form"), patientid, ipCode, DoctorCode, formSlno))
             ElseIf Request("Form").ToUpper = "DRAINS/ TUBES" Then
-                htmlTamp = htmlTamp.Replace("[Details]", LoadDrainsTubes(Request("Form"), patientid, ipCode, DoctorCode, formSlno))
+                htmlTemplate = htmlTemplate.Replace("[Details]", LoadDrainsTubes(Request("Form"), patientid, ipCode, DoctorCode, formSlno))
             ElseIf Request("Form").ToUpper = "ENDOTRACHEAL TUBE CARE" Then
-                htmlTamp = htmlTamp.Replace("[Details]", LoadEndotrachealTubeCare(Request("Form"), patientid, ipCode, DoctorCode, formSlno))
+                htmlTemplate = htmlTemplate.Replace("[Details]", LoadEndotrachealTubeCare(Request("Form"), patientid, ipCode, DoctorCode, formSlno))
             End If
 
 
-            PrintAreaDiv.InnerHtml = htmlTamp
+            PrintAreaDiv.InnerHtml = htmlTemplate
         Catch ex As Exception
             Dim gen1 As New GenFunction
             gen1.AddToLogFile("Method Name : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception Name: " & ex.Message & " Exception Path : " & Request.RawUrl & " Exception Source : " & ex.Source, ex, "", "")
