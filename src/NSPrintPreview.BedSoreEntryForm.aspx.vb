@@ -24,7 +24,7 @@ Partial Public Class NS_NSPrintPreview
         Dim hbll As New Cylaza.Mediware.CAS.Domain.HospitalBLL
         Dim pbll As New Cylaza.Mediware.CAS.Domain.PatientBLL
         Dim dtHospital As New DataTable
-        Dim strHmtl As String = ""
+        Dim strHtml As String = ""
         Dim sb As New System.Text.StringBuilder
         Dim sb1 As New System.Text.StringBuilder
         Dim sBll As New Cylaza.Mediware.CAS.Domain.SettingsBLL
@@ -53,9 +53,9 @@ Partial Public Class NS_NSPrintPreview
             ReadFile = yourFile.OpenText()
             ' The whole template is HTML-decoded once, before any values go in. Each value is then
             ' HtmlEncoded as it is inserted, so patient text is never decoded again.
-            strHmtl = Server.HtmlDecode(ReadFile.ReadToEnd)
+            strHtml = Server.HtmlDecode(ReadFile.ReadToEnd)
             ReadFile.Close()
-            gn.HospitalInformation(strHmtl, "")
+            gn.HospitalInformation(strHtml, "")
             Dim strTodate As String = ""
             Dim strFromDate As String = ""
             Dim ename As String = ""
@@ -144,7 +144,7 @@ Partial Public Class NS_NSPrintPreview
             End If
             ' The placeholder is replaced even when no inpatient row was found, so the token never
             ' reaches the printed page.
-            strHmtl = strHmtl.Replace("[tableIPPatientInfo]", str)
+            strHtml = strHtml.Replace("[tableIPPatientInfo]", str)
             ''Bed sorebed
             Dim NSBedSoreBll As New Cylaza.Mediware.CAS.Domain.NSBedSoresentryformBLL
             Dim NSBedSoreDto As New Cylaza.Mediware.CAS.Core.NSBedSoresentryformDto
@@ -161,9 +161,9 @@ Partial Public Class NS_NSPrintPreview
                     ' The search keys here include leading spaces ("  [Diagnosis]", "
                     ' [BradenScaleScore]", and so on). Replace matches only when the template has
                     ' exactly that whitespace before the token, so keep the two in step.
-                    strHmtl = strHmtl.Replace("  [Diagnosis]", sb.ToString)
+                    strHtml = strHtml.Replace("  [Diagnosis]", sb.ToString)
                 Else
-                    strHmtl = strHmtl.Replace("  [Diagnosis]", "")
+                    strHtml = strHtml.Replace("  [Diagnosis]", "")
                 End If
                 sb.Clear()
 
@@ -171,9 +171,9 @@ Partial Public Class NS_NSPrintPreview
                     sb.AppendLine("<td class='HeadText' >  <h1 class='HeadText'> History  of the patient</h1>  </td>")
                     sb.AppendLine("<td class='HeadText' > :  </td>")
                     sb.AppendLine("<td class='SubTextStyle' >  " & Server.HtmlEncode(dtBedSore.Rows(0)("BSC_HISTORYOFPATIENT").ToString) & " </td>")
-                    strHmtl = strHmtl.Replace("  [Historyofthepatient]", sb.ToString)
+                    strHtml = strHtml.Replace("  [Historyofthepatient]", sb.ToString)
                 Else
-                    strHmtl = strHmtl.Replace("  [Historyofthepatient]", "")
+                    strHtml = strHtml.Replace("  [Historyofthepatient]", "")
                 End If
                 sb.Clear()
 
@@ -186,9 +186,9 @@ Partial Public Class NS_NSPrintPreview
                     sb.AppendLine("<td class='HeadText' style='width:40%;' >  <h1 class='HeadText'> Braden Scale Score</h1>  </td>")
                     sb.AppendLine("<td class='HeadText' > :  </td>")
                     sb.AppendLine("<td class='SubTextStyle' >  " & Server.HtmlEncode(dtBedSore.Rows(0)("BSN_BRADENSCALESCORE").ToString) & " </td>")
-                    strHmtl = strHmtl.Replace(" [BradenScaleScore]", sb.ToString)
+                    strHtml = strHtml.Replace(" [BradenScaleScore]", sb.ToString)
                 Else
-                    strHmtl = strHmtl.Replace(" [BradenScaleScore]", "")
+                    strHtml = strHtml.Replace(" [BradenScaleScore]", "")
                 End If
                 sb.Clear()
 
@@ -204,13 +204,13 @@ Partial Public Class NS_NSPrintPreview
                         sb.AppendLine("<td class='HeadText' > :  </td>")
                         sb.AppendLine("<td class='SubTextStyle'> No </td>")
                     Else
-                        strHmtl = strHmtl.Replace(" [DailySkinInspection]", "")
+                        strHtml = strHtml.Replace(" [DailySkinInspection]", "")
                     End If
                     ' This replaces the bare token, so any space in front of it in the template
                     ' stays in the output.
-                    strHmtl = strHmtl.Replace("[DailySkinInspection]", sb.ToString)
+                    strHtml = strHtml.Replace("[DailySkinInspection]", sb.ToString)
                 Else
-                    strHmtl = strHmtl.Replace(" [DailySkinInspection]", "")
+                    strHtml = strHtml.Replace(" [DailySkinInspection]", "")
                 End If
 
                 sb.Clear()
@@ -305,9 +305,9 @@ Partial Public Class NS_NSPrintPreview
                         sb.AppendLine("</tr>")
                     End If
                     sb.AppendLine("</table>")
-                    strHmtl = strHmtl.Replace(" [Locationofwound]", sb.ToString)
+                    strHtml = strHtml.Replace(" [Locationofwound]", sb.ToString)
                 Else
-                    strHmtl = strHmtl.Replace(" [Locationofwound]", "")
+                    strHtml = strHtml.Replace(" [Locationofwound]", "")
                 End If
                 sb.Clear()
 
@@ -316,9 +316,9 @@ Partial Public Class NS_NSPrintPreview
                     ' BSN_PRESSUREULCER is printed as the number of days between admission and the
                     ' ulcer appearing, inside the fixed sentence.
                     sb.AppendLine("<td class='HeadText' colspan='6'> Patient developed pressure ulcer &nbsp; " & Server.HtmlEncode(dtBedSore.Rows(0)("BSN_PRESSUREULCER").ToString) & " &nbsp; days after admission. </td>")
-                    strHmtl = strHmtl.Replace(" [Pressureulcer]", sb.ToString)
+                    strHtml = strHtml.Replace(" [Pressureulcer]", sb.ToString)
                 Else
-                    strHmtl = strHmtl.Replace(" [Pressureulcer]", "")
+                    strHtml = strHtml.Replace(" [Pressureulcer]", "")
                 End If
                 sb.Clear()
                 ' The size block is shown when either length or width is present. A missing side
@@ -342,9 +342,9 @@ Partial Public Class NS_NSPrintPreview
                         sb.AppendLine("<td ></td>")
                         sb.AppendLine("<td> </td>")
                     End If
-                    strHmtl = strHmtl.Replace(" [LengthWidth]", sb.ToString)
+                    strHtml = strHtml.Replace(" [LengthWidth]", sb.ToString)
                 Else
-                    strHmtl = strHmtl.Replace(" [LengthWidth]", "")
+                    strHtml = strHtml.Replace(" [LengthWidth]", "")
                 End If
 
                 sb.Clear()
@@ -377,9 +377,9 @@ Partial Public Class NS_NSPrintPreview
                         sb.AppendLine("</tr>")
                     End If
                     sb.AppendLine("</table>")
-                    strHmtl = strHmtl.Replace("[Stage]", sb.ToString)
+                    strHtml = strHtml.Replace("[Stage]", sb.ToString)
                 Else
-                    strHmtl = strHmtl.Replace("[Stage]", "")
+                    strHtml = strHtml.Replace("[Stage]", "")
                 End If
                 sb.Clear()
                 ' The surrounding-skin table appears when any skin flag is set. Each set flag adds
@@ -429,9 +429,9 @@ Partial Public Class NS_NSPrintPreview
                     End If
                     sb.AppendLine("</table>")
 
-                    strHmtl = strHmtl.Replace("[SorroundingSkin]", sb.ToString)
+                    strHtml = strHtml.Replace("[SorroundingSkin]", sb.ToString)
                 Else
-                    strHmtl = strHmtl.Replace("[SorroundingSkin]", "")
+                    strHtml = strHtml.Replace("[SorroundingSkin]", "")
                 End If
                 sb.Clear()
                 ' The contributing-factors table follows the same rule: a heading plus one row per
@@ -478,9 +478,9 @@ Partial Public Class NS_NSPrintPreview
                         End If
                     End If
                     sb.AppendLine("</table>")
-                    strHmtl = strHmtl.Replace("[ContributingFactos]", sb.ToString)
+                    strHtml = strHtml.Replace("[ContributingFactos]", sb.ToString)
                 Else
-                    strHmtl = strHmtl.Replace("[ContributingFactos]", "")
+                    strHtml = strHtml.Replace("[ContributingFactos]", "")
                 End If
                 sb.Clear()
                 ' The treatment table appears when any of the four free-text fields is non-null.
@@ -520,25 +520,25 @@ Partial Public Class NS_NSPrintPreview
                         sb.AppendLine("</tr>")
                     End If
                     sb.AppendLine("</table>")
-                    strHmtl = strHmtl.Replace("[TreatmentandPrevention]", sb.ToString)
+                    strHtml = strHtml.Replace("[TreatmentandPrevention]", sb.ToString)
                 Else
-                    strHmtl = strHmtl.Replace("[TreatmentandPrevention]", "")
+                    strHtml = strHtml.Replace("[TreatmentandPrevention]", "")
                 End If
                 sb.Clear()
             Else
                 ' No bed-sore record was found. The bare tokens are stripped so that no
                 ' placeholder text prints. Any space in front of a token in the template remains.
-                strHmtl = strHmtl.Replace("[Stage]", "")
-                strHmtl = strHmtl.Replace("[SorroundingSkin]", "")
-                strHmtl = strHmtl.Replace("[ContributingFactos]", "")
-                strHmtl = strHmtl.Replace("[TreatmentandPrevention]", "")
-                strHmtl = strHmtl.Replace("[LengthWidth]", "")
-                strHmtl = strHmtl.Replace("[Pressureulcer]", "")
-                strHmtl = strHmtl.Replace("[Locationofwound]", "")
-                strHmtl = strHmtl.Replace("[DailySkinInspection]", "")
-                strHmtl = strHmtl.Replace("[BradenScaleScore]", "")
-                strHmtl = strHmtl.Replace("[Historyofthepatient]", "")
-                strHmtl = strHmtl.Replace("[Diagnosis]", "")
+                strHtml = strHtml.Replace("[Stage]", "")
+                strHtml = strHtml.Replace("[SorroundingSkin]", "")
+                strHtml = strHtml.Replace("[ContributingFactos]", "")
+                strHtml = strHtml.Replace("[TreatmentandPrevention]", "")
+                strHtml = strHtml.Replace("[LengthWidth]", "")
+                strHtml = strHtml.Replace("[Pressureulcer]", "")
+                strHtml = strHtml.Replace("[Locationofwound]", "")
+                strHtml = strHtml.Replace("[DailySkinInspection]", "")
+                strHtml = strHtml.Replace("[BradenScaleScore]", "")
+                strHtml = strHtml.Replace("[Historyofthepatient]", "")
+                strHtml = strHtml.Replace("[Diagnosis]", "")
             End If
             ''Doctor Information
             Dim doctorbll As New Cylaza.Mediware.CAS.Domain.DoctorBLL
@@ -550,42 +550,42 @@ Partial Public Class NS_NSPrintPreview
             ' their tokens stay in the output.
             If dtDoctor.Rows.Count > 0 Then
                 If Not IsDBNull(dtDoctor.Rows(0)("SalutAlias")) Then
-                    strHmtl = strHmtl.Replace("[DSALU]", Server.HtmlEncode(dtDoctor.Rows(0)("SalutAlias").ToString))
+                    strHtml = strHtml.Replace("[DSALU]", Server.HtmlEncode(dtDoctor.Rows(0)("SalutAlias").ToString))
                 Else
-                    strHmtl = strHmtl.Replace("[DSALU]", "")
+                    strHtml = strHtml.Replace("[DSALU]", "")
                 End If
                 If Not IsDBNull(dtDoctor.Rows(0)("DocName")) Then
-                    strHmtl = strHmtl.Replace("[DoctorName]", Server.HtmlEncode(dtDoctor.Rows(0)("DocName").ToString))
+                    strHtml = strHtml.Replace("[DoctorName]", Server.HtmlEncode(dtDoctor.Rows(0)("DocName").ToString))
                 Else
-                    strHmtl = strHmtl.Replace("[DoctorName]", "")
+                    strHtml = strHtml.Replace("[DoctorName]", "")
                 End If
                 If Not IsDBNull(dtDoctor.Rows(0)("DocQualification")) Then
-                    strHmtl = strHmtl.Replace("[DocQualification]", Server.HtmlEncode(dtDoctor.Rows(0)("DocQualification").ToString))
+                    strHtml = strHtml.Replace("[DocQualification]", Server.HtmlEncode(dtDoctor.Rows(0)("DocQualification").ToString))
                 Else
-                    strHmtl = strHmtl.Replace("[DocQualification]", "")
+                    strHtml = strHtml.Replace("[DocQualification]", "")
                 End If
                 If Not IsDBNull(dtDoctor.Rows(0)("DocSpeciality")) Then
-                    strHmtl = strHmtl.Replace("[Speciality]", Server.HtmlEncode(dtDoctor.Rows(0)("DocSpeciality").ToString))
+                    strHtml = strHtml.Replace("[Speciality]", Server.HtmlEncode(dtDoctor.Rows(0)("DocSpeciality").ToString))
                 Else
-                    strHmtl = strHmtl.Replace("[Speciality]", "")
+                    strHtml = strHtml.Replace("[Speciality]", "")
                 End If
             End If
 
             ' The print time uses the invariant culture with a 12-hour clock, so 15:07:09 prints
             ' as "03:07:09 PM" whatever the server's culture is.
-            strHmtl = strHmtl.Replace("[PrintDate]", DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture))
+            strHtml = strHtml.Replace("[PrintDate]", DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture))
             ' The logged-in user's name is taken from the session and proper-cased before it is
             ' encoded.
-            strHmtl = strHmtl.Replace("[UserName]", Server.HtmlEncode(StrConv(Session("UserName"), vbProperCase)))
+            strHtml = strHtml.Replace("[UserName]", Server.HtmlEncode(StrConv(Session("UserName"), vbProperCase)))
             ' This registers a client script that hides the #divsecClose element on the print
             ' page.
             gn.RunScript(Me, "$('#divsecClose').hide();", True)
             ' At this point sb is empty on every path: it is cleared after the last section, or it
             ' was never written when no record was found. So [Details] is always removed.
-            strHmtl = strHmtl.Replace("[Details]", sb.ToString)
+            strHtml = strHtml.Replace("[Details]", sb.ToString)
             ' The print area is filled only after every replacement has run. Any earlier exception
             ' skips this line.
-            PrintAreaDiv.InnerHtml = strHmtl
+            PrintAreaDiv.InnerHtml = strHtml
         Catch ex As Exception
             Dim gnn As New GenFunction
             ' The log entry records the method name, the exception message and the raw request
