@@ -427,26 +427,26 @@ Partial Public Class NS_NSPrintPreview
             End If
 
             Dim objDoctor As DoctorBLL = New DoctorBLL()
-            Dim toDoctorBindControl As DataTable = New DataTable()
-            toDoctorBindControl = objDoctor.GetDatatable(" A.DO_CODE='" & Replace(_docode, "'", "''") & "'", "", "", "")
-            If (toDoctorBindControl.Rows.Count > 0) Then
-                If Not (IsDBNull(toDoctorBindControl.Rows(0)("SalutAlias"))) Then
-                    sHtml = sHtml.Replace("[DSALU]", HttpUtility.HtmlEncode(IIf(Not (IsDBNull(toDoctorBindControl.Rows(0)("SalutAlias"))), toDoctorBindControl.Rows(0)("SalutAlias"), "").ToString()))
+            Dim dtDoctor As DataTable = New DataTable()
+            dtDoctor = objDoctor.GetDatatable(" A.DO_CODE='" & Replace(_docode, "'", "''") & "'", "", "", "")
+            If (dtDoctor.Rows.Count > 0) Then
+                If Not (IsDBNull(dtDoctor.Rows(0)("SalutAlias"))) Then
+                    sHtml = sHtml.Replace("[DSALU]", HttpUtility.HtmlEncode(IIf(Not (IsDBNull(dtDoctor.Rows(0)("SalutAlias"))), dtDoctor.Rows(0)("SalutAlias"), "").ToString()))
                 Else
                     sHtml = sHtml.Replace("[DSALU]", "")
                 End If
-                If Not (IsDBNull(toDoctorBindControl.Rows(0)("DocName"))) Then
-                    sHtml = sHtml.Replace("[DoctorName]", HttpUtility.HtmlEncode(IIf(Not (IsDBNull(toDoctorBindControl.Rows(0)("DocName"))), toDoctorBindControl.Rows(0)("DocName"), "").ToString()))
+                If Not (IsDBNull(dtDoctor.Rows(0)("DocName"))) Then
+                    sHtml = sHtml.Replace("[DoctorName]", HttpUtility.HtmlEncode(IIf(Not (IsDBNull(dtDoctor.Rows(0)("DocName"))), dtDoctor.Rows(0)("DocName"), "").ToString()))
                 Else
                     sHtml = sHtml.Replace("[DoctorName]", "")
                 End If
-                If Not (IsDBNull(toDoctorBindControl.Rows(0)("DocQualification"))) Then
-                    sHtml = sHtml.Replace("[DocQualification]", HttpUtility.HtmlEncode(IIf(Not (IsDBNull(toDoctorBindControl.Rows(0)("DocQualification"))), toDoctorBindControl.Rows(0)("DocQualification"), "").ToString()))
+                If Not (IsDBNull(dtDoctor.Rows(0)("DocQualification"))) Then
+                    sHtml = sHtml.Replace("[DocQualification]", HttpUtility.HtmlEncode(IIf(Not (IsDBNull(dtDoctor.Rows(0)("DocQualification"))), dtDoctor.Rows(0)("DocQualification"), "").ToString()))
                 Else
                     sHtml = sHtml.Replace("[DocQualification]", "")
                 End If
-                If Not (IsDBNull(toDoctorBindControl.Rows(0)("DocSpeciality"))) Then
-                    sHtml = sHtml.Replace("[Speciality]", HttpUtility.HtmlEncode(IIf(Not (IsDBNull(toDoctorBindControl.Rows(0)("DocSpeciality"))), toDoctorBindControl.Rows(0)("DocSpeciality"), "").ToString()))
+                If Not (IsDBNull(dtDoctor.Rows(0)("DocSpeciality"))) Then
+                    sHtml = sHtml.Replace("[Speciality]", HttpUtility.HtmlEncode(IIf(Not (IsDBNull(dtDoctor.Rows(0)("DocSpeciality"))), dtDoctor.Rows(0)("DocSpeciality"), "").ToString()))
                 Else
                     sHtml = sHtml.Replace("[Speciality]", "")
                 End If
